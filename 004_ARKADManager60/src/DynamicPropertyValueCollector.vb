@@ -348,38 +348,6 @@ L1:
         Resume L0
     End Function
 
-    ''' <summary>
-    ''' Reads one attribute, such as "defaultNamingContext", from the server's RootDSE. A bind
-    ''' failure fills varErrorInfo without logging; other errors are logged.
-    ''' </summary>
-    Function GetNamingContextDistinguishedName(ByVal strServerName As String, ByVal strUserName As String, ByVal strPassword As String, ByVal strNamingContextName As String, ByRef strNamingContextDistinguishedName As Object, ByRef varErrorInfo As Object) As Boolean
-        On Error GoTo L1
-        Dim IADs As Object = Nothing
-        Dim strLDAPPath As String
-        GetNamingContextDistinguishedName = False
-
-        strNamingContextDistinguishedName = Nothing
-        strLDAPPath = "LDAP://" & strServerName & "/RootDSE"
-
-        If ADsOpenObject(strLDAPPath, strUserName, strPassword, IADs, varErrorInfo) Then
-            strNamingContextDistinguishedName = IADs.Get(strNamingContextName)
-            GetNamingContextDistinguishedName = True
-        End If
-L0:
-        Exit Function
-
-L1:
-        Dim nErrorNum As Integer = Err.Number
-        Dim strErrorDesc As String = Err.Description
-        WriteToLog(nErrorNum, strErrorDesc, MssgClassName, "GetNamingContextDistinguishedName")
-        GetNamingContextDistinguishedName = False
-        strNamingContextDistinguishedName = Nothing
-        varErrorInfo = New Object(1) {}
-        varErrorInfo(0) = nErrorNum
-        varErrorInfo(1) = strErrorDesc
-        Resume L0
-    End Function
-
     Function GetDefaultNamingContext(ByVal strServerName As String, ByVal strUserName As String, ByVal strPassword As String, ByRef strDefaultNamingContext As String, ByRef varErrorInfo As Object) As Boolean
         'Purpose:       Gets the DefaultNamingContext based on given server name and credentials
         'Parameters:    strServerName - Server name strUserName - User name
@@ -390,7 +358,7 @@ L1:
         Dim tmp As String = ""
         strDefaultNamingContext = String.Empty
 
-        If GetNamingContextDistinguishedName(strServerName, strUserName, strPassword, "defaultNamingContext", tmp, varErrorInfo) Then
+        If DirectoryNaming.GetNamingContextDistinguishedName(strServerName, strUserName, strPassword, "defaultNamingContext", tmp, varErrorInfo) Then
             strDefaultNamingContext = "LDAP://" & strServerName & "/" & tmp
             GetDefaultNamingContext = True
         End If

@@ -559,7 +559,7 @@ PROC_ERR:
         nOffset = 90 - Len(strModuleName & "-" & strFunctionName & Space(8) & strHostName)
         ' The date is written as MM-DD-YYYY and the time as HH:MM:SS, each part zero-padded to two
         ' digits except the four-digit year.
-        Print(iFilenumber, Format(Month(Now), "0#") & "-" & Format(Day(Now), "0#") & "-" & Format(Year(Now), "####"))
+        Print(iFilenumber, Format(Month(Now), "0#") & "-" & Format(DateAndTime.Day(Now), "0#") & "-" & Format(Year(Now), "####"))
 
         Print(iFilenumber, " " & Format(Hour(Now), "0#") & ":" & Format(Minute(Now), "0#") & ":" & Format(Second(Now), "0#"))
 

@@ -236,8 +236,8 @@ respond:
     Public Function WMIOpenObjectEx(ByVal strHostName As String, _
                                     ByVal strWMINameSpace As String, _
                                     ByVal strUserName As String, ByVal strPassword As String, _
-                                    ByRef objBindedObjectReference, _
-                                    ByRef varErrorInfo) As Boolean
+                                    ByRef objBindedObjectReference As Object, _
+                                    ByRef varErrorInfo As Object) As Boolean
 
         Dim lngError As Integer
         Dim strErrorDesc As String
@@ -319,7 +319,7 @@ respond:
                                                ByVal lngTimeZoneBias As Integer, _
                                                ByVal lngDaylightBias As Integer, _
                                                ByRef dtDateTimeValue As Date, _
-                                               ByRef varErrorInfo) As Boolean
+                                               ByRef varErrorInfo As Object) As Boolean
 
         Dim objPropertyValue As Object
         Dim dblLargeIntegerValue As Double

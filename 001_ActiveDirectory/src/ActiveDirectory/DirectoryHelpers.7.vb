@@ -810,7 +810,7 @@ Partial Module DirectoryHelpers
         Dim strBoundedMemberUPN As String = String.Empty
 
         If Not String.IsNullOrEmpty(MemberUPN) Then
-            strBoundedMemberUPN = DataUtilities.GetBoundedWord(MemberUPN, "(", ")")
+            strBoundedMemberUPN = DataUtilities.GetBoundedWord(MemberUPN, New String() {"(", ")"})
         End If
 
         ' Member is always followed by one space, even when MemberUPN is empty.

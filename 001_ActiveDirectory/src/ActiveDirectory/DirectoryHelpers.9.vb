@@ -25,7 +25,7 @@ Public Function ConvertDateToANSIDateString(ByVal dtDateValue As Date) As String
 
     YR = CShort(Year(dtDateValue))
     Mth = CShort(Month(dtDateValue))
-    dy = CShort(Day(dtDateValue))
+    dy = CShort(DateAndTime.Day(dtDateValue))
 
     ' Month and day are zero-padded so they sit at positions 5-6 and 7-8, where
     ' ConvertANSIDateStringToDate reads them. For example 5 March 2024 gives "20240305". The year

@@ -17,7 +17,7 @@ Friend Class ProgressDialog
     Private m_dialogAlreadyLoaded As Boolean
     Private m_blnIsDialogCancelled As Boolean
     Private m_strCurentCount As String
-    Public gProcessingInfo As ProcessingDetails
+    Public gProcessingInfo As StatusUpdaterInfo
     Private m_blnIncludeProgressBar As Boolean
     Public Event OnCancelClicked As ProgressCancelHandler
 

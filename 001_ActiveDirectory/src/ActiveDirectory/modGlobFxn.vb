@@ -39,17 +39,17 @@ Namespace ActiveDirectory
                 ' Both sides are lower-cased, so the class name matches regardless of case.
                 ' Unknown or blank names give Nothing.
                 Select Case LCase(strReportIDClassName)
-                    Case LCase("Domain") : objClassOrReportIDName = New Domain
-                    Case LCase("OrganizationalUnit") : objClassOrReportIDName = New OrganizationalUnit
-                    Case LCase("ComputerAccount") : objClassOrReportIDName = New ComputerAccount
-                    Case LCase("Site") : objClassOrReportIDName = New Site
-                    Case LCase("User") : objClassOrReportIDName = New User
+                    Case LCase("Domain") : objClassOrReportIDName = CreateObject("ARKADManager60.Domain")
+                    Case LCase("OrganizationalUnit") : objClassOrReportIDName = CreateObject("ARKADManager60.OrganizationalUnit")
+                    Case LCase("ComputerAccount") : objClassOrReportIDName = CreateObject("ARKADManager60.ComputerAccount")
+                    Case LCase("Site") : objClassOrReportIDName = CreateObject("ARKADManager60.Site")
+                    Case LCase("User") : objClassOrReportIDName = CreateObject("ARKADManager60.User")
                     Case LCase("Group"), LCase("Security")
-                    Case LCase("Contact") : objClassOrReportIDName = New Contact
-                    Case LCase("GroupPolicyObject") : objClassOrReportIDName = New GroupPolicyObject
-                    Case LCase("WMIFilter") : objClassOrReportIDName = New WMIFilter
-                    Case LCase("PasswordSettingsObject") : objClassOrReportIDName = New PasswordSettingsObject 'NS-AU-009
-                    Case LCase("ForeignSecurityPrincipal") : objClassOrReportIDName = New ForeignSecurityPrincipal 'NS-AU-009
+                    Case LCase("Contact") : objClassOrReportIDName = CreateObject("ARKADManager60.Contact")
+                    Case LCase("GroupPolicyObject") : objClassOrReportIDName = CreateObject("ARKADManager60.GroupPolicyObject")
+                    Case LCase("WMIFilter") : objClassOrReportIDName = CreateObject("ARKADManager60.WMIFilter")
+                    Case LCase("PasswordSettingsObject") : objClassOrReportIDName = CreateObject("ARKADManager60.PasswordSettingsObject") 'NS-AU-009
+                    Case LCase("ForeignSecurityPrincipal") : objClassOrReportIDName = CreateObject("ARKADManager60.ForeignSecurityPrincipal") 'NS-AU-009
                     Case Else : objClassOrReportIDName = Nothing
                 End Select
             Else

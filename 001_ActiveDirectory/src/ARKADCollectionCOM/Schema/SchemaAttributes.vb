@@ -189,7 +189,7 @@ Cleanup:
             If Not ObjADOConnection Is Nothing Then CloseConnection(ObjADOConnection)
             Exit Sub
 ErrorHandler:
-            WriteToLog(Err.Number, Err.Description, "mGlob-DataCom", "SetReportCollectionStatus")
+            DirectoryHelpers.WriteToLog(Err.Number, Err.Description, "mGlob-DataCom", "SetReportCollectionStatus")
             Resume Cleanup
         End Sub
 
@@ -206,13 +206,13 @@ ErrorHandler:
                 End If
 
             Catch E As UnauthorizedAccessException
-                WriteToLog(Err.Number, "Error occured for DC name" & mstrDCName & "Error message - " & E.Message, MODULE_NAME, "GetAttributes")
+                DirectoryHelpers.WriteToLog(Err.Number, "Error occured for DC name" & mstrDCName & "Error message - " & E.Message, MODULE_NAME, "GetAttributes")
                 SetReportCollectionStatus(mstrDomainName, mstrDCName, mstrReportID, mstrReportName, mstrReportDBPath, "E")
                 'ADD ERROR TO THE LIST
                 SetErrorInfo(mstrReportDBPath, mstrDCName, mstrDCName, mstrReportID, "Access Denied", Err.Number, E.Message, MODULE_NAME, "GetAttributes")
 
             Catch ex As Exception
-                WriteToLog(Err.Number, ex.Message, MODULE_NAME, DEFAULT_CALLBACK_PROCEDURE_NAME)
+                DirectoryHelpers.WriteToLog(Err.Number, ex.Message, MODULE_NAME, DEFAULT_CALLBACK_PROCEDURE_NAME)
             Finally
                 ' Runs on success and on failure, so the dialog opened by CollectData always gets
                 ' closed.
@@ -349,7 +349,7 @@ ErrorHandler:
                 Throw
 
             Catch ex As Exception
-                WriteToLog(Err.Number, "Error occured for DC name" & mstrDCName & "Error message - " & ex.Message, MODULE_NAME, "GetAttributes")
+                DirectoryHelpers.WriteToLog(Err.Number, "Error occured for DC name" & mstrDCName & "Error message - " & ex.Message, MODULE_NAME, "GetAttributes")
                 SetReportCollectionStatus(mstrDomainName, mstrDCName, mstrReportID, mstrReportName, mstrReportDBPath, "E")
                 'ADD ERROR TO THE LIST
                 SetErrorInfo(mstrReportDBPath, mstrDCName, mstrDCName, mstrReportID, "Error occured while collecting attributes for" & Space(1) & Quotes(mstrLDAPName), Err.Number, ex.Message, MODULE_NAME, "GetAttributes")
@@ -396,7 +396,7 @@ ErrorHandler:
                                         ObjADORs.Update()
                                     End If  'If syntax  is not security descriptor
                                 Else
-                                    WriteToLog(0, "No Info returned for LDAPNAme" & pair.Key, MODULE_NAME, "FillToDataBase")
+                                    DirectoryHelpers.WriteToLog(0, "No Info returned for LDAPNAme" & pair.Key, MODULE_NAME, "FillToDataBase")
                                     SetErrorInfo(mstrReportDBPath, mstrDCName, mstrDCName, mstrReportID, "Error occured while collecting" & pair.Key & " attribute for" & Space(1) & Quotes(mstrLDAPName), Err.Number, "Try Refreshing afer some time", MODULE_NAME, "FillToDataBase")
                                 End If 'If of collection type object.
                             Next 'pair
@@ -408,7 +408,7 @@ ErrorHandler:
                     End If
                 End If
             Catch ex As Exception
-                WriteToLog(Err.Number, ex.Message, MODULE_NAME, "FillToDataBase")
+                DirectoryHelpers.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "FillToDataBase")
                 SetReportCollectionStatus(mstrDomainName, mstrDCName, mstrReportID, mstrReportName, mstrReportDBPath, "E")
             Finally
                 ' The recordset is closed before the connection that owns it.
@@ -440,7 +440,7 @@ ErrorHandler:
             Catch ex As ActiveDirectoryServerDownException
                 'REALLY FROM LIMITATION IF THE CONNECTION IS ESTABLISHED USING A DISTINGUISHED NAME OF THE DOMAIN
                 'DOESN'T TELL ANYTHING (BUT, FROM THEIR POINT OF VIEW THEY ARE NOT WRONG). THEY SAY, AS WE ARE NO ABLE TO LOCATE A DC IN THIS DOMAIN
-                WriteToLog(Err.Number, ex.Message & "-using the dc name" & strDCName, MODULE_NAME, "selectsuitableconnectionformat")
+                DirectoryHelpers.WriteToLog(Err.Number, ex.Message & "-using the dc name" & strDCName, MODULE_NAME, "selectsuitableconnectionformat")
 
                 'NOW, IF WE TRY WITH DISTINGUISHCED NAME, WE ALWAYS GET ACTIVEDIRECTORYSERVERDOWN EXCEPTION.
 
@@ -470,7 +470,7 @@ ErrorHandler:
                 ' Access Denied rather than as a generic error.
                 Throw New UnauthorizedAccessException()
             Catch ex As Exception
-                WriteToLog(Err.Number, ex.Message & "-using the dc name" & strDCName, MODULE_NAME, "selectsuitableconnectionformat")
+                DirectoryHelpers.WriteToLog(Err.Number, ex.Message & "-using the dc name" & strDCName, MODULE_NAME, "selectsuitableconnectionformat")
                 ctxRootDSE = Nothing
             Finally
                 objSchema = Nothing
@@ -496,7 +496,7 @@ ErrorHandler:
                 End If
                 Return True
             Catch ex As Exception
-                WriteToLog(Err.Number, ex.Message, MODULE_NAME, "OpenContext")
+                DirectoryHelpers.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "OpenContext")
                 Return False
             End Try
         End Function
@@ -518,20 +518,20 @@ ErrorHandler:
                     ' The rootDSE of that server is read without a naming context, so it works
                     ' before the domain's distinguished name is known.
                     strPath = "LDAP://" & strDCName & "/rootDSE"
-                    OpenDirectoryEntryObject(strPath, strUserName, strPassWord, AuthenticationTypes.Secure, objDirectoryEntry)
+                    DirectoryHelpers.OpenDirectoryEntryObject(strPath, strUserName, strPassWord, AuthenticationTypes.Secure, objDirectoryEntry)
 
                     If Not objDirectoryEntry Is Nothing Then
                         If objDirectoryEntry.Properties.Contains(strPropertyName) Then
                             retValue = CType(objDirectoryEntry.Properties(strPropertyName).Value, String)
                         Else
-                            WriteToLog(Err.Number, "Property name doesn't exists. Propertyname =" & strPropertyName & "DC Name = " & strDCName, MODULE_NAME, "GetDomainControllerProperties")
+                            DirectoryHelpers.WriteToLog(Err.Number, "Property name doesn't exists. Propertyname =" & strPropertyName & "DC Name = " & strDCName, MODULE_NAME, "GetDomainControllerProperties")
                         End If
 
                     End If
                 End If
                 Return retValue
             Catch ex As Exception
-                WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetDomainControllerProperties")
+                DirectoryHelpers.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetDomainControllerProperties")
                 Return Nothing
             Finally
                 If objDirectoryEntry IsNot Nothing Then objDirectoryEntry.Dispose()

@@ -52,7 +52,7 @@ Namespace ARKADCollectionCOM.Support
 			Set(ByVal value As Integer)
 				intTotalItemCount = value
 				' The count is kept even when no form exists.
-				If Not objfrmStatusUpdater Is Nothing Then objfrmStatusUpdater.SetTotalItemsCount(intTotalItemCount)
+				If Not objfrmStatusUpdater Is Nothing Then objfrmStatusUpdater.CollectionTotalCount(intTotalItemCount)
 			End Set
 		End Property
 		Public Sub EnableCancelButton(ByVal blnEnable As Boolean)
