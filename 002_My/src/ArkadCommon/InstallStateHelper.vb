@@ -75,7 +75,6 @@ Friend Module InstallStateHelper
                     strProgramDataDir = System.IO.Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "Pelvera\ARKAD\9.x")
                 Finally
                     If Not fileStrm Is Nothing Then
-                        fileStrm.Flush()
                         fileStrm.Close()
                         fileStrm = Nothing
                     End If

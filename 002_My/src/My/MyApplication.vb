@@ -50,8 +50,8 @@ Partial Friend Class MyApplication
     End Sub
 
     Private Sub MyApplication_Startup(ByVal sender As Object, ByVal e As Microsoft.VisualBasic.ApplicationServices.StartupEventArgs) Handles Me.Startup
-        ' Relative paths used later resolve against the Desktop.
-        Environment.CurrentDirectory = Environment.GetFolderPath(System.Environment.SpecialFolder.Desktop)
+        ' Relative paths used later resolve against the Desktop, made first where the profile has none.
+        Environment.CurrentDirectory = IO.Directory.CreateDirectory(Environment.GetFolderPath(System.Environment.SpecialFolder.Desktop)).FullName
         AddHandler System.Windows.Forms.Application.ThreadException, AddressOf OnThreadException
         Control.CheckForIllegalCrossThreadCalls = False
         System.Windows.Forms.Application.EnableVisualStyles()
@@ -92,7 +92,7 @@ Partial Friend Class MyApplication
             m_objErrorLogWriter.ProductName = "ARKAD"
             m_objErrorLogWriter.ProductLongName = "ARK for Active Directory"
             m_objErrorLogWriter.ProductVersion = "9.0.00"
-            m_objErrorLogWriter.ErrorLogPath = ARKADManager60.Support.Common.RetrieveDataFromConfiguration()
+            m_objErrorLogWriter.ErrorLogPath = ARKADCollectionCOM.Support.Common.RetrieveDataFromConfiguration()
 
             bSuccess = True
         Catch ex1 As Pelvera.Windows.Application.Logging.FileOpenFailedException

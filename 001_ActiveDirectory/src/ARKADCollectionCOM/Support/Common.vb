@@ -696,7 +696,6 @@ Public Class Common
                 Finally
                     ' clean up section
                     If Not objFileStream Is Nothing Then
-                        objFileStream.Flush()
                         objFileStream.Close()
                         objFileStream = Nothing
                     End If
@@ -1444,6 +1443,9 @@ ErrInExecuteSQLCommand:
         ReportTypeAzureTenantInformation = 18
         ReportTypeAzureAuditLog = 19
         NonReport = 20
+        ''' <summary>Kinds of insight report items, read as bit flags by the report managers.</summary>
+        ReportTypeInsight = 1
+        ReportTypeUserDefined = 2
     End Enum
 
     Public Enum StatusUpdaterTypeEnum As Integer
