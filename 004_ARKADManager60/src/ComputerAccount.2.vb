@@ -4,6 +4,7 @@ Option Explicit On
 Imports VB = Microsoft.VisualBasic
 Imports VB6 = Microsoft.VisualBasic.Compatibility.VB6.Support
 Imports System.IO
+Imports ActiveDirectory
 
 Partial Public Class ComputerAccount
 
@@ -39,44 +40,44 @@ Partial Public Class ComputerAccount
             ' opened, the function returns False without raising an error.
             bReturn = False
 
-            If oARKADDtl.CreateMDB(strDBName) = False Then
+            If DirectoryHelpers.CreateMDB(strDBName) = False Then
                 bReturn = False
                 ' Leaving here skips ExitHandler, so the function returns its default, False. No
                 ' connection is open yet.
                 Exit Function
             End If
 
-            If oARKADDtl.OpenConnection(oConn, strDBName) = True Then
+            If DirectoryHelpers.OpenConnection(oConn, strDBName) = True Then
 
                 ' These column names and widths must match the count queries below. Text(3) holds
                 ' 'Yes' and Text(6) holds 'True', and both are compared as exact text.
-                oConn.Execute("Create table [tblComputerGeneral] ([DomainName] Text(25), [HostName] Text(255), [Object Name] Text(255), [Fully qualified domain name of object] Memo,[Distinguished Name] Memo, [Computer name (pre-Windows 2000)] Text(25), [DNS name] Text(255), [Role] Text(50), [Description] Text(255), [Trust computer for delegation] Text(3), [Account is disabled]  Text(6), [Last Logon] Date)", , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
-                oConn.Execute("Create table [tblComputerOS] ([DomainName] Text(25), [HostName] Text(255), [Object Name] Text(255), [Fully qualified domain name of object] Text(255), [Operating System] Text(100), [Version] Text(50), [Service Pack] Text(50))", , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
-                oConn.Execute("Create table [tblComputerLocation] ([DomainName] Text(25), [HostName] Text(255), [Object Name] Text(255), [Fully qualified domain name of object] Text(255), [Location] Text(255))", , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
-                oConn.Execute("Create table [tblComputerManagedBy] ([DomainName] Text(25), [HostName] Text(255), [Object Name] Text(255), [Fully qualified domain name of object] Text(255), [Managed by] Text(255))", , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
-                oConn.Execute("Create table [tblComputerObject] ([DomainName] Text(25), [HostName] Text(255), [Object Name] Text(255), [Fully qualified domain name of object] Text(255), [Object class] Text(100), [Created] Date, [Modified] Date, [Original USN] Text(100), [Current USN] Text(100))", , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
-                oConn.Execute("Create table [tblComputerSecurity] ([DomainName] Text(25), [HostName] Text(255),  [Object Name] Text(255), [Fully qualified domain name of object] Text(255), [Owner] Text(255), [Name] Text(255), [Type] Text(25), [Permissions] Text(255), [Inherited] Text(6), [Apply To] Text(50))", , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
-                oConn.Execute("Create table [tblComputerAuditing] ([DomainName] Text(25), [HostName] Text(255),  [Object Name] Text(255), [Fully qualified domain name of object] Text(255), [Owner] Text(255), [Name] Text(255), [Type] Text(25), [Permissions] Text(255), [Inherited] Text(6), [Apply To] Text(50))", , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
-                oConn.Execute("Create table [tblComputerMemberOf] ([DomainName] Text(25), [HostName] Text(255), [Object Name] Text(255), [Fully qualified domain name of object] Text(255), [Member of] Text(255), [Active Directory Folder] Text(255), [Primary group name] Text(255))", , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
-                oConn.Execute("Create table [tblComputerAdditionalAcctInfo] ([DomainName] Text(25), [HostName] Text(255),  [Object Name] Text(255), [Fully qualified domain name of object] Text(255), [Last Logon] Date, [Last Logoff] Date)", , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
-                oConn.Execute("Create table [tblComputerInsight] ([DomainName] Text(25), [HostName] Text(255), [Report ID] Text(55), [Report Name] Text(100), [Property Name] Text(255), [Property ValueText] Text(255), [Property ValueDate] Date, [Property ValueNumeric] Integer)", , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
-                oConn.Execute("Create table [tblDCList] ([Domain Name] Text(25), [DC Name] Text(35), [DC Type] Text(5))", , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
-                oConn.Execute("Create table [tblInsightParameters] ([DomainName] Text(25), [Report ID] Text(55), [Parameter Name] Text(25), [Parameter Type] Integer, [Parameter Value] Text(100))", , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
+                oConn.Execute("Create table [tblComputerGeneral] ([DomainName] Text(25), [HostName] Text(255), [Object Name] Text(255), [Fully qualified domain name of object] Memo,[Distinguished Name] Memo, [Computer name (pre-Windows 2000)] Text(25), [DNS name] Text(255), [Role] Text(50), [Description] Text(255), [Trust computer for delegation] Text(3), [Account is disabled]  Text(6), [Last Logon] Date)", , AdoExecuteOptions.adExecuteNoRecords)
+                oConn.Execute("Create table [tblComputerOS] ([DomainName] Text(25), [HostName] Text(255), [Object Name] Text(255), [Fully qualified domain name of object] Text(255), [Operating System] Text(100), [Version] Text(50), [Service Pack] Text(50))", , AdoExecuteOptions.adExecuteNoRecords)
+                oConn.Execute("Create table [tblComputerLocation] ([DomainName] Text(25), [HostName] Text(255), [Object Name] Text(255), [Fully qualified domain name of object] Text(255), [Location] Text(255))", , AdoExecuteOptions.adExecuteNoRecords)
+                oConn.Execute("Create table [tblComputerManagedBy] ([DomainName] Text(25), [HostName] Text(255), [Object Name] Text(255), [Fully qualified domain name of object] Text(255), [Managed by] Text(255))", , AdoExecuteOptions.adExecuteNoRecords)
+                oConn.Execute("Create table [tblComputerObject] ([DomainName] Text(25), [HostName] Text(255), [Object Name] Text(255), [Fully qualified domain name of object] Text(255), [Object class] Text(100), [Created] Date, [Modified] Date, [Original USN] Text(100), [Current USN] Text(100))", , AdoExecuteOptions.adExecuteNoRecords)
+                oConn.Execute("Create table [tblComputerSecurity] ([DomainName] Text(25), [HostName] Text(255),  [Object Name] Text(255), [Fully qualified domain name of object] Text(255), [Owner] Text(255), [Name] Text(255), [Type] Text(25), [Permissions] Text(255), [Inherited] Text(6), [Apply To] Text(50))", , AdoExecuteOptions.adExecuteNoRecords)
+                oConn.Execute("Create table [tblComputerAuditing] ([DomainName] Text(25), [HostName] Text(255),  [Object Name] Text(255), [Fully qualified domain name of object] Text(255), [Owner] Text(255), [Name] Text(255), [Type] Text(25), [Permissions] Text(255), [Inherited] Text(6), [Apply To] Text(50))", , AdoExecuteOptions.adExecuteNoRecords)
+                oConn.Execute("Create table [tblComputerMemberOf] ([DomainName] Text(25), [HostName] Text(255), [Object Name] Text(255), [Fully qualified domain name of object] Text(255), [Member of] Text(255), [Active Directory Folder] Text(255), [Primary group name] Text(255))", , AdoExecuteOptions.adExecuteNoRecords)
+                oConn.Execute("Create table [tblComputerAdditionalAcctInfo] ([DomainName] Text(25), [HostName] Text(255),  [Object Name] Text(255), [Fully qualified domain name of object] Text(255), [Last Logon] Date, [Last Logoff] Date)", , AdoExecuteOptions.adExecuteNoRecords)
+                oConn.Execute("Create table [tblComputerInsight] ([DomainName] Text(25), [HostName] Text(255), [Report ID] Text(55), [Report Name] Text(100), [Property Name] Text(255), [Property ValueText] Text(255), [Property ValueDate] Date, [Property ValueNumeric] Integer)", , AdoExecuteOptions.adExecuteNoRecords)
+                oConn.Execute("Create table [tblDCList] ([Domain Name] Text(25), [DC Name] Text(35), [DC Type] Text(5))", , AdoExecuteOptions.adExecuteNoRecords)
+                oConn.Execute("Create table [tblInsightParameters] ([DomainName] Text(25), [Report ID] Text(55), [Parameter Name] Text(25), [Parameter Type] Integer, [Parameter Value] Text(100))", , AdoExecuteOptions.adExecuteNoRecords)
                 ' Item13 counts rows by [Deleted] and [Object GUID], so these columns must keep
                 ' these names.
-                oConn.Execute("Create table [tblComputerDeletedObjects] ([DomainName] Text(25), [HostName] Text(255), [Object Name] Text(255), [Object GUID] Text(255), [Object SID] Text(255), [Created] Date, [Deleted] Date, [Last known parent] Memo)", , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
-                oConn.Execute("Create table [tblComputerAdditionaAttributes] ([DomainName] Text(25), [HostName] Text(255), [Object Name] Text(255), [Fully qualified domain name of object] Memo, [Account is disabled]  Text(6), [Last Logon] Date)", , ADODB.ExecuteOptionEnum.adExecuteNoRecords)
+                oConn.Execute("Create table [tblComputerDeletedObjects] ([DomainName] Text(25), [HostName] Text(255), [Object Name] Text(255), [Object GUID] Text(255), [Object SID] Text(255), [Created] Date, [Deleted] Date, [Last known parent] Memo)", , AdoExecuteOptions.adExecuteNoRecords)
+                oConn.Execute("Create table [tblComputerAdditionaAttributes] ([DomainName] Text(25), [HostName] Text(255), [Object Name] Text(255), [Fully qualified domain name of object] Memo, [Account is disabled]  Text(6), [Last Logon] Date)", , AdoExecuteOptions.adExecuteNoRecords)
 
                 ' Runs after the module tables on the same open connection, so that a failure here
                 ' also returns False.
-                oARKADDtl.CreateDefaultTables(oConn)
+                DirectoryHelpers.CreateDefaultTables(oConn)
                 bReturn = True
             End If
         End If
 
 ExitHandler:
         If oConn IsNot Nothing Then
-            Call oARKADDtl.CloseConnection(oConn)
+            Call DirectoryHelpers.CloseConnection(oConn)
         End If
 
         CheckDB = bReturn
@@ -96,10 +97,10 @@ ErrHandler:
 		strDBName = ""
 
 		' The name is resolved only once, while cXDCA is blank. Later calls reuse it even if pvuy6
-		' or pintReportType change. For example, gh "C:\Reports" and cXDCA "a.mdb" give
+		' or ReportType change. For example, gh "C:\Reports" and cXDCA "a.mdb" give
 		' "C:\Reports\a.mdb".
-		If (oARKADDtl.ISEmpty(Trim(cXDCA))) Then
-            Call oARKADDtl.GetReportDatabaseName(pvuy6, pintReportType, "ComputerAccount", String.Empty, strDBName)
+		If (DirectoryHelpers.ISEmpty(Trim(cXDCA))) Then
+            Call DirectoryHelpers.GetReportDatabaseName(pvuy6, ReportType, "ComputerAccount", String.Empty, strDBName)
 
 			cXDCA = strDBName
 		End If
@@ -137,10 +138,10 @@ ErrHandler:
 	''' "Others~&lt;name&gt;" item maps to "Operating System". Item1, an empty name or an unknown
 	''' name return False and leave colDetailFields as Nothing.
 	''' </summary>
-	Private Function mvarRptFltrFillDetails(ByVal strChildName As String, ByRef colDetailFields As Object) As Boolean
+	Private Function GetPrimaryReportDetailsForInsightReportItem(ByVal strChildName As String, ByRef colDetailFields As Object) As Boolean
 		
 		'------------------------------------------------------------------------------
-		'   Name            : mvarRptFltrFillDetails
+		'   Name            : GetPrimaryReportDetailsForInsightReportItem
 		'   Parameter       : Insight report item for which detail fields need to be filled
 		'                   : Object - out param - Collection containing detail filed values
 		'   Description     : This function fills the detail tab option for the passed
@@ -195,7 +196,7 @@ ErrHandler:
 				bReturn = False
         End Select
 
-		mvarRptFltrFillDetails = bReturn
+		GetPrimaryReportDetailsForInsightReportItem = bReturn
 	End Function
 	
 	
@@ -216,7 +217,7 @@ ErrHandler:
             lstOperatingSys = GetAllOperatingSystemName(strNamingContext, UsernameVal, PasswordValues)
         End If
 
-        If pintReportType <> Support.Common.ReportTypeEnum.ReportTypeObjectBasedBuiltinReport Then
+        If ReportType <> ARKADCollectionCOM.Support.Common.ReportTypeEnum.ReportTypeObjectBasedBuiltinReport Then
             lstGroups.Add("Total number of Computer Accounts;ComputerAccountInsightReportItem1")
             lstGroups.Add("Number of recently created Computer Accounts;ComputerAccountInsightReportItem2")
             lstGroups.Add("Number of recently modified Computer Accounts;ComputerAccountInsightReportItem3")
@@ -304,15 +305,15 @@ LastPart:
                 strQuery = "SELECT COUNT(*) AS CountofItems " & "FROM [tblADEnum]"
 
                 strWhere = " WHERE " & _
-                "[ClassName] = " & oARKADDtl.Quotes(strObjectClass) & _
+                "[ClassName] = " & DirectoryHelpers.Quotes(strObjectClass) & _
                 " AND " & _
-                "[HostName] = " & oARKADDtl.Quotes(strHostName)
+                "[HostName] = " & DirectoryHelpers.Quotes(strHostName)
 
             Case "ComputerAccountInsightReportItem2"
-                strFilterQuery = oARKADDtl.GetSQLObjectCountQueryForDateRangeInsightReport(GetDbName(), strPropertyName(0), strChildName, strDomainName, strHostName, "[Created]", "[Fully qualified domain name of object]")
+                strFilterQuery = DirectoryHelpers.GetSQLObjectCountQueryForDateRangeInsightReport(GetDbName(), strPropertyName(0), strChildName, strDomainName, strHostName, "[Created]", "[Fully qualified domain name of object]")
 
             Case "ComputerAccountInsightReportItem3"
-                strFilterQuery = oARKADDtl.GetSQLObjectCountQueryForDateRangeInsightReport(GetDbName(), strPropertyName(0), strChildName, strDomainName, strHostName, "[Modified]", "[Fully qualified domain name of object]")
+                strFilterQuery = DirectoryHelpers.GetSQLObjectCountQueryForDateRangeInsightReport(GetDbName(), strPropertyName(0), strChildName, strDomainName, strHostName, "[Modified]", "[Fully qualified domain name of object]")
 
             Case "ComputerAccountInsightReportItem4"
                 strQuery = "SELECT COUNT(*) AS CountOfItems" & _
@@ -321,8 +322,8 @@ LastPart:
                 ' Matched as stored text, so this must equal exactly what is written into [Account
                 ' is disabled].
                 strWhere = "WHERE" & _
-                " [DomainName] = " & oARKADDtl.Quotes(strDomainName) & _
-                " AND [HostName] = " & oARKADDtl.Quotes(strHostName) & _
+                " [DomainName] = " & DirectoryHelpers.Quotes(strDomainName) & _
+                " AND [HostName] = " & DirectoryHelpers.Quotes(strHostName) & _
                 " AND [Account is disabled] = 'True'"
 
             Case "ComputerAccountInsightReportItem5"
@@ -330,8 +331,8 @@ LastPart:
                 " FROM " & strPropertyName(0)
 
                 strWhere = "WHERE" & _
-                " [DomainName] = " & oARKADDtl.Quotes(strDomainName) & _
-                " AND [HostName] = " & oARKADDtl.Quotes(strHostName) & _
+                " [DomainName] = " & DirectoryHelpers.Quotes(strDomainName) & _
+                " AND [HostName] = " & DirectoryHelpers.Quotes(strHostName) & _
                 " AND [Role] = 'Domain Controller'"
 
             Case "ComputerAccountInsightReportItem6"
@@ -339,8 +340,8 @@ LastPart:
                 " FROM " & strPropertyName(0)
 
                 strWhere = "WHERE" & _
-                " [DomainName] = " & oARKADDtl.Quotes(strDomainName) & _
-                " AND [HostName] = " & oARKADDtl.Quotes(strHostName) & _
+                " [DomainName] = " & DirectoryHelpers.Quotes(strDomainName) & _
+                " AND [HostName] = " & DirectoryHelpers.Quotes(strHostName) & _
                 " AND [Role] = 'Workstation or Server'"
 
             Case "ComputerAccountInsightReportItem7"
@@ -348,8 +349,8 @@ LastPart:
                 " FROM " & strPropertyName(0)
 
                 strWhere = "WHERE" & _
-                " [DomainName] = " & oARKADDtl.Quotes(strDomainName) & _
-                " AND [HostName] = " & oARKADDtl.Quotes(strHostName) & _
+                " [DomainName] = " & DirectoryHelpers.Quotes(strDomainName) & _
+                " AND [HostName] = " & DirectoryHelpers.Quotes(strHostName) & _
                 " AND [Trust computer for delegation] = 'Yes'"
 
             Case "ComputerAccountInsightReportItem8"
@@ -357,8 +358,8 @@ LastPart:
                 " FROM " & strPropertyName(0)
 
                 strWhere = "WHERE" & _
-                " [DomainName] = " & oARKADDtl.Quotes(strDomainName) & _
-                " AND [HostName] = " & oARKADDtl.Quotes(strHostName) & _
+                " [DomainName] = " & DirectoryHelpers.Quotes(strDomainName) & _
+                " AND [HostName] = " & DirectoryHelpers.Quotes(strHostName) & _
                 " AND [Operating System] = 'Windows Server 2003'"
 
             Case "ComputerAccountInsightReportItem9"
@@ -366,8 +367,8 @@ LastPart:
                 " FROM " & strPropertyName(0)
 
                 strWhere = "WHERE" & _
-                " [DomainName] = " & oARKADDtl.Quotes(strDomainName) & _
-                " AND [HostName] = " & oARKADDtl.Quotes(strHostName) & _
+                " [DomainName] = " & DirectoryHelpers.Quotes(strDomainName) & _
+                " AND [HostName] = " & DirectoryHelpers.Quotes(strHostName) & _
                 " AND [Operating System] = 'Windows XP Professional'"
 
             Case "ComputerAccountInsightReportItem10"
@@ -375,8 +376,8 @@ LastPart:
                 " FROM " & strPropertyName(0)
 
                 strWhere = "WHERE" & _
-                " [DomainName] = " & oARKADDtl.Quotes(strDomainName) & _
-                " AND [HostName] = " & oARKADDtl.Quotes(strHostName) & _
+                " [DomainName] = " & DirectoryHelpers.Quotes(strDomainName) & _
+                " AND [HostName] = " & DirectoryHelpers.Quotes(strHostName) & _
                 " AND [Operating System] = 'Windows 2000 Server'"
 
             Case "ComputerAccountInsightReportItem11"
@@ -384,8 +385,8 @@ LastPart:
                 " FROM " & strPropertyName(0)
 
                 strWhere = "WHERE" & _
-                " [DomainName] = " & oARKADDtl.Quotes(strDomainName) & _
-                " AND [HostName] = " & oARKADDtl.Quotes(strHostName) & _
+                " [DomainName] = " & DirectoryHelpers.Quotes(strDomainName) & _
+                " AND [HostName] = " & DirectoryHelpers.Quotes(strHostName) & _
                 " AND [Operating System] = 'Windows 2000 Professional'"
 
             Case "ComputerAccountInsightReportItem12"
@@ -393,8 +394,8 @@ LastPart:
                 " FROM " & strPropertyName(0)
 
                 strWhere = "WHERE" & _
-                " [DomainName] = " & oARKADDtl.Quotes(strDomainName) & _
-                " AND [HostName] = " & oARKADDtl.Quotes(strHostName) & _
+                " [DomainName] = " & DirectoryHelpers.Quotes(strDomainName) & _
+                " AND [HostName] = " & DirectoryHelpers.Quotes(strHostName) & _
                 " AND [Operating System] = 'Windows NT'"
 
             Case "ComputerAccountInsightReportItem14"
@@ -402,8 +403,8 @@ LastPart:
                 " FROM " & strPropertyName(0)
 
                 strWhere = "WHERE" & _
-                " [DomainName] = " & oARKADDtl.Quotes(strDomainName) & _
-                " AND [HostName] = " & oARKADDtl.Quotes(strHostName) & _
+                " [DomainName] = " & DirectoryHelpers.Quotes(strDomainName) & _
+                " AND [HostName] = " & DirectoryHelpers.Quotes(strHostName) & _
                 " AND [Operating System] LIKE 'Windows Vista%'"
 
             Case "ComputerAccountInsightReportItem15"
@@ -411,8 +412,8 @@ LastPart:
                 " FROM " & strPropertyName(0)
 
                 strWhere = "WHERE" & _
-                " [DomainName] = " & oARKADDtl.Quotes(strDomainName) & _
-                " AND [HostName] = " & oARKADDtl.Quotes(strHostName) & _
+                " [DomainName] = " & DirectoryHelpers.Quotes(strDomainName) & _
+                " AND [HostName] = " & DirectoryHelpers.Quotes(strHostName) & _
                 " AND [Operating System] LIKE 'Windows Server% 2008%'"
 
             Case "ComputerAccountInsightReportItem16"
@@ -420,12 +421,12 @@ LastPart:
                 " FROM " & strPropertyName(0)
 
                 strWhere = "WHERE" & _
-                " [DomainName] = " & oARKADDtl.Quotes(strDomainName) & _
-                " AND [HostName] = " & oARKADDtl.Quotes(strHostName) & _
+                " [DomainName] = " & DirectoryHelpers.Quotes(strDomainName) & _
+                " AND [HostName] = " & DirectoryHelpers.Quotes(strHostName) & _
                 " AND [Operating System] LIKE 'Windows 7%'"
 
             Case "ComputerAccountInsightReportItem13"
-                strFilterQuery = oARKADDtl.GetSQLObjectCountQueryForDateRangeInsightReport(GetDbName(), strPropertyName(0), strChildName, strDomainName, strHostName, "[Deleted]", "[Object GUID]")
+                strFilterQuery = DirectoryHelpers.GetSQLObjectCountQueryForDateRangeInsightReport(GetDbName(), strPropertyName(0), strChildName, strDomainName, strHostName, "[Deleted]", "[Object GUID]")
 
             Case "Others"
                 Dim strOperatingSystemName As String
@@ -440,12 +441,12 @@ LastPart:
                 " FROM " & strPropertyName(0)
 
                 strWhere = "WHERE" & _
-                " [DomainName] = " & oARKADDtl.Quotes(strDomainName) & _
-                " AND [HostName] = " & oARKADDtl.Quotes(strHostName) & _
+                " [DomainName] = " & DirectoryHelpers.Quotes(strDomainName) & _
+                " AND [HostName] = " & DirectoryHelpers.Quotes(strHostName) & _
                 " AND [Operating System] = '" & Replace(strOperatingSystemName, "'", "''") & "'"
         End Select
 
-        If oARKADDtl.ISEmpty(strQuery) = False Then
+        If DirectoryHelpers.ISEmpty(strQuery) = False Then
             ' Parts are joined with single spaces, which is why the WHERE strings may lack a
             ' leading space. strOrderBy and strPropertyTag are always empty here. Date-range items
             ' leave strQuery empty and keep the query built for them, and an unknown child name

@@ -2,7 +2,7 @@
 Imports System.IO
 Imports System.Windows.Forms
 
-Imports thtHV.l
+Imports ActiveDirectory.DirectoryHelpers
 #End Region
 
 Partial Public Class ComputerAccount
@@ -183,6 +183,23 @@ Partial Public Class ComputerAccount
         End If
 
     End Sub
+
+    ' Computer accounts have no externally defined, implicit, object based built-in, snapshot or
+    ' other insight report items; no caller asks for those kinds (flags 4 to 64).
+    Private Sub FillExternallyDefinedInsightReportItems(ByRef r_primaryReportItem As Object, ByVal r_dbName As String, ByVal r_domainName As String)
+    End Sub
+
+    Private Sub FillImplictInsightReportItems(ByRef r_primaryReportItem As Object, ByVal r_domainName As String, ByVal r_computerAccountName As String)
+    End Sub
+
+    Private Sub FillObjectBasedBuiltinInsightReportItems(ByRef r_primaryReportItem As Object, ByVal r_domainName As String, ByVal r_computerAccountName As String, ByVal r_categoryName As String)
+    End Sub
+
+    Private Sub FillSnapShotInsightReportItems(ByRef r_primaryReportItem As Object, ByVal r_domainName As String, ByVal r_computerAccountName As String, ByVal r_tableName As String)
+    End Sub
+
+    Private Sub FillOtherInsightReportItems(ByRef r_primaryReportItem As Object, ByVal r_domainName As String, ByVal r_computerAccountName As String)
+    End Sub
     Private Function CollectPrimaryReportForInsightReportItems(ByRef r_PrimaryReportCollectionStatus As Object, ByRef r_DomainName As String, ByRef r_ComputerAccountName As String, ByRef r_reportItems As Integer, ByRef r_blnIsInsightReportItemParameterized As Boolean, ByVal r_blnDoNotCheckDataExistence As Boolean) As Boolean
         'collects data for the primary reports which have not been already collected and associated with the insight report items
         Dim intTotalReportsCheckedCounter As Short
@@ -237,7 +254,7 @@ Partial Public Class ComputerAccount
                             If strReportStatus = "Not collected" Then
                                 If r_reportItems <> 0 Then
                                     If Not blnPromptDataCollectionRequired Then
-                                        If mReportItemType = ARKADManager60.Support.Common.ReportTypeEnum.ReportTypeObjectBasedBuiltinReport Then
+                                        If ReportType = ARKADCollectionCOM.Support.Common.ReportTypeEnum.ReportTypeObjectBasedBuiltinReport Then
                                             If Not r_blnIsInsightReportItemParameterized Then
                                                 intCollectionButton = DialogResult.No
                                             Else
@@ -278,7 +295,7 @@ Partial Public Class ComputerAccount
                                     If Not blnPromptDataCollectionRequired Then
                                         blnPromptDataCollectionRequired = True
                                         If r_blnIsInsightReportItemParameterized Then
-                                            If mReportItemType = ARKADManager60.Support.Common.ReportTypeEnum.ReportTypeObjectBasedBuiltinReport Then
+                                            If ReportType = ARKADCollectionCOM.Support.Common.ReportTypeEnum.ReportTypeObjectBasedBuiltinReport Then
                                                 intCollectionButton = DialogResult.Yes
                                             Else
                                                 intCollectionButton = MessageBox.Show("Data for some of the Insight report(s) has not been collected yet. Data Collection will now start. This may take several minutes to complete depending on number of objects in the directory. " & vbCrLf & vbCrLf & "Do you wish to proceed?", "ARKAD", MessageBoxButtons.YesNo, MessageBoxIcon.Question)

@@ -2,6 +2,7 @@ Option Strict Off
 Option Explicit On
 
 Imports Microsoft.VisualBasic.Compatibility
+Imports ActiveDirectory
 
 Partial Public Class ComputerAccount
 
@@ -34,7 +35,7 @@ Partial Public Class ComputerAccount
         ' cool (made it so that parameters array need not be passed for some report items)
         If (Not IsNothing(parParameters)) Then
             ' store complete table name(s) in colTableNames
-            Call he(parParameters, colTableNames)
+            Call GetPropertyValuesFromStringArray(parParameters, colTableNames)
         End If
 
         If (Not strReportItemName Is Nothing) Then
@@ -60,9 +61,9 @@ Partial Public Class ComputerAccount
                 ' Nothing and the indexing fails.
                 strFields = Fields(CStr(parParameters(0)), "")
                 strsel = "SELECT " + strFields + " FROM " + colTableNames(0)
-                strTimeStampColumnCondition = thtHV.l.GetSQLDateRangeCondition(GetDbName(), strReportItemName, strDomainName, "[Created]")
-                strwhr = "WHERE [DomainName] = " + thtHV.l.Quotes(strDomainName) + " AND [HostName] = " + thtHV.l.Quotes(strHostName)
-                If (Not thtHV.l.ISEmpty(strTimeStampColumnCondition)) Then
+                strTimeStampColumnCondition = DirectoryHelpers.GetSQLDateRangeCondition(GetDbName(), strReportItemName, strDomainName, "[Created]")
+                strwhr = "WHERE [DomainName] = " + DirectoryHelpers.Quotes(strDomainName) + " AND [HostName] = " + DirectoryHelpers.Quotes(strHostName)
+                If (Not DirectoryHelpers.ISEmpty(strTimeStampColumnCondition)) Then
                     ' The date condition is wrapped in parentheses so any OR inside it stays bound
                     ' to this AND.
                     strwhr = strwhr + " AND (" + strTimeStampColumnCondition + ")"
@@ -72,9 +73,9 @@ Partial Public Class ComputerAccount
             Case "ComputerAccountInsightReportItem3"
                 strFields = Fields(CStr(parParameters(0)), "")
                 strsel = "SELECT " + strFields + " FROM " + colTableNames(0)
-                strTimeStampColumnCondition = thtHV.l.GetSQLDateRangeCondition(GetDbName(), strReportItemName, strDomainName, "[Modified]")
-                strwhr = "WHERE [DomainName] = " + thtHV.l.Quotes(strDomainName) + " AND [HostName] = " + thtHV.l.Quotes(strHostName)
-                If (Not thtHV.l.ISEmpty(strTimeStampColumnCondition)) Then
+                strTimeStampColumnCondition = DirectoryHelpers.GetSQLDateRangeCondition(GetDbName(), strReportItemName, strDomainName, "[Modified]")
+                strwhr = "WHERE [DomainName] = " + DirectoryHelpers.Quotes(strDomainName) + " AND [HostName] = " + DirectoryHelpers.Quotes(strHostName)
+                If (Not DirectoryHelpers.ISEmpty(strTimeStampColumnCondition)) Then
                     strwhr = strwhr + " AND (" + strTimeStampColumnCondition + ")"
                 End If
                 strord = "ORDER BY [Modified] DESC"
@@ -82,24 +83,24 @@ Partial Public Class ComputerAccount
             Case "ComputerAccountInsightReportItem4"
                 strFields = Fields(CStr(parParameters(0)), "")
                 strsel = "SELECT " + strFields + " FROM " + colTableNames(0)
-                strwhr = "WHERE [DomainName] = " + thtHV.l.Quotes(strDomainName) + " AND [HostName] = " + thtHV.l.Quotes(strHostName) + " AND [Account is disabled] = 'True'"
+                strwhr = "WHERE [DomainName] = " + DirectoryHelpers.Quotes(strDomainName) + " AND [HostName] = " + DirectoryHelpers.Quotes(strHostName) + " AND [Account is disabled] = 'True'"
 
                 ' ComputerAccountInsightReportItem5,6,7: Domain Controllers, Workstations or Servers, 
                 '  Computers trusted for delegation
             Case "ComputerAccountInsightReportItem5"
                 strFields = Fields(CStr(parParameters(0)), "")
                 strsel = "SELECT " + strFields + " FROM " + colTableNames(0)
-                strwhr = "WHERE [DomainName] = " + thtHV.l.Quotes(strDomainName) + " AND [HostName] = " + thtHV.l.Quotes(strHostName) + " AND [Role] = 'Domain Controller'"
+                strwhr = "WHERE [DomainName] = " + DirectoryHelpers.Quotes(strDomainName) + " AND [HostName] = " + DirectoryHelpers.Quotes(strHostName) + " AND [Role] = 'Domain Controller'"
 
             Case "ComputerAccountInsightReportItem6"
                 strFields = Fields(CStr(parParameters(0)), "")
                 strsel = "SELECT " + strFields + " FROM " + colTableNames(0)
-                strwhr = "WHERE [DomainName] = " + thtHV.l.Quotes(strDomainName) + " AND [HostName] = " + thtHV.l.Quotes(strHostName) + " AND [Role] = 'Workstation or Server'"
+                strwhr = "WHERE [DomainName] = " + DirectoryHelpers.Quotes(strDomainName) + " AND [HostName] = " + DirectoryHelpers.Quotes(strHostName) + " AND [Role] = 'Workstation or Server'"
 
             Case "ComputerAccountInsightReportItem7"
                 strFields = Fields(CStr(parParameters(0)), "")
                 strsel = "SELECT " + strFields + " FROM " + colTableNames(0)
-                strwhr = "WHERE [DomainName] = " + thtHV.l.Quotes(strDomainName) + " AND [HostName] = " + thtHV.l.Quotes(strHostName) + " AND [Trust computer for delegation] = 'Yes'"
+                strwhr = "WHERE [DomainName] = " + DirectoryHelpers.Quotes(strDomainName) + " AND [HostName] = " + DirectoryHelpers.Quotes(strHostName) + " AND [Trust computer for delegation] = 'Yes'"
 
                 ' ComputerAccountInsightReportItem8,9,10,11,12,13,14,15,16:
                 ' Windows Server 2003, Windows XP Professional, Windows 2000 Server,
@@ -109,55 +110,55 @@ Partial Public Class ComputerAccount
                 ' colTableNames(0), so parameters must be passed for them as well.
                 strFields = "[Operating System], [Object Name], [Fully qualified domain name of object], [Version], [Service Pack]"
                 strsel = "SELECT " + strFields + " FROM " + colTableNames(0)
-                strwhr = "WHERE [DomainName] = " + thtHV.l.Quotes(strDomainName) + " AND [HostName] = " + thtHV.l.Quotes(strHostName) + " AND [Operating System] = 'Windows Server 2003'"
+                strwhr = "WHERE [DomainName] = " + DirectoryHelpers.Quotes(strDomainName) + " AND [HostName] = " + DirectoryHelpers.Quotes(strHostName) + " AND [Operating System] = 'Windows Server 2003'"
                 strord = "ORDER BY [Object Name]"
             Case "ComputerAccountInsightReportItem9"
                 strFields = "[Operating System], [Object Name], [Fully qualified domain name of object], [Version], [Service Pack]"
                 strsel = "SELECT " + strFields + " FROM " + colTableNames(0)
-                strwhr = "WHERE [DomainName] = " + thtHV.l.Quotes(strDomainName) + " AND [HostName] = " + thtHV.l.Quotes(strHostName) + " AND [Operating System] = 'Windows XP Professional'"
+                strwhr = "WHERE [DomainName] = " + DirectoryHelpers.Quotes(strDomainName) + " AND [HostName] = " + DirectoryHelpers.Quotes(strHostName) + " AND [Operating System] = 'Windows XP Professional'"
                 strord = "ORDER BY [Object Name]"
             Case "ComputerAccountInsightReportItem10"
                 strFields = "[Operating System], [Object Name], [Fully qualified domain name of object], [Version], [Service Pack]"
                 strsel = "SELECT " + strFields + " FROM " + colTableNames(0)
-                strwhr = "WHERE [DomainName] = " + thtHV.l.Quotes(strDomainName) + " AND [HostName] = " + thtHV.l.Quotes(strHostName) + " AND [Operating System] = 'Windows 2000 Server'"
+                strwhr = "WHERE [DomainName] = " + DirectoryHelpers.Quotes(strDomainName) + " AND [HostName] = " + DirectoryHelpers.Quotes(strHostName) + " AND [Operating System] = 'Windows 2000 Server'"
                 strord = "ORDER BY [Object Name]"
             Case "ComputerAccountInsightReportItem11"
                 strFields = "[Operating System], [Object Name], [Fully qualified domain name of object], [Version], [Service Pack]"
                 strsel = "SELECT " + strFields + " FROM " + colTableNames(0)
-                strwhr = "WHERE [DomainName] = " + thtHV.l.Quotes(strDomainName) + " AND [HostName] = " + thtHV.l.Quotes(strHostName) + " AND [Operating System] = 'Windows 2000 Professional'"
+                strwhr = "WHERE [DomainName] = " + DirectoryHelpers.Quotes(strDomainName) + " AND [HostName] = " + DirectoryHelpers.Quotes(strHostName) + " AND [Operating System] = 'Windows 2000 Professional'"
                 strord = "ORDER BY [Object Name]"
             Case "ComputerAccountInsightReportItem12"
                 strFields = "[Operating System], [Object Name], [Fully qualified domain name of object], [Version], [Service Pack]"
                 strsel = "SELECT " + strFields + " FROM " + colTableNames(0)
-                strwhr = "WHERE [DomainName] = " + thtHV.l.Quotes(strDomainName) + " AND [HostName] = " + thtHV.l.Quotes(strHostName) + " AND [Operating System] = 'Windows NT'"
+                strwhr = "WHERE [DomainName] = " + DirectoryHelpers.Quotes(strDomainName) + " AND [HostName] = " + DirectoryHelpers.Quotes(strHostName) + " AND [Operating System] = 'Windows NT'"
                 strord = "ORDER BY [Object Name]"
             Case "ComputerAccountInsightReportItem14"
                 strFields = "[Operating System], [Object Name], [Fully qualified domain name of object], [Version], [Service Pack]"
                 strsel = "SELECT " + strFields + " FROM " + colTableNames(0)
                 ' The trailing % matches any suffix. 'Windows Server% 2008%' also allows text
                 ' between "Server" and "2008", as in "Windows Server 2008 R2 Enterprise".
-                strwhr = "WHERE [DomainName] = " + thtHV.l.Quotes(strDomainName) + " AND [HostName] = " + thtHV.l.Quotes(strHostName) + " AND [Operating System] LIKE 'Windows Vista%'"
+                strwhr = "WHERE [DomainName] = " + DirectoryHelpers.Quotes(strDomainName) + " AND [HostName] = " + DirectoryHelpers.Quotes(strHostName) + " AND [Operating System] LIKE 'Windows Vista%'"
                 strord = "ORDER BY [Object Name]"
             Case "ComputerAccountInsightReportItem15"
                 strFields = "[Operating System], [Object Name], [Fully qualified domain name of object], [Version], [Service Pack]"
                 strsel = "SELECT " + strFields + " FROM " + colTableNames(0)
-                strwhr = "WHERE [DomainName] = " + thtHV.l.Quotes(strDomainName) + " AND [HostName] = " + thtHV.l.Quotes(strHostName) + " AND [Operating System] LIKE 'Windows Server% 2008%'"
+                strwhr = "WHERE [DomainName] = " + DirectoryHelpers.Quotes(strDomainName) + " AND [HostName] = " + DirectoryHelpers.Quotes(strHostName) + " AND [Operating System] LIKE 'Windows Server% 2008%'"
                 strord = "ORDER BY [Object Name]"
             Case "ComputerAccountInsightReportItem13"
                 strFields = Fields(CStr(parParameters(0)), "")
                 strsel = "SELECT " + strFields + " FROM " + colTableNames(0)
-                strTimeStampColumnCondition = thtHV.l.GetSQLDateRangeCondition(GetDbName(), strReportItemName, strDomainName, "[Deleted]")
+                strTimeStampColumnCondition = DirectoryHelpers.GetSQLDateRangeCondition(GetDbName(), strReportItemName, strDomainName, "[Deleted]")
                 ' The host filter for the deleted-accounts report comes from the field pvuy6, not
                 ' from the strHostName argument.
-                strwhr = "WHERE [DomainName] = " + thtHV.l.Quotes(strDomainName) + " AND [HostName] = " + thtHV.l.Quotes(pvuy6)
-                If (Not thtHV.l.ISEmpty(strTimeStampColumnCondition)) Then
+                strwhr = "WHERE [DomainName] = " + DirectoryHelpers.Quotes(strDomainName) + " AND [HostName] = " + DirectoryHelpers.Quotes(pvuy6)
+                If (Not DirectoryHelpers.ISEmpty(strTimeStampColumnCondition)) Then
                     strwhr = strwhr + " AND (" + strTimeStampColumnCondition + ")"
                 End If
                 strord = "ORDER BY [Deleted] DESC"
             Case "ComputerAccountInsightReportItem16"
                 strFields = "[Operating System], [Object Name], [Fully qualified domain name of object], [Version], [Service Pack]"
                 strsel = "SELECT " + strFields + " FROM " + colTableNames(0)
-                strwhr = "WHERE [DomainName] = " + thtHV.l.Quotes(strDomainName) + " AND [HostName] = " + thtHV.l.Quotes(strHostName) + " AND [Operating System] LIKE 'Windows 7%'"
+                strwhr = "WHERE [DomainName] = " + DirectoryHelpers.Quotes(strDomainName) + " AND [HostName] = " + DirectoryHelpers.Quotes(strHostName) + " AND [Operating System] LIKE 'Windows 7%'"
                 strord = "ORDER BY [Object Name]"
             Case "Others"
                 Dim strOSVersion As String = Nothing
@@ -169,11 +170,11 @@ Partial Public Class ComputerAccount
                 strsel = "SELECT " + strFields + " FROM " + colTableNames(0)
                 ' Single quotes in the name are doubled so that a quote cannot end the SQL literal
                 ' early.
-                strwhr = "WHERE [DomainName] = " + thtHV.l.Quotes(strDomainName) + " AND [HostName] = " + thtHV.l.Quotes(strHostName) + " AND [Operating System] = '" + Replace(strOSVersion, "'", "''") + "'"
+                strwhr = "WHERE [DomainName] = " + DirectoryHelpers.Quotes(strDomainName) + " AND [HostName] = " + DirectoryHelpers.Quotes(strHostName) + " AND [Operating System] = '" + Replace(strOSVersion, "'", "''") + "'"
                 strord = "ORDER BY [Object Name]"
         End Select
 
-        If (Not thtHV.l.ISEmpty(strsel)) Then
+        If (Not DirectoryHelpers.ISEmpty(strsel)) Then
             ' The four clauses are always joined with single spaces, even when empty. A report
             ' with no ORDER BY just ends in extra spaces.
             strrst = strsel + Space(1) + strwhr + Space(1) + strhav + Space(1) + strord
@@ -185,7 +186,7 @@ Partial Public Class ComputerAccount
 
     ' convert a collection of reportitemparameter objects to a one 
     '   dimensional array of strings
-    Private Sub hb(ByRef colms As Object, ByRef arr As Object)
+    Private Sub GetPrimaryReportIDsForInsightReportItem(ByRef colms As Object, ByRef arr As Object)
 
         Dim index As Short
 
@@ -212,7 +213,7 @@ Partial Public Class ComputerAccount
 
     ' convert a collection of reportitemparameter objects to a one 
     '   dimensional array of strings
-    Private Sub hc(ByRef colms As Object, ByRef arr As Object)
+    Private Sub AssignPrimaryReportFullNameToInsightReportItem(ByRef colms As Object, ByRef arr As Object)
 
         Dim index As Short
 
@@ -228,14 +229,14 @@ Partial Public Class ComputerAccount
                 Dim strParamValueAndType As String
                 strParamValueAndType = colms(index)
                 ' fetch the parameter value from the string
-                arr(index) = gt(strParamValueAndType)
+                arr(index) = GetReportNames(strParamValueAndType)
             Next
 
         End If
 
     End Sub
 
-    Private Sub hd(ByRef colms As Object, ByRef strReportItemName As String,
+    Private Sub GetInsightReportItemCollectionStatus(ByRef colms As Object, ByRef strReportItemName As String,
     ByRef strDomainName As String, ByRef strUsername As String,
     ByRef arr As Object)
 
@@ -254,7 +255,7 @@ Partial Public Class ComputerAccount
                 strParamValueAndType = colms(index)
                 ' Each element holds the report status of one parameter for this report item,
                 ' domain and user.
-                arr(index) = thtHV.l.GetReportStatus(strParamValueAndType, strReportItemName, strDomainName, strUsername)
+                arr(index) = DirectoryHelpers.GetReportStatus(strParamValueAndType, strReportItemName, strDomainName, strUsername)
             Next
 
         End If
@@ -265,7 +266,7 @@ Partial Public Class ComputerAccount
     ''' Collects one table name per resolvable parameter item. ha uses element 0 as the table for
     ''' its query.
     ''' </summary>
-    Private Sub he(ByRef colms As Object, ByRef arr() As String)
+    Private Sub GetPropertyValuesFromStringArray(ByRef colms As Object, ByRef arr() As String)
 
         Dim str_item As String
         Dim indx As Short
@@ -294,7 +295,7 @@ Partial Public Class ComputerAccount
         End If
     End Sub
 
-    Private Sub hf(ByRef colms As Object, ByVal strReportItemNames As String)
+    Private Sub FillDirectoryProvisionedInsightReportItems(ByRef colms As Object, ByVal strReportItemNames As String)
 
         Const REPORT_ITEMNAME_LABELNAME_SEPARATOR As String = ";"
 
@@ -325,11 +326,30 @@ Partial Public Class ComputerAccount
     End Sub
 
     ''' <summary>
+    ''' Initialises one insight report item: its source database and parameters, its primary
+    ''' reports with their collection status, the SQL that counts its value and the SQL that reads
+    ''' the collected value back from strTableName. GetInsightReportItemNames gives "display
+    ''' text;item ID", so the display text comes first.
+    ''' </summary>
+    Private Sub z8ZLIZ(ByVal strReportName As String, ByVal strReportItemID As String, ByVal strTableName As String, ByRef objInsightReportItem As Object)
+        Dim objPrimaryReportID As Object
+        Try
+            GetSourceDatabaseNameForInsightReportItem(strReportName, strReportItemID, _HostName, objInsightReportItem)
+            GetInsightReportItemCollectionResult(strReportItemID, _DomainName, _HostName, GetDbName(), objInsightReportItem)
+            objPrimaryReportID = objInsightReportItem.PrimaryReportID
+            objInsightReportItem.SourceSQLQuery = GetInsightReportQuery(strReportItemID, _DomainName, _HostName, CLASS_NAME, objPrimaryReportID)
+            objInsightReportItem.ReportDisplaySQLQuery = ComputeInsightReportItemDescription(strReportItemID, _DomainName, _HostName, strTableName)
+        Catch Ex As Exception
+            DirectoryHelpers.WriteToLog(0, Ex.Message, "ComputerAccount", "InitInsightReportItem")
+        End Try
+    End Sub
+
+    ''' <summary>
     ''' Returns True only for the three date-range reports (2, 3 and 13), and fills two labels and
     ''' two date types for them. For any other item it returns False and leaves both arrays
     ''' untouched.
     ''' </summary>
-    Private Function hg(ByVal strReportItemName As String, _
+    Private Function FillParameterAndTypeFromReportItem(ByVal strReportItemName As String, _
         ByRef parameterLabels As Object, ByRef parameterTypes As Object) As Boolean
 
         Const TRUE_VALUE As Boolean = True
@@ -349,13 +369,13 @@ Partial Public Class ComputerAccount
 
                 ReDim parameterTypes(1)
 
-                parameterTypes(0) = thtHV.oBU8f.w.ParameterTypeDate
-                parameterTypes(1) = thtHV.oBU8f.w.ParameterTypeDate
+                parameterTypes(0) = ActiveDirectoryConstants.ParameterType.ParameterTypeDate
+                parameterTypes(1) = ActiveDirectoryConstants.ParameterType.ParameterTypeDate
             Case Else
                 bolReportSupportsParameters = FALSE_VALUE
         End Select
 
-        hg = bolReportSupportsParameters
+        FillParameterAndTypeFromReportItem = bolReportSupportsParameters
 
     End Function
 
@@ -363,7 +383,7 @@ Partial Public Class ComputerAccount
     ''' Presets "From" and "To" for every parameterized item to a one-week window ending now, and
     ''' stores them per user, domain and report ID.
     ''' </summary>
-    Private Sub hh(ByVal strDomainName As String, ByRef parms As Object, ByVal strUsername As String)
+    Private Sub FillUserDefinedInsightReportItems(ByVal strDomainName As String, ByRef parms As Object, ByVal strUsername As String)
 
         Dim dtmDate As Date
         Dim parrIndex As Short
@@ -392,18 +412,18 @@ Partial Public Class ComputerAccount
                                     ' -7 is applied in the unit named by
                                     ' DEFAULT_TIME_STAMP_DATE_OFFSET_TYPE, counted back from the
                                     ' current time.
-                                    thtHV.l.GetCalculatedDate(thtHV.oBU8f.DEFAULT_TIME_STAMP_DATE_OFFSET_TYPE, -7, Now, dtmDate)
+                                    DirectoryHelpers.GetCalculatedDate(ActiveDirectoryConstants.DEFAULT_TIME_STAMP_DATE_OFFSET_TYPE, -7, Now, dtmDate)
                                     ' The value is stored as an ANSI date string, not as a Date.
-                                    strCalculatedParameterValue = thtHV.l.ConvertDateToANSIDateString(dtmDate)
+                                    strCalculatedParameterValue = DirectoryHelpers.ConvertDateToANSIDateString(dtmDate)
                                 Case "To" ' calculate date now
                                     ' Now is read separately from the "From" value, so the two can
                                     ' differ by the time that passes between the calls.
                                     dtmDate = Now
-                                    strCalculatedParameterValue = thtHV.l.ConvertDateToANSIDateString(dtmDate)
+                                    strCalculatedParameterValue = DirectoryHelpers.ConvertDateToANSIDateString(dtmDate)
                             End Select
 
                             ' Store calculated date value
-                            Call thtHV.l.StoreInsightReportItemParamValueInDB(strUsername, strDomainName, strReportID, strParameterName(pcolIndex), parameterType(pcolIndex), strCalculatedParameterValue)
+                            Call DirectoryHelpers.StoreInsightReportItemParamValueInDB(strUsername, strDomainName, strReportID, strParameterName(pcolIndex), parameterType(pcolIndex), strCalculatedParameterValue)
                         Next
                     End If
                 End If

@@ -1,10 +1,10 @@
 Option Strict Off
 Option Explicit On
 
-Imports ARKADManager60.Support.Common
-Imports ARKADManager60.Support.ARKADFunctionsCOM
+Imports ARKADCollectionCOM.Support.Common
+Imports ActiveDirectory
 Imports ARKADManager60.Support.Common.DomainType
-Imports ARKADManager60.Support.Common.BuiltinReports
+Imports ParameterTypes = ActiveDirectory.ActiveDirectoryConstants.ParameterType
 
 
 Partial Public Class ComputerAccount
@@ -323,7 +323,7 @@ Partial Public Class ComputerAccount
 
 
         Catch Ex As Exception
-            WriteToLog(0, Ex.Message, "ComputerAccount", "GetBRItemObjectForSelectedBRReport")
+            DirectoryHelpers.WriteToLog(0, Ex.Message, "ComputerAccount", "GetBRItemObjectForSelectedBRReport")
         End Try
 
     End Sub
@@ -349,7 +349,7 @@ Partial Public Class ComputerAccount
             Call InitializeBRItemObject(strReportName, strReportID, objBRItemObject)
 
         Catch Ex As Exception
-            WriteToLog(0, Ex.Message, "ComputerAccount", "InitializeBuiltinReportObject")
+            DirectoryHelpers.WriteToLog(0, Ex.Message, "ComputerAccount", "InitializeBuiltinReportObject")
         End Try
 
     End Sub
@@ -476,7 +476,7 @@ Partial Public Class ComputerAccount
             End If
 
         Catch Ex As Exception
-            WriteToLog(0, Ex.Message, "ComputerAccount", "InitInsightReportItem")
+            DirectoryHelpers.WriteToLog(0, Ex.Message, "ComputerAccount", "InitInsightReportItem")
         End Try
 
     End Sub
@@ -525,11 +525,125 @@ Partial Public Class ComputerAccount
             End If
 
         Catch Ex As Exception
-            WriteToLog(0, Ex.Message, "ComputerAccount", "GetBuiltinReportItemParameterInfo")
+            DirectoryHelpers.WriteToLog(0, Ex.Message, "ComputerAccount", "GetBuiltinReportItemParameterInfo")
         End Try
 
     End Sub
 
 #End Region 'Initialize Report Item Functions
+#Region " Set Report Item Functions "
+
+    ''' <summary>
+    ''' The item's parameter values are kept in this domain's rows of the report database, which
+    ''' becomes its SourceDBName: a container item gets "(Container Name ...)", a date range item
+    ''' "(From ... To ...)".
+    ''' </summary>
+    Private Sub SetBuiltinReportItemParameterInfo(ByRef objBRItemObject As Object)
+        objBRItemObject.SourceDBName = GetDbName()
+        FormatBRItemParameterList(New Object() {objBRItemObject}, _DomainName, PARAMETER_NAME_CONTAINER)
+        SetRelativeTimeParameterInfo(New Object() {objBRItemObject}, objBRItemObject.SourceDBName, _DomainName)
+    End Sub
+
+    Private Sub FormatBRItemParameterList(ByVal strRow1ReportID As String, ByVal strDomainName As String, ByVal strParameterName As String, ByVal strDBName As String, ByRef objBRItemObject As Object)
+        Dim iParameterType As Short
+        Dim varParameterValue As Object = Nothing
+        GetInsightReportItemParamValueFromDB(strDBName, strRow1ReportID, strDomainName, strParameterName, iParameterType, varParameterValue)
+        If Not IsNothing(varParameterValue) Then objBRItemObject.ParameterInfo = "(" & strParameterName & Space(1) & CStr(varParameterValue) & ")"
+    End Sub
+
+    ''' <summary>
+    ''' A container selection item starts with no containers selected.
+    ''' </summary>
+    Private Sub SetDefaultBRItemParameterValue(ByRef objBRItemObject As Object)
+        If objBRItemObject.IsContainerSelectionBRItem Then objBRItemObject.SelectedContainerNames = New List(Of String)
+    End Sub
+
+    ''' <summary>
+    ''' The item's rows come from the table of its primary report.
+    ''' </summary>
+    Private Sub SetBuiltinReportItemSourceSQLQuery(ByRef objBRItemObject As Object)
+        Select Case objBRItemObject.ReportID
+            Case "BRComputerAccountReportItem1", "BRComputerAccountReportItem2"
+                objBRItemObject.PrimaryReportID = CONST_OBJECT_REPORT_NAME
+            Case "BRComputerAccountReportItem3"
+                objBRItemObject.PrimaryReportID = CONST_DELETED_REPORT_NAME
+            Case "BRComputerAccountReportItem4", "BRComputerAccountReportItem5", "BRComputerAccountReportItem6", "BRComputerAccountReportItem7", "BRComputerAccountReportItem15"
+                objBRItemObject.PrimaryReportID = CONST_GENERAL_REPORT_NAME
+            Case "BRComputerAccountReportItem8", "BRComputerAccountReportItem9", "BRComputerAccountReportItem10", "BRComputerAccountReportItem11", "BRComputerAccountReportItem12", "BRComputerAccountReportItem13", "BRComputerAccountReportItem14"
+                objBRItemObject.PrimaryReportID = CONST_OS_REPORT_NAME
+        End Select
+        EncloseWrappedCharacters(New Object() {objBRItemObject}, objBRItemObject.ReportID, objBRItemObject.PrimaryReportID, "'")
+    End Sub
+
+    Private Sub SetBRItemReportDisplaySQLQuery(ByRef objBRItemObject As Object)
+        EncloseWrappedCharactersForDisplayQuery(New Object() {objBRItemObject}, objBRItemObject.ReportID, objBRItemObject.PrimaryReportID, "'")
+        EncloseWrappedCharactersForDetailDisplayQuery(New Object() {objBRItemObject}, objBRItemObject.ReportID, "'")
+    End Sub
+
+    ''' <summary>
+    ''' The primary report's query narrowed to the rows the item lists. Dates come from the item's
+    ''' From and To values and the container from its Container Name value, put in the SQL with
+    ''' strWrapChar doubled.
+    ''' </summary>
+    Private Function FormatSQLQuery(ByVal strLocalReportID As String, ByVal strReportID As String, ByVal strPrimaryReportID As Object, ByVal strWrapChar As String, ByVal strLocalPrimaryReportID As Object) As String
+        Dim strCondition As String = String.Empty
+        Dim iParameterType As Short
+        Dim varContainer As Object = Nothing
+        Dim varIncludeSubcontainers As Object = Nothing
+
+        Select Case strLocalReportID
+            Case "BRComputerAccountReportItem1"
+                strCondition = GetSQLDateRangeCondition(GetDbName(), strLocalReportID, _DomainName, "[Created]")
+            Case "BRComputerAccountReportItem2"
+                strCondition = GetSQLDateRangeCondition(GetDbName(), strLocalReportID, _DomainName, "[Modified]")
+            Case "BRComputerAccountReportItem3"
+                strCondition = GetSQLDateRangeCondition(GetDbName(), strLocalReportID, _DomainName, "[Deleted]")
+            Case "BRComputerAccountReportItem4"
+                strCondition = "[Account is disabled] = 'True'"
+            Case "BRComputerAccountReportItem5"
+                strCondition = "[Role] = 'Domain Controller'"
+            Case "BRComputerAccountReportItem6"
+                strCondition = "[Role] = 'Workstation or Server'"
+            Case "BRComputerAccountReportItem7"
+                strCondition = "[Trust computer for delegation] = 'Yes'"
+            Case "BRComputerAccountReportItem9"
+                strCondition = "[Operating System] LIKE 'Windows Vista%'"
+            Case "BRComputerAccountReportItem10"
+                strCondition = "[Operating System] = 'Windows Server 2003'"
+            Case "BRComputerAccountReportItem11"
+                strCondition = "[Operating System] = 'Windows XP Professional'"
+            Case "BRComputerAccountReportItem12"
+                strCondition = "[Operating System] = 'Windows 2000 Server'"
+            Case "BRComputerAccountReportItem13"
+                strCondition = "[Operating System] = 'Windows 2000 Professional'"
+            Case "BRComputerAccountReportItem14"
+                strCondition = "[Operating System] = 'Windows NT'"
+            Case "BRComputerAccountReportItem15"
+                GetInsightReportItemParamValueFromDB(GetDbName(), strLocalReportID, _DomainName, PARAMETER_NAME_CONTAINER, iParameterType, varContainer)
+                If Not IsNothing(varContainer) Then
+                    GetInsightReportItemParamValueFromDB(GetDbName(), strLocalReportID, _DomainName, PARAMETER_NAME_INCLUDE_SUBCONTAINERS, iParameterType, varIncludeSubcontainers)
+                    varContainer = Replace(CStr(varContainer), strWrapChar, strWrapChar & strWrapChar)
+                    ' Without subcontainers only the container's own children match.
+                    strCondition = "[Fully qualified domain name of object] LIKE '" & varContainer & "/%'"
+                    If Not CBool(varIncludeSubcontainers) Then strCondition = strCondition & " AND [Fully qualified domain name of object] NOT LIKE '" & varContainer & "/%/%'"
+                End If
+        End Select
+
+        FormatSQLQuery = Query(CStr(strPrimaryReportID))
+        If Not ISEmpty(strCondition) Then FormatSQLQuery = FormatSQLQuery & " AND (" & strCondition & ")"
+    End Function
+
+    Private Function FormatDisplaySQLQuery(ByVal strLocalReportID As String, ByVal strReportID As String, ByVal strPrimaryReportID As String, ByVal strWrapChar As String) As String
+        FormatDisplaySQLQuery = FormatSQLQuery(strLocalReportID, strReportID, strPrimaryReportID, strWrapChar, strPrimaryReportID) & " ORDER BY [Object Name]"
+    End Function
+
+    ''' <summary>
+    ''' The detail view shows the whole primary report.
+    ''' </summary>
+    Private Function FormatDetailDisplaySQLQuery(ByVal strLocalReportID As String, ByVal strReportID As String, ByVal strWrapChar As String, ByVal strLocalPrimaryReportID As Object) As String
+        FormatDetailDisplaySQLQuery = Query(CStr(strLocalPrimaryReportID))
+    End Function
+
+#End Region 'Set Report Item Functions
 
 End Class

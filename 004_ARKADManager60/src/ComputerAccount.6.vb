@@ -9,7 +9,7 @@ Imports System.Management
 Imports System.Windows.Forms
 
 
-Imports ADMS
+Imports ActiveDirectory
 Imports MelteRio
 
 
@@ -28,7 +28,7 @@ Partial Public Class ComputerAccount
 
         strDefaultNamingContext = String.Empty
 
-        bSuccess = Me.GetNamingContextDistinguishedName(strServerName, strUserName, strPassword, "defaultNamingContext", strDefaultNC, varErrorInfo)
+        bSuccess = DirectoryNaming.GetNamingContextDistinguishedName(strServerName, strUserName, strPassword, "defaultNamingContext", strDefaultNC, varErrorInfo)
 
         If bSuccess = True Then
             strDefaultNamingContext = String.Concat("LDAP://", strServerName, "/", strDefaultNC)
@@ -135,5 +135,12 @@ ADsOpenObjectError:
         objDESearchRoot.Dispose()
         Return colDistoOs
     End Function
+
+    ''' <summary>
+    ''' What user32 GetInputState returns: 0 when no mouse or keyboard input is waiting.
+    ''' </summary>
+    Private Enum InputState
+        iisNoInput = 0
+    End Enum
 
 End Class

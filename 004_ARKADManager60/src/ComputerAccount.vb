@@ -1,4 +1,4 @@
-Imports ARKADManager60.TH
+Imports ActiveDirectory
 Imports VB6 = Microsoft.VisualBasic.Compatibility.VB6
 <System.Runtime.InteropServices.ProgId("ComputerAccount_NET.ComputerAccount")> _
 Partial Public Class ComputerAccount
@@ -40,7 +40,7 @@ Partial Public Class ComputerAccount
     Private _ConnectAsPassword As String
     Private _HostName As String
     Private _ErrorLogFile As String
-    Private m_ReportType As ARKADManager60.Support.Common.ReportTypeEnum
+    Private m_ReportType As ARKADCollectionCOM.Support.Common.ReportTypeEnum
     Private m_InsightReportGeneratingMode As Boolean
 
     Private Const CLASS_NAME_COMPUTER As String = "ComputerAccount"
@@ -141,7 +141,7 @@ Partial Public Class ComputerAccount
     ''' Only the text after the first hyphen is matched. For example, "Computer Accounts-General"
     ''' gives "ComputerAccountReport1". An unknown name gives an empty string.
     ''' </summary>
-    Private ReadOnly Property GetReportID(ByVal strTabName As String) As String
+    Default Friend ReadOnly Property GetReportID(ByVal strTabName As String) As String
         Get
             Dim strResult As String = String.Empty
             Dim strName As String = Trim(strTabName)
@@ -512,12 +512,12 @@ Partial Public Class ComputerAccount
         End If
         ' The report type is taken from the first call only. Once it is set, later iReportType
         ' values do not change ReportType, though iReportType is still passed to CollectData.
-        If m_ReportType = ARKADManager60.Support.Common.ReportTypeEnum.ReportTypeUnknown Then
-            ReportType = CType(iReportType, ARKADManager60.Support.Common.ReportTypeEnum)
+        If m_ReportType = ARKADCollectionCOM.Support.Common.ReportTypeEnum.ReportTypeUnknown Then
+            ReportType = CType(iReportType, ARKADCollectionCOM.Support.Common.ReportTypeEnum)
         End If
         ' If the database check fails, the function returns False before strCollectionStatus is
         ' read, so the caller's status string is left as it was.
-        DBStatus = CheckDB(Gpath(strDatabaseName))
+        DBStatus = CheckDB(CurrentPath(strDatabaseName))
         If DBStatus = False Then Exit Function
         flgRefreshStatus = False
         boolError = False
@@ -525,7 +525,7 @@ Partial Public Class ComputerAccount
 
         ' The stored status is read before anything is cleared, because it decides whether the
         ' earlier results can be kept.
-        strCollectionStatus = GetReportStatus(strReportID, Gpath(strDatabaseName), _DomainName, _HostName)
+        strCollectionStatus = GetReportStatus(strReportID, CurrentPath(strDatabaseName), _DomainName, _HostName)
 
         ' Without a refresh, a canceled run of a standard report only prompts when a window handle
         ' is given. With a handle of 0 the call returns False and collects nothing. The insight
@@ -559,10 +559,10 @@ Partial Public Class ComputerAccount
         If blnRefreshData = True Or flgRefreshStatus = True Then
 
             For i = 0 To UBound(list)
-                Zap(list(i), Gpath(strDatabaseName), "[DomainName] = " & Quotes(_DomainName) & " and [HostName] = " & Quotes(_HostName))
+                DeleteTableRows(list(i), CurrentPath(strDatabaseName), "[DomainName] = " & Quotes(_DomainName) & " and [HostName] = " & Quotes(_HostName))
             Next
 
-            Zap("tblStatus", Gpath(strDatabaseName), "[DomainName]=" & Quotes(_DomainName) & " And [HostName]=" & Quotes(_HostName) & " And [ReportID]=" & Quotes(strReportID))
+            DeleteTableRows("tblStatus", CurrentPath(strDatabaseName), "[DomainName]=" & Quotes(_DomainName) & " And [HostName]=" & Quotes(_HostName) & " And [ReportID]=" & Quotes(strReportID))
 
             ' The insight and Deleted Objects reports never clear tblADEnum.
             If strReportID <> CONST_INSIGHT_REPORT_NAME And strReportID <> CONST_DELETED_REPORT_NAME Then
@@ -583,7 +583,7 @@ Partial Public Class ComputerAccount
                 If blnTableNeedToBeZapped = True Then
                     ' Only enumeration rows for this host and the Computer class are removed. Rows
                     ' of other classes are kept.
-                    Zap("tblADEnum", Gpath("ARKADEnum.ark"), "[HostName] =" & Quotes(_HostName) & "and [ClassName] = " & Quotes(CLASS_NAME))
+                    DeleteTableRows("tblADEnum", CurrentPath("ARKADEnum.ark"), "[HostName] =" & Quotes(_HostName) & "and [ClassName] = " & Quotes(CLASS_NAME))
                     ' Marks the enumeration as open, so the next accounts in the same insight
                     ' batch reuse the rows instead of clearing them again.
                     If InsightReportGeneratingMode = True Then
@@ -607,14 +607,14 @@ Partial Public Class ComputerAccount
             ' Old errors for this report are cleared in both databases. In the report database an
             ' error row may carry the target host, the local computer name or the domain as its
             ' source.
-            Zap("tblError", Gpath("ARKADEnum.ark"), "[Src]=" & Quotes(_HostName) & " and [ReportName] =" & Quotes(strReportID))
+            DeleteTableRows("tblError", CurrentPath("ARKADEnum.ark"), "[Src]=" & Quotes(_HostName) & " and [ReportName] =" & Quotes(strReportID))
 
-            Zap("tblError", Gpath(strDatabaseName), "([Src]=" & Quotes(_HostName) & " or [Src] = " & Quotes(Environ("COMPUTERNAME")) & " or [Src] = " & Quotes(_DomainName) & ") and [ReportName] =" & Quotes(strReportID))
+            DeleteTableRows("tblError", CurrentPath(strDatabaseName), "([Src]=" & Quotes(_HostName) & " or [Src] = " & Quotes(Environ("COMPUTERNAME")) & " or [Src] = " & Quotes(_DomainName) & ") and [ReportName] =" & Quotes(strReportID))
 
             ' Every connection setting has to be copied onto the collector before CollectData,
             ' because the collector does not read them from this object.
             objAD = New MelteRio.ComputerAccount
-            objAD.ErrorLogFile = Gpath("ARKADErrorLog.Log")
+            objAD.ErrorLogFile = CurrentPath("ARKADErrorLog.Log")
             objAD.HostName = _HostName
             objAD.TargetHostName = m_TargetHostName
             objAD.DomainName = _DomainName
@@ -629,12 +629,12 @@ Partial Public Class ComputerAccount
             If strReportID = CONST_INSIGHT_REPORT_NAME Then 'the insight report item objects have to be obtained
                 Dim v_ReportType As Short
                 If IsNothing(varInsightReportItemObjects) Then
-                    v_ReportType = ARKADManager60.Support.Common.ReportTypeEnum.ReportTypeInsight
+                    v_ReportType = ARKADCollectionCOM.Support.Common.ReportTypeEnum.ReportTypeInsight
                 Else
-                    v_ReportType = ARKADManager60.Support.Common.ReportTypeEnum.ReportTypeUserDefined
+                    v_ReportType = ARKADCollectionCOM.Support.Common.ReportTypeEnum.ReportTypeUserDefined
                 End If
 
-                GetInsightReportItemObjects(varInsightReportItemObjects, v_ReportType, _DomainName, _HostName)
+                FillInsightReportItems(varInsightReportItemObjects, v_ReportType, _DomainName, _HostName)
 
 
                 ' Collect calls made while these flags are set clear tblADEnum only once for the
@@ -642,7 +642,7 @@ Partial Public Class ComputerAccount
                 ' it again.
                 InsightReportGeneratingMode = True
                 IsADEnumOpen = False
-                blnIsAnyInsightItemPrimaryReportDataCollected = GetCollectedInsightReportStatus(varInsightReportItemObjects, _DomainName, _HostName, lngWndHandle, blnRefreshData, IsScheduleMode)
+                blnIsAnyInsightItemPrimaryReportDataCollected = CollectPrimaryReportForInsightReportItems(varInsightReportItemObjects, _DomainName, _HostName, lngWndHandle, blnRefreshData, IsScheduleMode)
                 objAD.PutInsightReportItemObjects(varInsightReportItemObjects)
                 InsightReportGeneratingMode = False
                 IsADEnumOpen = False
@@ -652,14 +652,14 @@ Partial Public Class ComputerAccount
             ' other reports pass an empty string.
             If strReportID <> CONST_MEMBEROF_REPORT_NAME Then
                 ' list(0) is the single table returned by GetTableName for this report.
-                objAD.CollectData(strReportID, iReportType, CLASS_NAME, Gpath("ARKADEnum.ark"), Gpath(strDatabaseName), list(0), lngWndHandle, blnRefreshData, IsScheduleMode, "")
+                objAD.CollectData(strReportID, iReportType, CLASS_NAME, CurrentPath("ARKADEnum.ark"), CurrentPath(strDatabaseName), list(0), lngWndHandle, blnRefreshData, IsScheduleMode, "")
             Else
                 ' This report has to fetch the data pertaining to ARKAD Enum
-                objAD.CollectData(strReportID, iReportType, CLASS_NAME, Gpath("ARKADEnum.ark"), Gpath(strDatabaseName), list(0), lngWndHandle, blnRefreshData, IsScheduleMode, Gpath("ARKADEnum.ark"))
+                objAD.CollectData(strReportID, iReportType, CLASS_NAME, CurrentPath("ARKADEnum.ark"), CurrentPath(strDatabaseName), list(0), lngWndHandle, blnRefreshData, IsScheduleMode, CurrentPath("ARKADEnum.ark"))
             End If
             ' The status is read again after collection, so the caller sees the final state rather
             ' than the one found on entry.
-            strCollectionStatus = GetReportStatus(strReportID, Gpath(strDatabaseName), _DomainName, _HostName)
+            strCollectionStatus = GetReportStatus(strReportID, CurrentPath(strDatabaseName), _DomainName, _HostName)
             ' True is returned only when collection ran to the end without raising an error. Every
             ' early exit returns False.
             boolError = True
@@ -719,12 +719,12 @@ ErrHandler:
     End Property
 
 
-    Private Property ReportType() As ARKADManager60.Support.Common.ReportTypeEnum
+    Private Property ReportType() As ARKADCollectionCOM.Support.Common.ReportTypeEnum
         Get
             ReportType = m_ReportType
         End Get
 
-        Set(ByVal Value As ARKADManager60.Support.Common.ReportTypeEnum)
+        Set(ByVal Value As ARKADCollectionCOM.Support.Common.ReportTypeEnum)
             m_ReportType = Value
         End Set
     End Property
@@ -772,6 +772,17 @@ ErrHandler:
                 GetReportNames = "Computer Accounts-" & strReportID
         End Select
     End Function
+
+    ''' <summary>
+    ''' Keeps the folder of the report database, the folder of ARKADEnum.ark, the host and the log
+    ''' file, which the insight report items use to find their databases.
+    ''' </summary>
+    Private Sub InitializePaths(ByVal strDatabaseName As String)
+        gh = IO.Path.GetDirectoryName(CurrentPath(strDatabaseName))
+        mstrCommonDirectory = CurrentPath(String.Empty)
+        pvuy6 = _HostName
+        _ErrorLogFile = CurrentPath("ARKADErrorLog.Log")
+    End Sub
 #End Region
 
 

@@ -1,5 +1,7 @@
 ' Stand-in for the COM ADODB library (Microsoft ActiveX Data Objects) over the Jet 4.0 provider:
 ' the Connection, Recordset and Command members the parts call, on a JetDatabase (SQLite file).
+' A connection whose Provider is ADsDSOObject (ADO over LDAP) hands its commands to the directory
+' stand-in's ADsDSOObject.Execute instead.
 ' CreateObject("ADODB.Connection") etc. find these classes by their ProgId. Failures are raised
 ' as COMException, as ADO raises them.
 Imports System.Runtime.InteropServices
@@ -43,13 +45,17 @@ Namespace ADODB
     Public Class Connection
 
         Friend Database As JetDatabase
+        Private _directory As Boolean
 
         Public Property Provider As String
+
+        ''' <summary>Provider properties; the ADsDSOObject provider reads "User ID" and "Password".</summary>
+        Public ReadOnly Property Properties As New Hashtable(StringComparer.OrdinalIgnoreCase)
 
         ''' <summary>1 (adStateOpen) while open, else 0.</summary>
         Public ReadOnly Property State As Integer
             Get
-                Return If(Database IsNot Nothing AndAlso Database.Connection.State = ConnectionState.Open, 1, 0)
+                Return If(_directory OrElse (Database IsNot Nothing AndAlso Database.Connection.State = ConnectionState.Open), 1, 0)
             End Get
         End Property
 
@@ -58,6 +64,8 @@ Namespace ADODB
 
         ''' <summary>Opens a Jet connection string or, with Provider set, a bare database path.</summary>
         Public Sub Open(ConnectionString As String)
+            _directory = String.Equals(Provider, "ADsDSOObject", StringComparison.OrdinalIgnoreCase)
+            If _directory Then Return
             Try
                 Database = New JetDatabase(ConnectionString)
                 Database.Open()
@@ -70,6 +78,7 @@ Namespace ADODB
         Public Sub Close()
             If Database IsNot Nothing Then Database.Close()
             Database = Nothing
+            _directory = False
         End Sub
 
         ''' <summary>
@@ -80,9 +89,14 @@ Namespace ADODB
             Return Run(CommandText, Nothing, RecordsAffected, Options)
         End Function
 
-        Friend Function Run(sql As String, values As IEnumerable(Of Object), ByRef recordsAffected As Object, options As Integer) As Recordset
+        Friend Function Run(sql As String, values As IEnumerable(Of Object), ByRef recordsAffected As Object, options As Integer, Optional pageSize As Integer = 0) As Recordset
             Errors.Clear()
             Try
+                If _directory Then
+                    Dim found As New Recordset()
+                    found.Load(ActiveDs.ADsDSOObject.Execute(sql, CStr(Properties("User ID")), CStr(Properties("Password")), pageSize))
+                    Return found
+                End If
                 If Database Is Nothing Then Throw New InvalidOperationException("The connection is closed.")
                 Dim noRecords = options <> -1 AndAlso (options And ExecuteOptionEnum.adExecuteNoRecords) <> 0
                 Dim selectSql As String = Nothing, target As String = Nothing, inFile As String = Nothing
@@ -187,6 +201,22 @@ Namespace ADODB
                 RecordsAffected = reader.RecordsAffected
                 _open = reader.FieldCount > 0
             End Using
+            _position = 0
+        End Sub
+
+        ''' <summary>The rows of a directory query (ADsDSOObject provider); read only.</summary>
+        Friend Sub Load(table As DataTable)
+            _names.Clear()
+            _types.Clear()
+            _rows.Clear()
+            For Each column As DataColumn In table.Columns
+                _names.Add(column.ColumnName)
+                _types.Add(column.DataType)
+            Next
+            For Each row As DataRow In table.Rows
+                _rows.Add(row.ItemArray)
+            Next
+            _open = True
             _position = 0
         End Sub
 
@@ -327,6 +357,8 @@ Namespace ADODB
         Public Property ActiveConnection As Object
         Public Property CommandText As String
         Public ReadOnly Property Parameters As New Parameters
+        ''' <summary>Provider properties; the ADsDSOObject provider reads "Page Size".</summary>
+        Public ReadOnly Property Properties As New Hashtable(StringComparer.OrdinalIgnoreCase)
 
         Public Function CreateParameter(Optional Name As String = "", Optional Type As Integer = 0, Optional Direction As Integer = 1, Optional Size As Integer = 0, Optional Value As Object = Nothing) As Parameter
             Return New Parameter() With {.Value = Value}
@@ -336,7 +368,7 @@ Namespace ADODB
         Public Function Execute(Optional ByRef RecordsAffected As Object = Nothing, Optional ByRef Parameters As Object = Nothing, Optional Options As Integer = -1) As Recordset
             Dim conn = TryCast(ActiveConnection, Connection)
             If conn Is Nothing Then Throw New COMException("The command has no connection.")
-            Return conn.Run(CommandText, Me.Parameters.Values(), RecordsAffected, Options)
+            Return conn.Run(CommandText, Me.Parameters.Values(), RecordsAffected, Options, CInt(If(Properties("Page Size"), 0)))
         End Function
     End Class
 

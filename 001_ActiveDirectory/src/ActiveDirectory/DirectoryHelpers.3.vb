@@ -415,11 +415,11 @@ ExitProcedure:
                     dblCalc = System.Math.Abs((intHighPart * (2 ^ 32)) + intLowPart)
                     dblTimeInSeconds = dblCalc * 10 ^ -7
 
-                    lngPasswordAgeDays = dblTimeInSeconds / (24 * 3600)
+                    lngPasswordAgeDays = dblTimeInSeconds \ (24 * 3600)
                     dblTimeInSeconds = dblTimeInSeconds Mod (24 * 3600)
-                    lngPasswordAgeHours = dblTimeInSeconds / 3600
+                    lngPasswordAgeHours = dblTimeInSeconds \ 3600
                     dblTimeInSeconds = dblTimeInSeconds Mod 3600
-                    lngPasswordAgeMinutes = dblTimeInSeconds / 60
+                    lngPasswordAgeMinutes = dblTimeInSeconds \ 60
                     dblTimeInSeconds = dblTimeInSeconds Mod 60
                     lngPasswordAgeSeconds = dblTimeInSeconds
 

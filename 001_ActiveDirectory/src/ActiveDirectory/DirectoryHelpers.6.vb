@@ -260,6 +260,7 @@ Partial Module DirectoryHelpers
 
 ErrHnd:
 
+        SetErrorInfo(strEnumerationDBName, strHostName, strHostName, strReportID, "Connect to: " & strADsPath, Err.Number, Err.Description, "ADManager-mGlob-DataCom", "EnumerateDirectoryStructure  ")
         If objRS IsNot Nothing Then
             CloseRecordset(objRS, True)
         End If
@@ -267,7 +268,6 @@ ErrHnd:
             CloseConnection(objConnection)
         End If
 
-        SetErrorInfo(strEnumerationDBName, strHostName, strHostName, strReportID, "Connect to: " & strADsPath, Err.Number, Err.Description, "ADManager-mGlob-DataCom", "EnumerateDirectoryStructure  ")
 ' Resume Next continues after the statement that failed, not at the end of the function.
 Resume Next
 
