@@ -145,23 +145,11 @@ Namespace System.DirectoryServices.ActiveDirectory
     End Class
 
     Public Class DomainControllerCollection
-        Implements IEnumerable
-
-        Private ReadOnly mItems As List(Of DomainController)
+        Inherits ObjectModel.ReadOnlyCollection(Of DomainController)
 
         Friend Sub New(items As List(Of DomainController))
-            mItems = items
+            MyBase.New(items)
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mItems.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return mItems.GetEnumerator()
-        End Function
     End Class
 
     Public Class ActiveDirectorySchema
@@ -303,23 +291,11 @@ Namespace System.DirectoryServices.ActiveDirectory
     End Class
 
     Public Class ActiveDirectorySchemaPropertyCollection
-        Implements IEnumerable
-
-        Private ReadOnly mItems As List(Of ActiveDirectorySchemaProperty)
+        Inherits ObjectModel.ReadOnlyCollection(Of ActiveDirectorySchemaProperty)
 
         Friend Sub New(items As List(Of ActiveDirectorySchemaProperty))
-            mItems = items
+            MyBase.New(items)
         End Sub
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mItems.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return mItems.GetEnumerator()
-        End Function
     End Class
 
 End Namespace

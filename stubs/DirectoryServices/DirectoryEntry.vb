@@ -183,40 +183,22 @@ Namespace System.DirectoryServices
     End Class
 
     Public Class PropertyValueCollection
-        Implements IEnumerable
+        Inherits ObjectModel.ReadOnlyCollection(Of Object)
 
-        Private ReadOnly mValues As List(Of Object)
-
-        Friend Sub New(values As List(Of Object))
-            mValues = values
+        Friend Sub New(items As List(Of Object))
+            MyBase.New(items)
         End Sub
 
         ''' <summary>Nothing without values, the value itself with one, an Object() with several.</summary>
         Public ReadOnly Property Value As Object
             Get
-                Select Case mValues.Count
+                Select Case Count
                     Case 0 : Return Nothing
-                    Case 1 : Return mValues(0)
-                    Case Else : Return mValues.ToArray()
+                    Case 1 : Return Me(0)
+                    Case Else : Return Items.ToArray()
                 End Select
             End Get
         End Property
-
-        Default Public ReadOnly Property Item(index As Integer) As Object
-            Get
-                Return mValues(index)
-            End Get
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mValues.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return mValues.GetEnumerator()
-        End Function
     End Class
 
 End Namespace

@@ -154,29 +154,11 @@ Namespace System.DirectoryServices
     End Class
 
     Public Class ResultPropertyValueCollection
-        Implements IEnumerable
+        Inherits ObjectModel.ReadOnlyCollection(Of Object)
 
-        Private ReadOnly mValues As List(Of Object)
-
-        Friend Sub New(values As List(Of Object))
-            mValues = values
+        Friend Sub New(items As List(Of Object))
+            MyBase.New(items)
         End Sub
-
-        Default Public ReadOnly Property Item(index As Integer) As Object
-            Get
-                Return mValues(index)
-            End Get
-        End Property
-
-        Public ReadOnly Property Count As Integer
-            Get
-                Return mValues.Count
-            End Get
-        End Property
-
-        Public Function GetEnumerator() As IEnumerator Implements IEnumerable.GetEnumerator
-            Return mValues.GetEnumerator()
-        End Function
     End Class
 
 End Namespace
