@@ -89,7 +89,8 @@ Namespace ARKAD60Support
                 For Each address As IPAddress In Dns.GetHostAddresses(strDomainName)
                     Try
                         Using root As New DirectoryEntry("LDAP://" & address.ToString() & "/RootDSE")
-                            Dim served As String = DnsNameOfDN(CStr(root.Properties("defaultNamingContext").Value))
+                            Dim served As String = Nothing
+                            Global.ActiveDirectory.DirectoryHelpers.GetDomainDNSNameFromDN(CStr(root.Properties("defaultNamingContext").Value), served)
                             Dim host As String = CStr(root.Properties("dnsHostName").Value)
                             If String.Equals(served, strDomainName, StringComparison.OrdinalIgnoreCase) AndAlso
                                Not controllers.Contains(host, StringComparer.OrdinalIgnoreCase) Then controllers.Add(host)
@@ -125,14 +126,6 @@ Namespace ARKAD60Support
                 Throw
             End Try
         End Sub
-
-        Private Shared Function DnsNameOfDN(dn As String) As String
-            Dim parts As New List(Of String)
-            For Each rdn As String In If(dn, "").Split(","c)
-                If rdn.Trim().StartsWith("DC=", StringComparison.OrdinalIgnoreCase) Then parts.Add(rdn.Trim().Substring(3))
-            Next
-            Return String.Join(".", parts)
-        End Function
 
         Private Sub Log(functionName As String, message As String)
             If String.IsNullOrEmpty(ErrorLogFileName) Then Return
