@@ -56,6 +56,11 @@ Namespace Pelvera.Windows.Management
         Public Sub Load()
             Dim node As XmlElement = FindEntry(LoadStore(), TargetName, Type)
             If node Is Nothing Then Throw New InvalidOperationException("No stored credential for " & TargetName)
+            ReadFrom(node)
+        End Sub
+
+        ''' <summary>Takes this entry's values from its element of the store.</summary>
+        Friend Sub ReadFrom(ByVal node As XmlElement)
             UserName = node.GetAttribute("UserName")
             Description = node.GetAttribute("Description")
             Persistence = CType([Enum].Parse(GetType(StoredCredentialPersistence), node.GetAttribute("Persistence")), StoredCredentialPersistence)
@@ -145,7 +150,7 @@ Namespace Pelvera.Windows.Management
                 Dim target As String = node.GetAttribute("TargetName")
                 If target.StartsWith(prefix, StringComparison.OrdinalIgnoreCase) AndAlso (filter.EndsWith("*") OrElse target.Length = prefix.Length) Then
                     Dim credential As New StoredCredential(target, CType([Enum].Parse(GetType(StoredCredentialType), node.GetAttribute("Type")), StoredCredentialType))
-                    credential.Load()
+                    credential.ReadFrom(node)
                     m_Credentials.Add(credential)
                 End If
             Next
