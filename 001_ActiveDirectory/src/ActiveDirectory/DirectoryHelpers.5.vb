@@ -720,7 +720,6 @@ ErrorHandler:
                     ARKADInstallDir = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.CommonApplicationData), "ARKAD", "9.x")
                 Finally
                     If fs IsNot Nothing Then
-                        fs.Flush()
                         fs.Close()
                         fs = Nothing
                     End If
