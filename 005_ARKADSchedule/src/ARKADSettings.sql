@@ -4,7 +4,11 @@
 -- Booleans are stored as 0/1. [Report Type], [Parameter Type] and the other INT columns are
 -- compared in the programs' SQL as unquoted numbers.
 
--- ARKADSchedule: one row per scheduled task; [Report Type] picks AD or Azure reports.
+-- ARKADSchedule: one row per scheduled task. [Report Type] is the kind of the task's reports, with
+-- the values of 001's Common.ReportTypeEnum: 0 Active Directory objects, 3 FSMO role holders
+-- (forest report), 4 AD object permissions, 5 built-in (security template) reports, 6 security
+-- permissions (AD summary), 7 quick reports, 10 custom LDAP queries, 12 Terminal Services. A task
+-- with no row in tblScheduledReports is an Azure task of ServerSettings.XML.
 CREATE TABLE [tblScheduleMain] (
     [Task Name] TEXT,
     [Report Type] INT

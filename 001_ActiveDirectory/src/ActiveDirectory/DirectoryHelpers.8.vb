@@ -166,12 +166,12 @@ Error_Handler:
     '-----------------------------------------------------------------------------
     'Procedure Name: ValueOrDefault
     'Purpose       : Purpose this procedure as the Nvl Function in Database
-    'Inputs        : varData As Object (By Ref)
-    '                strDefaultValue As String (By Ref)
+    'Inputs        : varData As Object (By Val)
+    '                strDefaultValue As String (By Val)
     'Outputs       : Return the strDefaultValue if varData is null
     'Created On    : 10 /7/08
     '-----------------------------------------------------------------------------
-    Public Function ValueOrDefault(ByRef varData As Object, ByRef strDefaultValue As String) As Object
+    Public Function ValueOrDefault(ByVal varData As Object, ByVal strDefaultValue As String) As Object
 
         ' Only DBNull is replaced. Nothing and every other value are returned unchanged, keeping
         ' their own type.

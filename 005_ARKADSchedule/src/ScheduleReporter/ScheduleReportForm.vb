@@ -3,8 +3,8 @@ Imports System.IO
 Imports System.IO.Packaging
 Imports System.Net.Mail
 Imports MelteRio
-Imports ARKADManager60.Support.Common
-Imports ARKADManager60.Support
+Imports ARKADCollectionCOM.Support.Common
+Imports ARKADCollectionCOM.Support
 Imports ARKADManager60
 Imports VB6 = Microsoft.VisualBasic.Compatibility.VB6
 
@@ -110,7 +110,7 @@ Partial Friend Class ScheduleReportForm
         ' No row in tblScheduledReports means the task may be an Azure task, defined only in
         ' ServerSettings.XML under the same task name.
         If iRecordcount = 0 Then
-            ARKADManager60.Support.Common.GetDataFromXML(CurrentPath("ServerSettings.XML", True), dtLocal, "tblConnectionMGRSettings")
+            ARKADCollectionCOM.Support.Common.GetDataFromXML(CurrentPath("ServerSettings.XML", True), dtLocal, "tblConnectionMGRSettings")
             ' When the XML settings can't be read into a table at all, End stops the whole
             ' process.
             If dtLocal IsNot Nothing Then
@@ -855,7 +855,7 @@ CleanUp:
             If OpenRecordSet(rs, "Select [Task Name], [Report ID], [Object Name], [Report Title] from tblScheduledReports where [Task Name] = " & Quotes(sTaskInfo.TaskName) & " and [Object Name] = " & Quotes(strADObjectName) & " and [Report Type] = " & udtReportType & " order by [Report ID]", cn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient) Then
                 Do While Not rs.EOF
                     strReportTitle = rs("Report Title").Value
-                    strReportName = Nvl(rs("Object Name").Value, "")
+                    strReportName = ValueOrDefault(rs("Object Name").Value, "")
 
                     SetDescription("Collecting data for " & strReportTitle & " report...")
                     objADObjectInfo = New ARKADManager60.QuickReports
@@ -1055,7 +1055,7 @@ CleanUp:
                         objTermServ = New ARKADManager60.TerminalServices(.DomainControllerName, .DomainName, .UserName, .Password)
                     End With
                     objTermServ.AppPath = sExportPath & "\"
-                    strReportID = Nvl(CStr(rs("Report ID").Value), "")
+                    strReportID = ValueOrDefault(CStr(rs("Report ID").Value), "")
                     objTermServ.ReportID = strReportID
                     ' The report ID is passed as both the object name and the report ID.
                     Call GetReportDatabaseName(sTaskInfo.DomainControllerName, udtReportType, strReportID, strReportID, strADObjectFolderName)
@@ -1209,7 +1209,7 @@ CleanUp:
                             ' Each entry is a pair {index, account name}: the first row gives {0,
                             ' ...}, the second {1, ...}. k is a Short, so more than 32767 rows
                             ' would overflow it.
-                            varDataList(k) = New Object() {k, Nvl(CStr(rs("Account Name").Value), "")}
+                            varDataList(k) = New Object() {k, ValueOrDefault(CStr(rs("Account Name").Value), "")}
                             ' This structure will directly update the values to class property   
                             k += CShort(1)
                             rs.MoveNext()
@@ -1426,9 +1426,9 @@ CleanUp:
                             Else
                                 .ExportReports = True
                             End If
-                            .ExportPath = Nvl(CStr(rs("Export Path").Value), "")
-                            .ExportFormat = Nvl(CStr(rs("Export Format").Value), "")
-                            .PrinterName = Nvl(CStr(rs("Printer").Value), String.Empty)
+                            .ExportPath = ValueOrDefault(CStr(rs("Export Path").Value), "")
+                            .ExportFormat = ValueOrDefault(CStr(rs("Export Format").Value), "")
+                            .PrinterName = ValueOrDefault(CStr(rs("Printer").Value), String.Empty)
                             ' Only the exact value "Yes" turns on the timestamp folder.
                             If CStr(rs("Create time stamp folder").Value) = "Yes" Then
                                 .ExportToTimeStampFolder = True
@@ -1441,13 +1441,13 @@ CleanUp:
                                 .EmailReport = False
                             Else
                                 .EmailReport = True
-                                .EMailAttachFormat = Nvl(rs("E-mail Format").Value, "")
-                                .EMailToAddress = Nvl(rs("To Address").Value, "")
-                                .EMailFromAddress = Nvl(rs("From Address").Value, "")
-                                .EMailSubjectText = Nvl(rs("Mail Subject").Value, "")
-                                .EMailBodyText = Nvl(rs("Mail Body Text").Value, "")
-                                .SMTPServerName = Nvl(rs("SMTP Server").Value, "")
-                                .EMailCanCompress = Nvl(rs("Is Zip Format").Value, "")
+                                .EMailAttachFormat = ValueOrDefault(rs("E-mail Format").Value, "")
+                                .EMailToAddress = ValueOrDefault(rs("To Address").Value, "")
+                                .EMailFromAddress = ValueOrDefault(rs("From Address").Value, "")
+                                .EMailSubjectText = ValueOrDefault(rs("Mail Subject").Value, "")
+                                .EMailBodyText = ValueOrDefault(rs("Mail Body Text").Value, "")
+                                .SMTPServerName = ValueOrDefault(rs("SMTP Server").Value, "")
+                                .EMailCanCompress = ValueOrDefault(rs("Is Zip Format").Value, "")
                             End If
 
                         End With
@@ -1487,9 +1487,9 @@ CleanUp:
                 If OpenRecordSet(objHostRecordSet, sSQL, ActiveConnection, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseClient) Then
                     If Not objHostRecordSet.EOF Then
                         With objTaskInfo
-                            .DomainName = Nvl(CStr(objHostRecordSet("Domain Name").Value), "")
-                            .DomainControllerName = Nvl(CStr(objHostRecordSet("Host Name").Value), "")
-                            .UserName = Nvl(CStr(objHostRecordSet("User Name").value), "")
+                            .DomainName = ValueOrDefault(CStr(objHostRecordSet("Domain Name").Value), "")
+                            .DomainControllerName = ValueOrDefault(CStr(objHostRecordSet("Host Name").Value), "")
+                            .UserName = ValueOrDefault(CStr(objHostRecordSet("User Name").value), "")
                         End With
                         ' Without a stored password, the user name is cleared, so the exporters
                         ' connect with empty credentials.
@@ -2341,7 +2341,9 @@ CleanUp:
 
                 Try
 
-                    smtp = New SmtpClient(strSMTPServer)
+                    ' The server may name its port as "host:port"; otherwise the SMTP port 25.
+                    smtp = New SmtpClient(strSMTPServer.Split(":"c)(0))
+                    If strSMTPServer.Contains(":") Then smtp.Port = CInt(strSMTPServer.Split(":"c)(1))
 
                     smtp.Send(mMessage)
 
