@@ -3,13 +3,20 @@ Imports ActiveDirectory
 
 ''' <summary>
 ''' What the report modules share with ComputerAccount: the folder that holds the report
-''' databases (AppPath), the application's data folder (AppInstallFolderPath), the enumeration
-''' database beside the report databases, and the tenant database of an Azure report.
+''' databases (AppPath), the application's data folder (AppInstallFolderPath), the domain
+''' controller and the account they connect with, the enumeration database beside the report
+''' databases, and the tenant database of an Azure report.
 ''' </summary>
 Public Class ADObjectInfoBase
 
     Private _AppPath As String
     Private m_InstallFolderPath As String
+
+    Public Property HostName As String
+    Public Property TargetHostName As String
+    Public Property DomainName As String
+    Public Property ConnectAsUser As String
+    Public Property ConnectAsPassword As String
 
     Public Property AppInstallFolderPath() As String
         Get

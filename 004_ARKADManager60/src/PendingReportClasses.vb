@@ -27,10 +27,6 @@ Public Class SiteLinkBridge : Inherits ADObjectInfoBase : End Class
 Public Class IntersiteTransport : Inherits ADObjectInfoBase : End Class
 
 Public Class ADSummaryReport : Inherits ADObjectInfoBase
-    Public Property HostName As String
-    Public Property DomainName As String
-    Public Property ConnectAsUser As String
-    Public Property ConnectAsPassword As String
     Public Function Collect(ByRef strCollectionStatus As String, ByVal strObjectName As String, ByVal strReportID As String, ByVal strDatabaseName As String, ByVal lngWndHandle As Integer, ByVal blnRefreshData As Boolean, ByVal IsScheduleMode As Boolean) As Boolean
         Throw New NotImplementedException()
     End Function
@@ -61,11 +57,6 @@ Public Class TerminalServices
 End Class
 
 Public Class QuickReports : Inherits ADObjectInfoBase
-    Public Property HostName As String
-    Public Property TargetHostName As String
-    Public Property DomainName As String
-    Public Property ConnectAsUser As String
-    Public Property ConnectAsPassword As String
     Public Function Collect(ByRef strCollectionStatus As String, ByVal strReportName As String, ByVal strReportID As String, ByVal strDatabaseName As String, ByVal lngWndHandle As Integer, ByVal blnRefreshData As Boolean, ByVal IsScheduleMode As Boolean) As Boolean
         Throw New NotImplementedException()
     End Function
@@ -97,11 +88,6 @@ Public Class BuiltinSecurityReportSelInfo
 End Class
 
 Public Class BuiltinSecurityReports : Inherits ADObjectInfoBase
-    Public Property HostName As String
-    Public Property TargetHostName As String
-    Public Property DomainName As String
-    Public Property ConnectAsUser As String
-    Public Property ConnectAsPassword As String
     Public Property BuiltinSecurityReportItemObject As BuiltinSecurityReportSelInfo
     Public Function Collect(ByRef strCollectionStatus As String, ByVal strObjectName As String, ByVal iReportType As Short, ByVal strDatabaseName As String, ByVal lngWndHandle As Integer, ByVal blnRefreshData As Boolean, ByVal IsScheduleMode As Boolean) As Boolean
         Throw New NotImplementedException()
