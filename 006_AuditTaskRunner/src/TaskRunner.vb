@@ -5,7 +5,7 @@ Imports System.Globalization
 Imports System.IO
 Imports System.Xml
 Imports System.Reflection
-Imports ARKADManager60.Support
+Imports ARKADCollectionCOM.Support
 Imports MelteRio
 Imports System.ComponentModel
 Imports System.Net
@@ -743,7 +743,7 @@ Public Class TaskRunner
                     objDataCollection.InitiateDataCollection(selectedSourceName, fromDate, toDate, selectedEvents, objXmlDetails.UserName, objXmlDetails.TenantName, objXmlDetails.TenantName, objXmlDetails.ApplicationId, objXmlDetails.RedirectUrl, objXmlDetails.UseMFA)
 
                 Catch ex As Exception
-                    Common.WriteToLog(0, ex.Message, strModName, "bgWorker_DoWork", "")
+                    WriteToLog(strModName, "bgWorker_DoWork", ex.Message, 0, "")
                 End Try
             Else
                 ' Order matters here. Recipients and events must be loaded before the query is
