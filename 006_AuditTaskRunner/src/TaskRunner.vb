@@ -42,7 +42,7 @@ Public Class TaskRunner
     ''' Captured once when the form is created, so every log write of this run goes to the same
     ''' TaskHistory subfolder.
     ''' </summary>
-    Private strTimeStamp As String = Date.Now.ToString("yyyyMMddhhmmss")
+    Private strTimeStamp As String = Date.Now.ToString("yyyyMMddHHmmss")
     Private strEndTime As String = String.Empty
     Private taskName As String = String.Empty
     Private strStartTime As String = Date.Now.ToString("MM/dd/yyyy HH:mm:ss", CultureInfo.InvariantCulture)
@@ -381,8 +381,8 @@ Public Class TaskRunner
 
             ' Milliseconds are dropped here, so the 23:59:59.059 end bound becomes 23:59:59 in
             ' the Jet date literal.
-            Dim FromDate As String = FromDateValue.ToString("yyyy-MM-dd HH:mm:ss")
-            Dim ToDate As String = ToDateValue.ToString("yyyy-MM-dd HH:mm:ss")
+            Dim FromDate As String = FromDateValue.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
+            Dim ToDate As String = ToDateValue.ToString("yyyy-MM-dd HH:mm:ss", CultureInfo.InvariantCulture)
 
             mstrSrcParam2 = String.Format("{0} - {1}", FromDateValue.ToShortDateString(), ToDateValue.ToShortDateString())
 
