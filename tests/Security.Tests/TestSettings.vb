@@ -1,4 +1,6 @@
 Imports System.IO
+Imports System.Runtime.Serialization.Formatters.Soap
+Imports ARKADCollectionCOM.Support
 
 ' The parts keep process-wide state (the credential store, report-export counters, the
 ' application folder), so the tests run one at a time.
@@ -57,4 +59,36 @@ Friend NotInheritable Class DcSettings
     Public Function AdsPath(dnOrRelative As String) As String
         Return "LDAP://" & Host & "/" & dnOrRelative
     End Function
+End Class
+
+''' <summary>
+''' A data folder for the programs in a temporary folder: ARKADCONFIGMANAGER.xml names it; this
+''' process reads that file directly, a program started from the test's output folder finds it
+''' through the install state beside the program.
+''' </summary>
+Friend NotInheritable Class TestDataFolder
+    Implements IDisposable
+
+    ''' <summary>The test's output folder, where the programs are.</summary>
+    Public Shared ReadOnly ProgramFolder As String = AppDomain.CurrentDomain.BaseDirectory
+    Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "data-" & Guid.NewGuid().ToString("N"))
+    ''' <summary>The data folder that ARKADCONFIGMANAGER.xml names.</summary>
+    Public ReadOnly Folder As String = Path.Combine(Root, "ARKAD")
+    Private ReadOnly installState As String = Path.Combine(ProgramFolder, "ARKADInstaller.InstallState")
+
+    Public Sub New()
+        Directory.CreateDirectory(Folder)
+        Dim nested As New Hashtable From {{"ProgramData", Root}}
+        Using stream As FileStream = IO.File.Create(installState)
+            Call New SoapFormatter().Serialize(stream, New Hashtable From {{"_reserved_nestedSavedStates", New IDictionary() {nested}}})
+        End Using
+        IO.File.WriteAllText(Path.Combine(Root, Common.CONFIG_FILE), "<ProductConfig><CommonAppDataPath>" & Folder & "</CommonAppDataPath></ProductConfig>")
+        Common.mstrAppdataConfigurationFilePath = Path.Combine(Root, Common.CONFIG_FILE)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        IO.File.Delete(installState)
+        Common.mstrAppdataConfigurationFilePath = String.Empty
+        Directory.Delete(Root, True)
+    End Sub
 End Class
