@@ -5,7 +5,6 @@ Imports System.IO.Compression
 Imports System.Reflection
 Imports System.Threading
 Imports System.Xml
-Imports Microsoft.VisualBasic.FileIO
 Imports ARKADCollectionCOM.Support
 Imports AuditTaskRunner
 
@@ -113,13 +112,7 @@ Public Class AuditTaskRunnerTests
         Dim rows As IEnumerable(Of String())
         Select Case Path.GetExtension(file)
             Case ".CSV"
-                Dim lines As New List(Of String())
-                Using parser As New TextFieldParser(file) With {.Delimiters = {","}, .HasFieldsEnclosedInQuotes = True}
-                    While Not parser.EndOfData
-                        lines.Add(parser.ReadFields())
-                    End While
-                End Using
-                rows = lines
+                rows = ReportServicesTests.CsvRows(file)
             Case ".HTML"
                 Using reader As XmlReader = XmlReader.Create(file, New XmlReaderSettings With {.DtdProcessing = DtdProcessing.Ignore})
                     rows = XDocument.Load(reader).Descendants("tr").Select(Function(tr) tr.Elements().Select(Function(c) c.Value).ToArray()).ToList()
