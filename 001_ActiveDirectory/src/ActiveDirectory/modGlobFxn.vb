@@ -245,9 +245,11 @@ Namespace ActiveDirectory
         Public Sub CreateSchemaAttributeCollectionTable(ByVal objCn As Object)
             ' This has no error handling, so a failure, such as the table already existing, passes
             ' to the caller. adExecuteNoRecords is used because the statement returns no rows.
-            ' DomainName holds at most 25 characters.
+            ' DomainName holds at most 25 characters. The attribute columns are those
+            ' SchemaAttributes.FillToDataBase writes and AttributeInfo.RetrieveAttributeDataFromDataBase reads.
             objCn.execute("Create table [tblSchemaAttributes] " & _
-                            "([DomainName] Text(25), [HostName] Text(255), [TargetHostName] Text(255), [Attribute Name] Text(255))", _
+                            "([DomainName] Text(25), [HostName] Text(255), [TargetHostName] Text(255), [Attribute LDAP Name] Text(255), " & _
+                            "[Attribute Common Name] Text(255), [Priority] Text(25), [IsInGlobalCatalog] Bit, [IsSingleValued] Bit, [Syntax] Long)", _
                             , ActiveDirectoryConstants.AdoExecuteOptions.adExecuteNoRecords)
         End Sub
 #End Region
