@@ -198,7 +198,8 @@ ErrorHandler:
             Try
 
 
-                colAttributes = GetAttributes(CollectionType, IsMandatoryPropertiesOnly)
+                ' The table is filled from the dictionary, which only CollectionTypeEnum.None gives.
+                colAttributes = GetAttributes(CollectionTypeEnum.None, IsMandatoryPropertiesOnly)
                 ' GetAttributes returns Nothing after it has already recorded status E and an
                 ' error row, so nothing is written to the table in that case.
                 If Not colAttributes Is Nothing Then
@@ -278,7 +279,7 @@ ErrorHandler:
                         If IsMandatoryPropertiesOnly = False Then
                             GrandTotalAttributes = OptinalCount + MandatoryCount
                         Else
-                            GrandTotalAttributes = OptinalCount
+                            GrandTotalAttributes = MandatoryCount
                         End If
 
 
