@@ -376,8 +376,8 @@ Namespace ARKADCollectionCOM.Schema
 
                 Cursor.Current = Cursors.WaitCursor
 
-                ' A status row is written only when consolidation reports success, so a False
-                ' result leaves no row. The cancel flag picks "D" or "C".
+                ' When consolidation reports success the cancel flag picks "D" or "C"; a failed
+                ' consolidation marks the run "E".
                 If ConsolidateToSingleTable(objDataSet) Then
 
                     If Not Me._blnIsCancelled Then
@@ -405,6 +405,13 @@ Namespace ARKADCollectionCOM.Schema
                     End If
 
                     objDataSet.Dispose()
+                Else
+                    Call SetReportCollectionStatus(Me._DomainName, _
+                                                   Me._ComputerName, _
+                                                   Me._strCoreReportID, _
+                                                   Me._ReportName, _
+                                                   Me._DataBasePath, _
+                                                   "E")
                 End If
 
                 Cursor.Current = Cursors.Default
@@ -762,9 +769,9 @@ L1:
                                                                   Me.DomainName)
 
 
-                            Call ExecuteSQLCommand(CurrentPath(Me.TemporaryDBPath), _
-                                                   "SELECT " & strSQL, _
-                                                   True)
+                            If Not ExecuteSQLCommand(CurrentPath(Me.TemporaryDBPath), _
+                                                     "SELECT " & strSQL, _
+                                                     True) Then Return False
 
                             ' Indexes the new intermediate table on the FQDN column, because the
                             ' next pass joins on that column.
@@ -817,11 +824,10 @@ L1:
                 objStatusUpdater.ReportProgress("Preparing final report...", _
                                                 "Please Wait...", 0)
 
-                Call ExecuteSQLCommand(CurrentPath(Me.TemporaryDBPath), _
-                                       strSQL, _
-                                       True)
-
-                Return True
+                ' False when a join or this copy failed, or no attribute table was stored.
+                Return ExecuteSQLCommand(CurrentPath(Me.TemporaryDBPath), _
+                                         strSQL, _
+                                         True)
 
             Catch objException As Exception
                 Call WriteToLog(Err.Number, _
@@ -1175,8 +1181,11 @@ L1:
         Private Sub CreateCollectionTable(ByRef dbResult As DataSet)
             ' One DataTable per attribute, named "tbl" plus CommonName, with the four shared
             ' columns and the attribute column. Columns added by name alone are of type String.
+            ' Each is made in the temporary database too, where StoreToDatabaseFromDataset fills it;
+            ' the attribute column takes the database type of the attribute's syntax.
             Dim attributekeyValuePair As KeyValuePair(Of String, ARKADCollectionCOM.Support.AttributeInfo)
             Dim dbTable As DataTable
+            If Not IO.File.Exists(Me.TemporaryDBPath) Then Call CreateMDB(Me.TemporaryDBPath)
             For Each attributekeyValuePair In Me._objAttributesInfo
                 dbTable = New DataTable(GetTempTableName(attributekeyValuePair.Value.CommonName))
                 With dbTable.Columns
@@ -1187,8 +1196,30 @@ L1:
                     .Add(attributekeyValuePair.Value.CommonName)
                 End With
                 dbResult.Tables.Add(dbTable)
+                Call ExecuteSQLCommand(Me.TemporaryDBPath, _
+                                       "CREATE TABLE " & Support.DataUtilities.GetBoundedWord(dbTable.TableName, Nothing) & _
+                                       " ([HostName] Text(255), [DomainName] Text(255), [Object Name] Text(255), [Fully qualified domain name of object] Text(255), " & _
+                                       Support.DataUtilities.GetBoundedWord(attributekeyValuePair.Value.CommonName, Nothing) & Space(1) & _
+                                       GetDataBaseColumnType(attributekeyValuePair.Value.Syntax) & ")", _
+                                       False)
             Next
         End Sub
+
+        ''' <summary>
+        ''' The Jet column type for an attribute syntax, from its database field type.
+        ''' </summary>
+        Private Function GetDataBaseColumnType(ByVal Syntax As System.DirectoryServices.ActiveDirectory.ActiveDirectorySyntax) As String
+            Select Case Support.AttributeInfo.GetDataBaseFieldType(Syntax, True)
+                Case Support.Common.ReportFieldTypeEnum.FieldTypeMemo
+                    Return "Memo"
+                Case Support.Common.ReportFieldTypeEnum.FieldTypeDate
+                    Return "Date"
+                Case Support.Common.ReportFieldTypeEnum.FieldTypeNumeric
+                    Return "Long"
+                Case Else
+                    Return "Text(255)"
+            End Select
+        End Function
 
         ''' <summary>
         ''' GetNewTableName strips this prefix again, so the two must stay in step.
