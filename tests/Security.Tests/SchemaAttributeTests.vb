@@ -89,11 +89,17 @@ Public Class SchemaAttributeTests
         Assert.Equal({"Error occured while collecting attributes for 'noSuchClass'"}, errors)
     End Sub
 
-    <Fact>
-    Public Sub CatalogueLoadsBackByLdapNameAndByCustomReport()
+    ''' <summary>The attributes of class user, stored by SchemaAttributes and loaded back.</summary>
+    Private Function UserCatalogue() As Dictionary(Of String, AttributeInfo)
         Assert.Equal("Done", CollectSchema("user"))
         Dim catalogue As Dictionary(Of String, AttributeInfo) = Nothing
         Assert.True(AttributeInfo.RetrieveAttributeDataFromDataBase(db, "tblSchemaAttributes", catalogue))
+        Return catalogue
+    End Function
+
+    <Fact>
+    Public Sub CatalogueLoadsBackByLdapNameAndByCustomReport()
+        Dim catalogue As Dictionary(Of String, AttributeInfo) = UserCatalogue()
         Assert.Equal(DirectoryHelpers.GetRecordCount("tblSchemaAttributes", db, ""), catalogue.Count)
         Dim phone As AttributeInfo = catalogue("telephoneNumber")
         Assert.Equal({"telephoneNumber", "Telephone-Number", "Optional"}, {phone.LDAPName, phone.CommonName, phone.Priority})
@@ -110,9 +116,7 @@ Public Class SchemaAttributeTests
 
     <Fact>
     Public Sub DynamicAttributesReportHasOneRowPerEnumeratedUserWithTheChosenAttributes()
-        Assert.Equal("Done", CollectSchema("user"))
-        Dim catalogue As Dictionary(Of String, AttributeInfo) = Nothing
-        Assert.True(AttributeInfo.RetrieveAttributeDataFromDataBase(db, "tblSchemaAttributes", catalogue))
+        Dim catalogue As Dictionary(Of String, AttributeInfo) = UserCatalogue()
         Dim chosen As New Dictionary(Of String, AttributeInfo)
         For Each name As String In {"telephoneNumber", "userAccountControl", "objectSid"}
             chosen(name) = catalogue(name)

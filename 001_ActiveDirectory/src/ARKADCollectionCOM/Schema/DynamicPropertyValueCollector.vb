@@ -406,12 +406,8 @@ Namespace ARKADCollectionCOM.Schema
 
                     objDataSet.Dispose()
                 Else
-                    Call SetReportCollectionStatus(Me._DomainName, _
-                                                   Me._ComputerName, _
-                                                   Me._strCoreReportID, _
-                                                   Me._ReportName, _
-                                                   Me._DataBasePath, _
-                                                   "E")
+                    ' The handler below logs this and marks the run "E".
+                    Throw New InvalidOperationException("The dynamic attributes were not consolidated into " & Me.ReportTableName)
                 End If
 
                 Cursor.Current = Cursors.Default
