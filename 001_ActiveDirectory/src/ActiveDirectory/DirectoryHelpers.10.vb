@@ -622,6 +622,13 @@ PROC_ERR:
             Case "foreignsecurityprincipal"
                 strDSNName = strHostName & "-" & strGUI_App_name & "-fsps.ark"
 
+            Case "startergpo"
+                strDSNName = strHostName & "-" & strGUI_App_name & "-startergpos.ark"
+
+            ' The other report classes that ARKADSchedule creates by object name.
+            Case "server", "ntdssite", "ntdsserver", "licensingsite", "sitelink", "sitelinkbridge", "connection", "intersitetransport"
+                strDSNName = strHostName & "-" & strGUI_App_name & "-" & LCase(strProgIDClassNameOfObject) & "s.ark"
+
             Case Else
                 strDSNName = String.Empty
                 BuildObjectReportFileName = False
