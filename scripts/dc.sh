@@ -49,6 +49,7 @@ provision() {
 # computers with several operating systems, a contact. GPOs and sites come with the domain.
 seed() {
     /usr/bin/python3 - "$CONF" "$REALM_LC" <<'PY'
+import struct
 import sys
 import ldb
 from samba.samdb import SamDB
@@ -92,6 +93,28 @@ for sam, given, sn, initials, where, title, dept, phone, disabled, last in users
         mods["lastLogon"] = last
     m = ldb.Message.from_dict(db, dict(dn=dn, **mods), ldb.FLAG_MOD_REPLACE)
     db.modify(m)
+
+# Terminal Services settings of jdoe, in userParameters as Terminal Services writes it (MS-TSTS
+# 2.3.1): 96 reserved bytes, "P", the count, then the lengths, name (UTF-16LE) and value (its
+# bytes as hex digits) of each property; the directory holds those bytes read as UTF-16LE text.
+# Samba takes userParameters only from a local modify, not over LDAP.
+def ts_parameters(props):
+    blob = " ".encode("utf-16-le") * 48 + "P".encode("utf-16-le") + struct.pack("<H", len(props))
+    for name, value in props:
+        raw = struct.pack("<I", value) if isinstance(value, int) else value.encode("ascii") + b"\0"
+        name, raw = name.encode("utf-16-le"), raw.hex().encode("ascii")
+        blob += struct.pack("<HHH", len(name), len(raw), 1) + name + raw
+    return blob.decode("utf-16-le").encode("utf-8")
+
+m = ldb.Message(ldb.Dn(db, "CN=John Doe,OU=East,OU=Sales," + base))
+m["userParameters"] = ldb.MessageElement(ts_parameters([
+    # flags: reconnect from the same client, end a broken session, client drives, default printer
+    ("CtxCfgPresent", 0xB00B1E55), ("CtxCfgFlags1", 0x0006A000), ("CtxShadow", 2),
+    # times in milliseconds: 60, 480 and 30 minutes
+    ("CtxMaxDisconnectionTime", 3600000), ("CtxMaxConnectionTime", 28800000), ("CtxMaxIdleTime", 1800000),
+    ("CtxWFProfilePath", r"\\srv01\profiles\jdoe"), ("CtxWFHomeDir", r"\\srv01\home\jdoe"), ("CtxWFHomeDirDrive", "H:"),
+    ("CtxInitialProgram", r"C:\Apps\crm.exe"), ("CtxWorkDirectory", r"C:\Apps")]), ldb.FLAG_MOD_REPLACE, "userParameters")
+db.modify(m)
 
 groups = [
     ("Sales Team", "OU=Sales", GTYPE_SECURITY_GLOBAL_GROUP, ["CN=John Doe,OU=East,OU=Sales", "CN=Bob White,OU=Sales"]),

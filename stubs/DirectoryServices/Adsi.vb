@@ -51,7 +51,7 @@ Namespace ActiveDs
     End Class
 
     ''' <summary>A bound directory object with its property cache (IADs).</summary>
-    Public Class AdsObject
+    Partial Public Class AdsObject
         Private ReadOnly mEntry As DirectoryEntry
 
         Friend Sub New(entry As DirectoryEntry)

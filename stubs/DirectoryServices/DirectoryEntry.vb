@@ -59,6 +59,13 @@ Namespace System.DirectoryServices
             End Get
         End Property
 
+        ''' <summary>The object's most specific class, e.g. "user".</summary>
+        Public ReadOnly Property SchemaClassName As String
+            Get
+                Return CType(NativeObject, Global.ActiveDs.AdsObject).Class
+            End Get
+        End Property
+
         ''' <summary>The ADSI object behind the entry (late-bound IADs members).</summary>
         Public ReadOnly Property NativeObject As Object
             Get
