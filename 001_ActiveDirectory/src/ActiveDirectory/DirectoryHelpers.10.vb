@@ -119,6 +119,16 @@ Partial Module DirectoryHelpers
                     WriteToLog(-1, "custom query name is empty", "ADManager-mGlob-DataCom", "GetReportDatabaseName")
                 End If
 
+            ElseIf ReportType = ReportTypeEnum.ReportTypeObjectBasedADSummary Then
+                ' One database a class for the AD summary reports. For example,
+                ' "dc1-arkadsum-groups.ark".
+                GetReportDatabaseName = BuildObjectReportFileName(strHostName, strProgIDClassNameOfObject, "arkadsum", strData)
+
+            ElseIf ReportType = ReportTypeEnum.ReportTypeTerminalServicesReport Then
+                ' For example, "dc1-terminalservice.ark".
+                strData = strHostName & "-" & DB_NAME_TERMINAL_SERVICE_DATABASE
+                GetReportDatabaseName = True
+
             ElseIf ReportType = ReportTypeEnum.ReportTypeObjectBasedPermissionsReport Then
                 'Permission report
 

@@ -37,5 +37,17 @@ L1:
         varErrorInfo(1) = strErrorDesc
         Resume L0
     End Function
+
+    ''' <summary>
+    ''' The LDAP path of the server's default naming context, "LDAP://server/DC=...". On failure
+    ''' the path is empty and varErrorInfo holds the error number and description.
+    ''' </summary>
+    Public Function GetDefaultNamingContext(ByVal strServerName As String, ByVal strUserName As String, ByVal strPassword As String, ByRef strDefaultNamingContext As String, ByRef varErrorInfo As Object) As Boolean
+        Dim strDefaultNC As Object = Nothing
+        strDefaultNamingContext = String.Empty
+        If Not GetNamingContextDistinguishedName(strServerName, strUserName, strPassword, "defaultNamingContext", strDefaultNC, varErrorInfo) Then Return False
+        strDefaultNamingContext = "LDAP://" & strServerName & "/" & strDefaultNC
+        Return True
+    End Function
 End Module
 End Namespace
