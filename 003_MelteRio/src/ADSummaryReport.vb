@@ -2,7 +2,7 @@ Imports Microsoft.VisualBasic
 Imports System
 Imports System.DirectoryServices
 Imports System.Management.Automation
-Imports EVRENOCollectionCOM60
+Imports ActiveDirectory
 
 
 ''' <summary>
@@ -53,7 +53,7 @@ Public Class ADSummaryReport
             m_AppPath = value
             ' The setter also changes the shared GlobalParam path, which affects every user of
             ' GlobalParam in the process, not only this instance.
-            EVRENOCollectionCOM60.GlobalParam.gstrAppPath = value
+            ActiveDirectoryConstants.gstrAppPath = value
         End Set
     End Property
 
@@ -249,7 +249,7 @@ ExitHandler:
         End If
 
         'write entry to log status table
-        EVRENOCollectionCOM60.DataCollectionDAO.SetReportCollectionStatus(m_DomainName, m_HostName, m_ReportID, strFinalLoggedDBName, m_strReportAuditDBName, strCollectionStatus)
+        DirectoryHelpers.SetReportCollectionStatus(m_DomainName, m_HostName, m_ReportID, strFinalLoggedDBName, m_strReportAuditDBName, strCollectionStatus)
 
         'Change the cursor
         System.Windows.Forms.Cursor.Current = Windows.Forms.Cursors.WaitCursor
@@ -325,17 +325,17 @@ ExitHandler:
         objProcessingDlg.EnableCancelButton(True)
 
         'open the connection
-        If (EVRENOCollectionCOM60.DataCollectionDAO.OpenConnection(objConn, strReportTableName)) Then
+        If (DirectoryHelpers.OpenConnection(objConn, strReportTableName)) Then
             'Create the sql
             strSQL = "SELECT * FROM " & m_ReportTableName & " WHERE 1=2"
             ' The WHERE 1=2 condition matches no rows, so the recordset opens empty and serves
             ' only to AddNew rows with the table's columns. Existing report rows are neither read
             ' nor changed.
-            If (EVRENOCollectionCOM60.DataCollectionDAO.OpenRecordSet(objRS, strSQL, objConn, GlobalParam.CursorTypeEnum.adOpenForwardOnly, GlobalParam.LockTypeEnum.adLockOptimistic, GlobalParam.CursorLocationEnum.adUseServer)) Then
+            If (DirectoryHelpers.OpenRecordSet(objRS, strSQL, objConn, CursorType.adOpenForwardOnly, LockType.adLockOptimistic, AdoUseLocation.adUseServer)) Then
 
                 'Get the ldap path
 
-                If GetDefaultNamingContext(m_HostName, m_strConnectAs, m_ConnectAsPassword, strLDAPPath, Nothing) Then
+                If GetDefaultNamingContext(m_HostName, m_strConnectAs, m_ConnectAsPassword, strLDAPPath, vErrorSource) Then
                     'Build the Array of Filter expression
                     asFilterString = {"(Objectcategory=foreignsecurityprincipal);Foreign Security Principals", _
                                       "(Objectcategory=OrganizationalUnit);Organizational Units", _
@@ -369,7 +369,7 @@ ExitHandler:
                         End If
 
                         'if there are any events in the queue, do them
-                        If (GlobalParam.GetInputState() <> False) Then
+                        If (ActiveDirectoryConstants.GetInputState() <> False) Then
                             ' Pending window messages are pumped only when input is queued. This
                             ' lets the dialog's Cancel click raise the event that sets
                             ' m_blnIsCancelled. The flag is checked only between categories, so a
@@ -426,7 +426,7 @@ ExitHandler:
                         ' A failed row is logged and discarded with CancelUpdate, and the loop
                         ' continues with the next category. One bad row does not stop the report.
                         If Err.Number <> 0 Then
-                            EVRENOCollectionCOM60.DataCollectionDAO.WriteToLog(Err.Number, Err.Description, CLASS_NAME, GetReportName(m_ObjectClassName, m_ReportID))
+                            DirectoryHelpers.WriteToLog(Err.Number, Err.Description, CLASS_NAME, GetReportName(m_ObjectClassName, m_ReportID))
                             objRS.CancelUpdate()
                         End If
                         lInfoCategory = 0
@@ -439,7 +439,7 @@ ExitHandler:
                 Else
 
                     'log the error message
-                    EVRENOCollectionCOM60.DataCollectionDAO.SetErrorInfo(m_strReportAuditDBName, _
+                    DirectoryHelpers.SetErrorInfo(m_strReportAuditDBName, _
                                   m_HostName, _
                                   m_HostName, _
                                   m_ReportID, _
@@ -449,7 +449,7 @@ ExitHandler:
                                   CLASS_NAME, _
                                   GetReportName(m_ObjectClassName, m_ReportID))
 
-                    If EVRENOCollectionCOM60.DataCollectionDAO.IsCriticalErrorCode(vErrorSource(0)) Then
+                    If DirectoryHelpers.IsCriticalErrorCode(vErrorSource(0)) Then
                     End If
 
                     If Not IsNothing(vErrorSource) Then
@@ -463,8 +463,8 @@ ExitHandler:
         End If
 
         'close the record set and connection and clean the mem
-        EVRENOCollectionCOM60.DataCollectionDAO.CloseRecordset(objRS, True)
-        EVRENOCollectionCOM60.DataCollectionDAO.CloseConnection(objConn)
+        DirectoryHelpers.CloseRecordset(objRS, True)
+        DirectoryHelpers.CloseConnection(objConn)
         If Not IsNothing(vErrorSource) Then
             vErrorSource = Nothing
         End If
@@ -520,12 +520,12 @@ ExitHandler:
         objProcessingDlg.EnableCancelButton(True)
 
         'open the connection
-        If (EVRENOCollectionCOM60.DataCollectionDAO.OpenConnection(objConn, strReportTableName)) Then
+        If (DirectoryHelpers.OpenConnection(objConn, strReportTableName)) Then
             'Create the sql
             strSQL = "SELECT * FROM " & m_ReportTableName & " WHERE 1=2"
-            If (EVRENOCollectionCOM60.DataCollectionDAO.OpenRecordSet(objRS, strSQL, objConn, GlobalParam.CursorTypeEnum.adOpenForwardOnly, GlobalParam.LockTypeEnum.adLockOptimistic, GlobalParam.CursorLocationEnum.adUseServer)) Then
+            If (DirectoryHelpers.OpenRecordSet(objRS, strSQL, objConn, CursorType.adOpenForwardOnly, LockType.adLockOptimistic, AdoUseLocation.adUseServer)) Then
                 'Get the ldap path
-                If GetDefaultNamingContext(m_HostName, m_strConnectAs, m_ConnectAsPassword, strLDAPPath, Nothing) Then
+                If GetDefaultNamingContext(m_HostName, m_strConnectAs, m_ConnectAsPassword, strLDAPPath, vErrorSource) Then
                     strFilterString = "(objectCategory=OrganizationalUnit)"
 
                     strObjectCategory = String.Empty
@@ -542,7 +542,7 @@ ExitHandler:
 
                     ' Queued input is processed once before the OU search starts, and then again
                     ' for each OU in the loop below.
-                    If (GlobalParam.GetInputState() <> False) Then
+                    If (ActiveDirectoryConstants.GetInputState() <> False) Then
                         System.Windows.Forms.Application.DoEvents()
                     End If
                     'Show the object category in the label
@@ -565,7 +565,7 @@ ExitHandler:
                         End If
 
                         'if there are any events in the queue, do them
-                        If (GlobalParam.GetInputState() <> False) Then
+                        If (ActiveDirectoryConstants.GetInputState() <> False) Then
                             System.Windows.Forms.Application.DoEvents()
                         End If
                         strObjectNameForProgress = sr.Properties("Name")(0).ToString()
@@ -681,7 +681,7 @@ ExitHandler:
 
                         objRS.Update()
                         If Err.Number <> 0 Then
-                            EVRENOCollectionCOM60.DataCollectionDAO.WriteToLog(Err.Number, Err.Description, CLASS_NAME, GetReportName(m_ObjectClassName, m_ReportID))
+                            DirectoryHelpers.WriteToLog(Err.Number, Err.Description, CLASS_NAME, GetReportName(m_ObjectClassName, m_ReportID))
                             objRS.CancelUpdate()
                         End If
 
@@ -694,7 +694,7 @@ ExitHandler:
                 Else
 
                     'log the error message
-                    EVRENOCollectionCOM60.DataCollectionDAO.SetErrorInfo(m_strReportAuditDBName, _
+                    DirectoryHelpers.SetErrorInfo(m_strReportAuditDBName, _
                                   m_HostName, _
                                   m_HostName, _
                                   m_ReportID, _
@@ -704,7 +704,7 @@ ExitHandler:
                                   CLASS_NAME, _
                                   GetReportName(m_ObjectClassName, m_ReportID))
 
-                    If EVRENOCollectionCOM60.DataCollectionDAO.IsCriticalErrorCode(vErrorSource(0)) Then
+                    If DirectoryHelpers.IsCriticalErrorCode(vErrorSource(0)) Then
                     End If
 
                     If Not IsNothing(vErrorSource) Then
@@ -719,8 +719,8 @@ ExitHandler:
 
         'close the record set and connection and clean the mem
 
-        EVRENOCollectionCOM60.DataCollectionDAO.CloseRecordset(objRS, True)
-        EVRENOCollectionCOM60.DataCollectionDAO.CloseConnection(objConn)
+        DirectoryHelpers.CloseRecordset(objRS, True)
+        DirectoryHelpers.CloseConnection(objConn)
         If Not IsNothing(vErrorSource) Then
             vErrorSource = Nothing
         End If
@@ -768,12 +768,12 @@ ExitHandler:
         objProcessingDlg.EnableCancelButton(True)
 
         'open the connection
-        If (EVRENOCollectionCOM60.DataCollectionDAO.OpenConnection(objConn, strReportTableName)) Then
+        If (DirectoryHelpers.OpenConnection(objConn, strReportTableName)) Then
             'Create the sql
             strSQL = "SELECT * FROM " & m_ReportTableName & " WHERE 1=2"
-            If (EVRENOCollectionCOM60.DataCollectionDAO.OpenRecordSet(objRS, strSQL, objConn, GlobalParam.CursorTypeEnum.adOpenForwardOnly, GlobalParam.LockTypeEnum.adLockOptimistic, GlobalParam.CursorLocationEnum.adUseServer)) Then
+            If (DirectoryHelpers.OpenRecordSet(objRS, strSQL, objConn, CursorType.adOpenForwardOnly, LockType.adLockOptimistic, AdoUseLocation.adUseServer)) Then
                 'Get the ldap path
-                If GetDefaultNamingContext(m_HostName, m_strConnectAs, m_ConnectAsPassword, strLDAPPath, Nothing) Then
+                If GetDefaultNamingContext(m_HostName, m_strConnectAs, m_ConnectAsPassword, strLDAPPath, vErrorSource) Then
                     'Build the Array of Filter expression
                     asFilterString = "(objectCategory=group)"
                     strObjectClass = String.Empty
@@ -790,7 +790,7 @@ ExitHandler:
                     de.RefreshCache(New String() {"primaryGroupToken"})
                     objDESearcher.PageSize = 1000
 
-                    If (GlobalParam.GetInputState() <> False) Then
+                    If (ActiveDirectoryConstants.GetInputState() <> False) Then
                         System.Windows.Forms.Application.DoEvents()
                     End If
 
@@ -816,7 +816,7 @@ ExitHandler:
                         End If
 
                         'if there are any events in the queue, do them
-                        If (GlobalParam.GetInputState() <> False) Then
+                        If (ActiveDirectoryConstants.GetInputState() <> False) Then
                             System.Windows.Forms.Application.DoEvents()
                         End If
                         strObjectNameForProgress = sr.Properties("name")(0).ToString()
@@ -854,12 +854,12 @@ ExitHandler:
                                 End If
 
                                 'if there are any events in the queue, do them
-                                If (GlobalParam.GetInputState() <> False) Then
+                                If (ActiveDirectoryConstants.GetInputState() <> False) Then
                                     System.Windows.Forms.Application.DoEvents()
                                 End If
 
                                 ''Binding the AD Object
-                                If EVRENOCollectionCOM60.DataCollectionDAO.ADsOpenObject("LDAP://" & m_HostName & "/" & member, m_ConnectAsUser, m_ConnectAsPassword, objMemberEntry, Nothing) Then
+                                If DirectoryHelpers.ADsOpenObject("LDAP://" & m_HostName & "/" & member, m_ConnectAsUser, m_ConnectAsPassword, objMemberEntry, Nothing) Then
                                     ' The object class is compared case-insensitively against the
                                     ' four class names the report counts.
                                     strObjectClass = objMemberEntry.Class()
@@ -908,7 +908,7 @@ ExitHandler:
 
                         objRS.Update()
                         If Err.Number <> 0 Then
-                            EVRENOCollectionCOM60.DataCollectionDAO.WriteToLog(Err.Number, Err.Description, CLASS_NAME, GetReportName(m_ObjectClassName, m_ReportID))
+                            DirectoryHelpers.WriteToLog(Err.Number, Err.Description, CLASS_NAME, GetReportName(m_ObjectClassName, m_ReportID))
                             objRS.CancelUpdate()
                         End If
 
@@ -920,7 +920,7 @@ ExitHandler:
                 Else
 
                     'log the error message
-                    EVRENOCollectionCOM60.DataCollectionDAO.SetErrorInfo(m_strReportAuditDBName, _
+                    DirectoryHelpers.SetErrorInfo(m_strReportAuditDBName, _
                                   m_HostName, _
                                   m_HostName, _
                                   m_ReportID, _
@@ -930,7 +930,7 @@ ExitHandler:
                                   CLASS_NAME, _
                                   GetReportName(m_ObjectClassName, m_ReportID))
 
-                    If EVRENOCollectionCOM60.DataCollectionDAO.IsCriticalErrorCode(vErrorSource(0)) Then
+                    If DirectoryHelpers.IsCriticalErrorCode(vErrorSource(0)) Then
                     End If
 
                     If Not IsNothing(vErrorSource) Then
@@ -944,8 +944,8 @@ ExitHandler:
 
         'close the record set and connection and clean the mem
 
-        EVRENOCollectionCOM60.DataCollectionDAO.CloseRecordset(objRS, True)
-        EVRENOCollectionCOM60.DataCollectionDAO.CloseConnection(objConn)
+        DirectoryHelpers.CloseRecordset(objRS, True)
+        DirectoryHelpers.CloseConnection(objConn)
         If Not IsNothing(vErrorSource) Then
             vErrorSource = Nothing
         End If
@@ -1034,12 +1034,12 @@ ExitHandler:
         objProcessingDlg.EnableCancelButton(True)
 
         'open the connection
-        If (EVRENOCollectionCOM60.DataCollectionDAO.OpenConnection(objConn, strReportTableName)) Then
+        If (DirectoryHelpers.OpenConnection(objConn, strReportTableName)) Then
             'Create the sql
             strSQL = "SELECT * FROM " & m_ReportTableName & " WHERE 1=2"
-            If (EVRENOCollectionCOM60.DataCollectionDAO.OpenRecordSet(objRS, strSQL, objConn, GlobalParam.CursorTypeEnum.adOpenForwardOnly, GlobalParam.LockTypeEnum.adLockOptimistic, GlobalParam.CursorLocationEnum.adUseServer)) Then
+            If (DirectoryHelpers.OpenRecordSet(objRS, strSQL, objConn, CursorType.adOpenForwardOnly, LockType.adLockOptimistic, AdoUseLocation.adUseServer)) Then
                 'Get the ldap path
-                If GetDefaultNamingContext(m_HostName, m_strConnectAs, m_ConnectAsPassword, strLDAPPath, Nothing) Then
+                If GetDefaultNamingContext(m_HostName, m_strConnectAs, m_ConnectAsPassword, strLDAPPath, vErrorSource) Then
                     'Build the Array of Filter expression
                     asFilterString = {"(objectCategory=group);Groups", _
                                       "(&(objectCategory=group)(groupType:1.2.840.113556.1.4.803:=2147483648));Security Groups", _
@@ -1068,7 +1068,7 @@ ExitHandler:
                         End If
 
                         'if there are any events in the queue, do them
-                        If (GlobalParam.GetInputState() <> False) Then
+                        If (ActiveDirectoryConstants.GetInputState() <> False) Then
                             System.Windows.Forms.Application.DoEvents()
                         End If
 
@@ -1125,7 +1125,7 @@ ExitHandler:
 
                         objRS.Update()
                         If Err.Number <> 0 Then
-                            EVRENOCollectionCOM60.DataCollectionDAO.WriteToLog(Err.Number, Err.Description, CLASS_NAME, GetReportName(m_ObjectClassName, m_ReportID))
+                            DirectoryHelpers.WriteToLog(Err.Number, Err.Description, CLASS_NAME, GetReportName(m_ObjectClassName, m_ReportID))
                             objRS.CancelUpdate()
                         End If
 
@@ -1140,7 +1140,7 @@ ExitHandler:
                 Else
 
                     'log the error message
-                    EVRENOCollectionCOM60.DataCollectionDAO.SetErrorInfo(m_strReportAuditDBName, _
+                    DirectoryHelpers.SetErrorInfo(m_strReportAuditDBName, _
                                   m_HostName, _
                                   m_HostName, _
                                   m_ReportID, _
@@ -1150,7 +1150,7 @@ ExitHandler:
                                   CLASS_NAME, _
                                   GetReportName(m_ObjectClassName, m_ReportID))
 
-                    If EVRENOCollectionCOM60.DataCollectionDAO.IsCriticalErrorCode(vErrorSource(0)) Then
+                    If DirectoryHelpers.IsCriticalErrorCode(vErrorSource(0)) Then
                     End If
 
                     If Not IsNothing(vErrorSource) Then
@@ -1165,8 +1165,8 @@ ExitHandler:
 
         'close the record set and connection and clean the mem
 
-        EVRENOCollectionCOM60.DataCollectionDAO.CloseRecordset(objRS, True)
-        EVRENOCollectionCOM60.DataCollectionDAO.CloseConnection(objConn)
+        DirectoryHelpers.CloseRecordset(objRS, True)
+        DirectoryHelpers.CloseConnection(objConn)
         If Not IsNothing(vErrorSource) Then
             vErrorSource = Nothing
         End If
@@ -1205,14 +1205,14 @@ ExitHandler:
         objProcessingDlg.EnableCancelButton(True)
 
         'open the connection
-        If (EVRENOCollectionCOM60.DataCollectionDAO.OpenConnection(objConn, strReportTableName)) Then
+        If (DirectoryHelpers.OpenConnection(objConn, strReportTableName)) Then
             'Create the sql
             strSQL = "SELECT * FROM " & m_ReportTableName & " WHERE 1=2"
-            If (EVRENOCollectionCOM60.DataCollectionDAO.OpenRecordSet(objRS, strSQL, objConn, GlobalParam.CursorTypeEnum.adOpenForwardOnly, GlobalParam.LockTypeEnum.adLockOptimistic, GlobalParam.CursorLocationEnum.adUseServer)) Then
+            If (DirectoryHelpers.OpenRecordSet(objRS, strSQL, objConn, CursorType.adOpenForwardOnly, LockType.adLockOptimistic, AdoUseLocation.adUseServer)) Then
 
                 'Get the ldap path
 
-                If GetDefaultNamingContext(m_HostName, m_strConnectAs, m_ConnectAsPassword, strLDAPPath, Nothing) Then
+                If GetDefaultNamingContext(m_HostName, m_strConnectAs, m_ConnectAsPassword, strLDAPPath, vErrorSource) Then
 
                     strObjectClass = String.Empty
 
@@ -1252,7 +1252,7 @@ ExitHandler:
                         End If
 
                         'if there are any events in the queue, do them
-                        If (GlobalParam.GetInputState() <> False) Then
+                        If (ActiveDirectoryConstants.GetInputState() <> False) Then
                             System.Windows.Forms.Application.DoEvents()
                         End If
 
@@ -1291,7 +1291,7 @@ ExitHandler:
 
                         objRS.Update()
                         If Err.Number <> 0 Then
-                            EVRENOCollectionCOM60.DataCollectionDAO.WriteToLog(Err.Number, Err.Description, CLASS_NAME, GetReportName(m_ObjectClassName, m_ReportID))
+                            DirectoryHelpers.WriteToLog(Err.Number, Err.Description, CLASS_NAME, GetReportName(m_ObjectClassName, m_ReportID))
                             objRS.CancelUpdate()
                         End If
 
@@ -1305,7 +1305,7 @@ ExitHandler:
                     OS_filter = Nothing
                 Else
                     'log the error message
-                    EVRENOCollectionCOM60.DataCollectionDAO.SetErrorInfo(m_strReportAuditDBName, _
+                    DirectoryHelpers.SetErrorInfo(m_strReportAuditDBName, _
                                                           m_HostName, _
                                                           m_HostName, _
                                                           m_ReportID, _
@@ -1315,7 +1315,7 @@ ExitHandler:
                                                           CLASS_NAME, _
                                                           GetReportName(m_ObjectClassName, m_ReportID))
 
-                    If EVRENOCollectionCOM60.DataCollectionDAO.IsCriticalErrorCode(vErrorSource(0)) Then
+                    If DirectoryHelpers.IsCriticalErrorCode(vErrorSource(0)) Then
                     End If
 
                     If Not IsNothing(vErrorSource) Then
@@ -1330,8 +1330,8 @@ ExitHandler:
 
         'close the record set and connection and clean the mem
 
-        EVRENOCollectionCOM60.DataCollectionDAO.CloseRecordset(objRS, True)
-        EVRENOCollectionCOM60.DataCollectionDAO.CloseConnection(objConn)
+        DirectoryHelpers.CloseRecordset(objRS, True)
+        DirectoryHelpers.CloseConnection(objConn)
         If Not IsNothing(vErrorSource) Then
             vErrorSource = Nothing
         End If
@@ -1364,7 +1364,7 @@ ExitHandler:
         objADsearch.PageSize = 1000
 
         For Each ugch As String In Strarr
-            If (GlobalParam.GetInputState() <> False) Then
+            If (ActiveDirectoryConstants.GetInputState() <> False) Then
                 System.Windows.Forms.Application.DoEvents()
             End If
             ugch = ugch.Remove(ugch.IndexOf(";"))

@@ -1,7 +1,8 @@
-Imports EVRENOCollectionCOM.Support
-Imports EVRENOCollectionCOM.Support.Common
+Imports ARKADCollectionCOM.Support
+Imports ARKADCollectionCOM.Support.Common
 Imports System.DirectoryServices.AccountManagement
 Imports System.ComponentModel
+Imports ActiveDirectory
 
 Public Class AccountSearch
     ''' <summary>
@@ -19,9 +20,9 @@ Public Class AccountSearch
     Dim mstrReportTableName As String
     Dim mstrReportID As String
     Dim mstrReportName As String
-    Dim mobjAccountToSearch As EVRENOCollectionCOM.Support.Common.AccountType
+    Dim mobjAccountToSearch As ARKADCollectionCOM.Support.Common.AccountType
     Dim mlstSearchFilter As List(Of String())
-    Friend WithEvents objProcessingDlg As frmProgressBar
+    Friend WithEvents objProcessingDlg As ARKADUIUtilsCOM60.ProgressDlg
     Dim workerProcessDetailInfo As ProcessDetailInfo
     Dim worker As BackgroundWorker
     Dim mlongTotalObjects As Long = 0
@@ -151,16 +152,18 @@ Public Class AccountSearch
     ''' </remarks>
     Public Function CollectData(ByRef strCollectionStatus As String, ByRef lngWndHandle As Integer, ByVal blnRefreshData As Boolean, ByVal IsScheduleMode As Boolean) As Boolean
         'Initialize the Progress Bar for Background Option
-        objProcessingDlg = New frmProgressBar()
+        objProcessingDlg = New ARKADUIUtilsCOM60.ProgressDlg()
         ' The dialog receives this object as its data collector. Its cancel button starts hidden
         ' and disabled.
-        Dim tempProgress As New clsProgressBar
+        Dim tempProgress As New ProgressDialog
         tempProgress.IncludeProgressBar = True
         objProcessingDlg.ProgressDialog = tempProgress
         objProcessingDlg.DataCollectorObject = Me
         objProcessingDlg.ShowCancelButton(False)
         objProcessingDlg.CancelButtonEnabled = False
         objProcessingDlg.ShowDialog(False)
+        strCollectionStatus = GetReportStatusForPowerSearch(ReportTableName, DataBasePath, mstrDomainName, mstrDCName)
+        Return strCollectionStatus = "Done"
     End Function
 
     ''' <summary>
@@ -210,7 +213,7 @@ Public Class AccountSearch
                 objPrincipalCtx = Nothing
             End If
         Catch ex As Exception
-            Call WriteToLog(Err.Number, ex.Message(), CLASS_NAME, "PrepareReport")
+            Call DirectoryHelpers.WriteToLog(Err.Number, ex.Message(), CLASS_NAME, "PrepareReport")
             ' Any failure that reaches this point marks the whole report with status "E", even if
             ' some rows were already written.
             Call SetReportCollectionStatusForPowerSearch(mstrDomainName, mstrDCName, DataBasePath, ReportTableName, "E")
@@ -250,7 +253,7 @@ Public Class AccountSearch
                     objToSearch = objADComputer
                     Return True
 
-                Case AccountType.users
+                Case AccountType.User
 
                     If objADUser Is Nothing Then
                         objADUser = New UserPrincipal(objPrincipalCtx)
@@ -261,7 +264,7 @@ Public Class AccountSearch
                     objToSearch = objADUser
                     Return True
 
-                Case AccountType.Groups
+                Case AccountType.Group
 
                     If objADGroup Is Nothing Then
                         objADGroup = New GroupPrincipal(objPrincipalCtx)
@@ -278,7 +281,7 @@ Public Class AccountSearch
 
             End Select
         Catch ex As Exception
-            Call WriteToLog(Err.Number, ex.Message(), CLASS_NAME, "AssignFilterForSearch")
+            Call DirectoryHelpers.WriteToLog(Err.Number, ex.Message(), CLASS_NAME, "AssignFilterForSearch")
             Return False
         End Try
     End Function
@@ -411,7 +414,7 @@ Public Class AccountSearch
                     objectToSearch.AdvancedSearchFilter.AccountLockoutTime(Convert.ToDateTime(strToBeFiltered).ToUniversalTime(), enmLockOutOperator)
             End Select
         Catch ex As Exception
-            Call WriteToLog(Err.Number, ex.Message(), CLASS_NAME, "AssignAppropriateFilter")
+            Call DirectoryHelpers.WriteToLog(Err.Number, ex.Message(), CLASS_NAME, "AssignAppropriateFilter")
             Return False
         End Try
         Return True
@@ -445,13 +448,13 @@ Public Class AccountSearch
                     If objDBConnection.State Then
                         ' The condition 1=2 returns no rows. The recordset is opened only to give
                         ' AddNew the table's columns, so nothing already in the table is read.
-                        OpenRecordSet(rsDest, "Select * from " & ReportTableName & " where 1=2", objDBConnection, Common.CursorTypeEnum.adOpenForwardOnly, Common.LockTypeEnum.adLockOptimistic, Common.CursorLocationEnum.adUseServer)
+                        OpenRecordSet(rsDest, "Select * from " & ReportTableName & " where 1=2", objDBConnection, CursorType.adOpenForwardOnly, LockType.adLockOptimistic, AdoUseLocation.adUseServer)
                         InsertAccountSearchData(rsDest, results)
                     End If
                 End If
             End If
         Catch ex As Exception
-            Call WriteToLog(Err.Number, ex.Message(), CLASS_NAME, "EnumerateAccountSearchResult")
+            Call DirectoryHelpers.WriteToLog(Err.Number, ex.Message(), CLASS_NAME, "EnumerateAccountSearchResult")
         End Try
         ' Both closes sit outside the Try so they run after a failure too, including when the
         ' recordset or connection was never opened.
@@ -544,7 +547,7 @@ Public Class AccountSearch
                         SetErrorInfo(DataBasePath, mstrDCName, mstrDCName, ReportTableName, objComputerItem.Name, Err.Number, ex.Message(), CLASS_NAME, "PrepareReport")
                     End Try
                 Next
-            Case AccountType.users
+            Case AccountType.User
                 For Each obj In results
                     objUserItem = obj
                     Try
@@ -614,7 +617,7 @@ Public Class AccountSearch
                         SetErrorInfo(DataBasePath, mstrDCName, mstrDCName, ReportTableName, objUserItem.Name, Err.Number, ex.Message(), CLASS_NAME, "PrepareReport")
                     End Try
                 Next
-            Case AccountType.Groups
+            Case AccountType.Group
                 For Each obj In results
                     objGroupItem = obj
                     Try

@@ -1,4 +1,5 @@
-Imports EVRENOCollectionCOM.Support
+Imports ARKADCollectionCOM.Support
+Imports ActiveDirectory
 Imports System.DirectoryServices.AccountManagement
 Imports System.DirectoryServices
 Imports System.DirectoryServices.ActiveDirectory
@@ -57,7 +58,7 @@ Public Class TerminalServices
         Set(ByVal value As String)
             ' This sets a shared application path for the whole support library, not just this
             ' instance.
-            EVRENOCollectionCOM.AppInfo.gstrAppPath = value
+            ActiveDirectoryConstants.gstrAppPath = value
         End Set
     End Property
 
@@ -97,7 +98,7 @@ Public Class TerminalServices
 
         objStatusUpdaterInfo.DataCollectorObject = Me
         objStatusUpdaterInfo.CallBackProcedureName = strCallBackProcedure
-        objStatusUpdaterInfo.StatusUpdaterType = EVRENOCollectionCOM.Support.Common.StatusUpdaterTypeEnum.SingleProgressBar
+        objStatusUpdaterInfo.StatusUpdaterType = Common.StatusUpdaterTypeEnum.ShowProgressBarWithPercentage
         objStatusUpdaterInfo.IsCancelButtonNeeded = True
         ' In schedule mode the status updater runs synchronously.
         objStatusUpdaterInfo.ISSynchronousMode = IsScheduleMode
@@ -176,9 +177,9 @@ Public Class TerminalServices
                                 If OpenRecordSet(objRecordset, _
                                                  String.Format("Select * From [{0}] Where 1=2", strTableName), _
                                                  objConnection, _
-                                                 ADODB.CursorTypeEnum.adOpenDynamic, _
-                                                 ADODB.LockTypeEnum.adLockPessimistic, _
-                                                 ADODB.CursorLocationEnum.adUseServer) = True Then
+                                                 CursorType.adOpenDynamic, _
+                                                 LockType.adLockPessimistic, _
+                                                 AdoUseLocation.adUseServer) = True Then
 
                                     'Initialize the counter
                                     intCounter = 0
