@@ -778,7 +778,7 @@ CleanUp:
                     strReportTitle = rs("Report Title").Value
 
                     SetDescription("Collecting data for " & strReportTitle & " report...")
-                    objADObjectInfo = New ADSummaryReport
+                    objADObjectInfo = New ARKADManager60.ADSummaryReport
                     objADObjectInfo.AppPath = strExportPath & "\"
                     objADObjectInfo.AppInstallFolderPath = CurrentPath("", True)
                     Call GetReportDatabaseName(sTaskInfo.DomainControllerName, udtReportType, rs("Object Name").Value, "", strADObjectFolderName)
