@@ -214,7 +214,7 @@ Public Class DirectoryTests
         Return db
     End Function
 
-    Private Shared Function Rows(db As String, sql As String, ParamArray columns As String()) As List(Of String)
+    Friend Shared Function Rows(db As String, sql As String, ParamArray columns As String()) As List(Of String)
         Dim cn As Object = Nothing, rs As Object = Nothing
         Dim result As New List(Of String)
         Assert.True(DirectoryHelpers.OpenConnection(cn, db))

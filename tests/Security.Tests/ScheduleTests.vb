@@ -12,7 +12,7 @@ Imports ScheduleReporter
 ''' the licence check, and behind that check the form's run of an Active Directory task against
 ''' the test DC, which exports and mails the reports.
 ''' </summary>
-Public Class ScheduleTests
+Partial Public Class ScheduleTests
     Implements IDisposable
 
     Private Shared ReadOnly Dc As DcSettings = DcSettings.Load()
