@@ -45,20 +45,30 @@ Public Class ADObjectInfoBase
     ''' kept as it is.
     ''' </summary>
     Public Function CheckDB(ByVal strResourceName As String) As Boolean
-        Dim oConn As Object = Nothing
-        Dim strDBName As String
-
         If strResourceName <> ActiveDirectoryConstants.RESOURCE_NAME_AD_ENUMERATION Then Return False
-        strDBName = CurrentPath(ActiveDirectoryConstants.DB_NAME_AD_ENUMERATION_DATABASE)
+        Return CreateReportDatabase(CurrentPath(ActiveDirectoryConstants.DB_NAME_AD_ENUMERATION_DATABASE),
+            "Create table [tblADEnum] ([HostName] Text(255), [DistinguishedName] Memo, [Name] Text(255), [ADsPath] Memo, [ClassName] Text(255), [Enumerator ID] Long)",
+            "Create table [tblADGroupEnum] ([Name] Text(255), [distinguishedName] Memo, [PrimaryGroupToken] Long)")
+    End Function
+
+    ''' <summary>
+    ''' Creates the database strDBName with the tables of astrCreateTables (their Create table
+    ''' statements) and the error and status tables when it is missing. An existing file is kept
+    ''' as it is.
+    ''' </summary>
+    Protected Function CreateReportDatabase(ByVal strDBName As String, ByVal ParamArray astrCreateTables As String()) As Boolean
+        Dim oConn As Object = Nothing
+
         If File.Exists(strDBName) Then Return True
         If Not CreateMDB(strDBName) OrElse Not OpenConnection(oConn, strDBName) Then Return False
         Try
-            oConn.Execute("Create table [tblADEnum] ([HostName] Text(255), [DistinguishedName] Memo, [Name] Text(255), [ADsPath] Memo, [ClassName] Text(255), [Enumerator ID] Long)", , AdoExecuteOptions.adExecuteNoRecords)
-            oConn.Execute("Create table [tblADGroupEnum] ([Name] Text(255), [distinguishedName] Memo, [PrimaryGroupToken] Long)", , AdoExecuteOptions.adExecuteNoRecords)
+            For Each strSQL As String In astrCreateTables
+                oConn.Execute(strSQL, , AdoExecuteOptions.adExecuteNoRecords)
+            Next
             CreateDefaultTables(oConn)
             Return True
         Catch ex As Exception
-            WriteToLog(Err.Number, ex.Message, "ADObjectInfoBase", "CheckDB")
+            WriteToLog(Err.Number, ex.Message, Me.GetType().Name, "CheckDB")
             Return False
         Finally
             CloseConnection(oConn)

@@ -1,4 +1,3 @@
-Imports System.IO
 Imports System.Text.RegularExpressions
 Imports ActiveDirectory
 
@@ -64,22 +63,7 @@ Public Class ADSummaryReport
     ''' missing. An existing file is kept as it is.
     ''' </summary>
     Public Shadows Function CheckDB(ByVal strDBName As String) As Boolean
-        Dim oConn As Object = Nothing
-
-        If File.Exists(strDBName) Then Return True
-        If Not CreateMDB(strDBName) OrElse Not OpenConnection(oConn, strDBName) Then Return False
-        Try
-            For Each strTable As String() In ReportTables.Values
-                oConn.Execute("Create table [" & strTable(0) & "] ([DomainName] Text(255), [HostName] Text(255), " & strTable(1) & ")", , AdoExecuteOptions.adExecuteNoRecords)
-            Next
-            CreateDefaultTables(oConn)
-            Return True
-        Catch ex As Exception
-            WriteToLog(Err.Number, ex.Message, "ADSummaryReport", "CheckDB")
-            Return False
-        Finally
-            CloseConnection(oConn)
-        End Try
+        Return CreateReportDatabase(strDBName, ReportTables.Values.Select(Function(t) "Create table [" & t(0) & "] ([DomainName] Text(255), [HostName] Text(255), " & t(1) & ")").ToArray())
     End Function
 
 End Class

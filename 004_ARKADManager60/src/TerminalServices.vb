@@ -1,4 +1,3 @@
-Imports System.IO
 Imports System.Text.RegularExpressions
 Imports ActiveDirectory
 
@@ -34,20 +33,7 @@ Public Class TerminalServices
     ''' existing file is kept as it is.
     ''' </summary>
     Public Shadows Function CheckDB(ByVal strDBName As String) As Boolean
-        Dim oConn As Object = Nothing
-
-        If File.Exists(strDBName) Then Return True
-        If Not CreateMDB(strDBName) OrElse Not OpenConnection(oConn, strDBName) Then Return False
-        Try
-            oConn.Execute("Create table [" & TABLE_NAME & "] ([DomainName] Text(255), [HostName] Text(255), " & COLUMNS & ")", , AdoExecuteOptions.adExecuteNoRecords)
-            CreateDefaultTables(oConn)
-            Return True
-        Catch ex As Exception
-            WriteToLog(Err.Number, ex.Message, "TerminalServices", "CheckDB")
-            Return False
-        Finally
-            CloseConnection(oConn)
-        End Try
+        Return CreateReportDatabase(strDBName, "Create table [" & TABLE_NAME & "] ([DomainName] Text(255), [HostName] Text(255), " & COLUMNS & ")")
     End Function
 
     ''' <summary>
