@@ -51,8 +51,8 @@ Public Class ADSummaryReport
         End Get
         Set(ByVal value As String)
             m_AppPath = value
-            ' The setter also changes the shared GlobalParam path, which affects every user of
-            ' GlobalParam in the process, not only this instance.
+            ' The setter also changes the shared ActiveDirectoryConstants path, which affects every
+            ' user of it in the process, not only this instance.
             ActiveDirectoryConstants.gstrAppPath = value
         End Set
     End Property

@@ -37,13 +37,19 @@ Public Class TerminalServices
     End Function
 
     ''' <summary>
-    ''' Collects the report into DatabasePath. strCollectionStatus gets the status the collection
-    ''' left ("Done", "Canceled", "Error"); False when the collection failed.
+    ''' Collects the report into DatabasePath; a refresh first empties its table and its status and
+    ''' error rows (the database holds this report only). strCollectionStatus gets the status the
+    ''' collection left ("Done", "Canceled", "Error"); False when the collection failed.
     ''' </summary>
     Public Function CollectData(ByRef strCollectionStatus As String, ByVal blnRefreshData As Boolean, ByVal IsScheduleMode As Boolean) As Boolean
         Dim objTS As MelteRio.TerminalServices
 
         Try
+            If blnRefreshData Then
+                For Each strTable As String In {TABLE_NAME, "tblStatus", "tblError"}
+                    DeleteTableRows(strTable, DatabasePath)
+                Next
+            End If
             ' The collector reads none of these from this object.
             objTS = New MelteRio.TerminalServices(HostName, DomainName, ConnectAsUser, ConnectAsPassword)
             objTS.AppPath = AppPath

@@ -59,7 +59,9 @@ Partial Public Class ScheduleTests
 
     <Fact>
     Public Sub FormRunsATerminalServicesTaskOfEveryUser()
-        Dim exported As String = RunTask("Sessions", ReportTypeEnum.RPT_TerminalServices, {"TerminalServicesReport", "TerminalServices", "Sessions"})
+        ' the second row collects again into the same database, refreshing it
+        Dim exported As String = RunTask("Sessions", ReportTypeEnum.RPT_TerminalServices, {"TerminalServicesReport", "TerminalServices", "Sessions"},
+                                         {"TerminalServicesReport2", "TerminalServices", "Sessions"})
 
         Dim rows As String() = File.ReadAllLines(Path.Combine(exported, "Terminal Services Reports.CSV"))
         Assert.Equal(CountOf("(&(objectCategory=person)(objectClass=user))"), rows.Count(Function(r) r.Contains("""corp.test/")))

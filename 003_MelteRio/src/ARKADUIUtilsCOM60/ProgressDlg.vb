@@ -28,6 +28,9 @@ Namespace ARKADUIUtilsCOM60
             End Set
         End Property
 
+        ''' <summary>
+        ''' Modal in schedule mode too: the collection is over when this returns.
+        ''' </summary>
         Public Sub ShowDialog(ByVal IsScheduleMode As Boolean)
             ProgressDialog.gProcessingInfo = New StatusUpdaterInfo With {.DataCollectorObject = Me, .CallBackProcedureName = "PrepareReport"}
             ProgressDialog.ShowDialog()
