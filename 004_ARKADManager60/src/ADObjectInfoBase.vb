@@ -95,28 +95,29 @@ Public Class ADObjectInfoBase
     ''' </summary>
     Public Function CheckDB(ByVal strResourceName As String) As Boolean
         If strResourceName <> ActiveDirectoryConstants.RESOURCE_NAME_AD_ENUMERATION Then Return False
-        Return CreateDBWithTables(CurrentPath(ActiveDirectoryConstants.DB_NAME_AD_ENUMERATION_DATABASE),
-                                  "Create table [tblADEnum] ([HostName] Text(255), [DistinguishedName] Memo, [Name] Text(255), [ADsPath] Memo, [ClassName] Text(255), [Enumerator ID] Long)",
-                                  "Create table [tblADGroupEnum] ([Name] Text(255), [distinguishedName] Memo, [PrimaryGroupToken] Long)")
+        Return CreateReportDatabase(CurrentPath(ActiveDirectoryConstants.DB_NAME_AD_ENUMERATION_DATABASE),
+            "Create table [tblADEnum] ([HostName] Text(255), [DistinguishedName] Memo, [Name] Text(255), [ADsPath] Memo, [ClassName] Text(255), [Enumerator ID] Long)",
+            "Create table [tblADGroupEnum] ([Name] Text(255), [distinguishedName] Memo, [PrimaryGroupToken] Long)")
     End Function
 
     ''' <summary>
-    ''' Creates the database strDBName with the given tables and the error and status tables when
-    ''' the file is missing. An existing file is kept as it is.
+    ''' Creates the database strDBName with the tables of astrCreateTables (their Create table
+    ''' statements) and the error and status tables when it is missing. An existing file is kept
+    ''' as it is.
     ''' </summary>
-    Private Shared Function CreateDBWithTables(ByVal strDBName As String, ByVal ParamArray strCreateTableSQL() As String) As Boolean
+    Protected Shared Function CreateReportDatabase(ByVal strDBName As String, ByVal ParamArray astrCreateTables As String()) As Boolean
         Dim oConn As Object = Nothing
 
         If File.Exists(strDBName) Then Return True
         If Not CreateMDB(strDBName) OrElse Not OpenConnection(oConn, strDBName) Then Return False
         Try
-            For Each strSQL As String In strCreateTableSQL
+            For Each strSQL As String In astrCreateTables
                 oConn.Execute(strSQL, , AdoExecuteOptions.adExecuteNoRecords)
             Next
             CreateDefaultTables(oConn)
             Return True
         Catch ex As Exception
-            WriteToLog(Err.Number, ex.Message, MODULE_NAME, "CreateDBWithTables")
+            WriteToLog(Err.Number, ex.Message, MODULE_NAME, "CreateReportDatabase")
             Return False
         Finally
             CloseConnection(oConn)
@@ -144,7 +145,7 @@ Public Class ADObjectInfoBase
         For i As Integer = 0 To UBound(m_Columns) Step 2
             strColumns &= ", [" & m_Columns(i) & "] Memo"
         Next
-        If Not CreateDBWithTables(strDBName, "Create table [" & TableName & "] ([DomainName] Text(255), [HostName] Text(255), [Object Name] Text(255), [Fully qualified domain name of object] Memo, [Distinguished Name] Memo, [Description] Memo, [Created] Date, [Modified] Date" & strColumns & ")") Then Return False
+        If Not CreateReportDatabase(strDBName, "Create table [" & TableName & "] ([DomainName] Text(255), [HostName] Text(255), [Object Name] Text(255), [Fully qualified domain name of object] Memo, [Distinguished Name] Memo, [Description] Memo, [Created] Date, [Modified] Date" & strColumns & ")") Then Return False
 
         strCollectionStatus = GetReportStatus(strReportID, strDBName, DomainName, HostName)
         If Not blnRefreshData AndAlso strCollectionStatus <> "Not collected" Then Return False

@@ -1,37 +1,7 @@
 ' Declarations of the report classes that ARKADSchedule (005) names and that later issues write
-' (13: ADSummaryReport, TerminalServices; 14: QuickReports, BuiltinSecurityReports). Only what
-' compiling 005 needs; each class leaves this file when it is written. Their Collect and Query,
-' of other shapes than ADObjectInfoBase's, are declared Shadows.
-
-Public Class ADSummaryReport : Inherits ADObjectInfoBase
-    Public Shadows Function Collect(ByRef strCollectionStatus As String, ByVal strObjectName As String, ByVal strReportID As String, ByVal strDatabaseName As String, ByVal lngWndHandle As Integer, ByVal blnRefreshData As Boolean, ByVal IsScheduleMode As Boolean) As Boolean
-        Throw New NotImplementedException()
-    End Function
-    Public Shadows ReadOnly Property Query(ByVal strReportID As String) As String
-        Get
-            Throw New NotImplementedException()
-        End Get
-    End Property
-End Class
-
-Public Class TerminalServices
-    Public Sub New(ByVal strHostName As String, ByVal strDomainName As String, ByVal strUserName As String, ByVal strPassword As String)
-    End Sub
-    Public Property AppPath As String
-    Public Property ReportID As String
-    Public Property DatabasePath As String
-    Public Function CheckDB(ByVal strDBName As String) As Boolean
-        Throw New NotImplementedException()
-    End Function
-    Public Function CollectData(ByRef strErrorMessage As String, ByVal blnRefreshData As Boolean, ByVal IsScheduleMode As Boolean) As Boolean
-        Throw New NotImplementedException()
-    End Function
-    Public ReadOnly Property DefaultQuery As String
-        Get
-            Throw New NotImplementedException()
-        End Get
-    End Property
-End Class
+' (14: QuickReports, BuiltinSecurityReports). Only what compiling 005 needs; each class leaves
+' this file when it is written. Their Collect and Query, of other shapes than ADObjectInfoBase's,
+' are declared Shadows.
 
 Public Class QuickReports : Inherits ADObjectInfoBase
     Public Shadows Function Collect(ByRef strCollectionStatus As String, ByVal strReportName As String, ByVal strReportID As String, ByVal strDatabaseName As String, ByVal lngWndHandle As Integer, ByVal blnRefreshData As Boolean, ByVal IsScheduleMode As Boolean) As Boolean

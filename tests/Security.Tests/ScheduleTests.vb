@@ -11,7 +11,7 @@ Imports ScheduleReporter
 ''' the licence check, and behind that check the form's run of an Active Directory task against
 ''' the test DC, which exports and mails the reports.
 ''' </summary>
-Public Class ScheduleTests
+Partial Public Class ScheduleTests
     Inherits ScheduleTestBase
 
     ''' <summary>Runs ARKADSchedule.exe for a task and returns the log lines it wrote.</summary>
