@@ -1,11 +1,9 @@
 Imports System.Data.OleDb
 Imports System.Text
 Imports MelteRio.Support.ReportHelper
+Imports ActiveDirectory
 
 Partial Public Class AzureReportCollection
-    Public Property ReportNodeName As String
-    Public Property UserName As String
-    Public Property TenantName As String
 
     ''' <summary>
     ''' Flattens one audit record into lines of "Key: Value". Top-level values come first, then
@@ -277,12 +275,12 @@ Partial Public Class AzureReportCollection
 
     Public Function ValidateInput() As Boolean
         Dim flag As Boolean = False
-        ' bz must be set by a tenant connection before any collection. Otherwise the user is
-        ' told to connect, and cd records why.
-        If String.IsNullOrEmpty(bz) Then
+        ' gstrUsername must be set by a tenant connection before any collection. Otherwise the user
+        ' is told to connect, and gstrFaultStage records why.
+        If String.IsNullOrEmpty(gstrUsername) Then
 
             MessageBox.Show("Connect with any tenant in Tools -> Configuration Settings Wizard.", "Azure AD", MessageBoxButtons.OK, MessageBoxIcon.Information)
-            Me.cd = "No AD Selected"
+            Me.gstrFaultStage = "No AD Selected"
             flag = False
         Else
             flag = True
@@ -325,7 +323,7 @@ Partial Public Class AzureReportCollection
                 If CheckDB(darkMdb) Then
                     ' An existing table is kept as it is, with no column changes, and the call
                     ' counts as success.
-                    If EVRENOCollectionCOM.Support.Common.TableExists(darkMdb, TableName) Then
+                    If ARKADCollectionCOM.Support.Common.TableExists(darkMdb, TableName) Then
                         blnReturn = True
                     Else
                         If OpenConnection(OBJ, darkMdb) Then
@@ -343,11 +341,11 @@ Partial Public Class AzureReportCollection
                     CloseConnection(OBJ)
                 End If
                 blnReturn = False
-                WriteToLog(0, ex.Message, Me.ch, "StoreReportintodatabase-Connection")
+                WriteToLog(0, ex.Message, Me.strReportType, "StoreReportintodatabase-Connection")
             End Try
         Catch ex As Exception
             blnReturn = False
-            WriteToLog(0, ex.Message, Me.ch, "StoreReportintodatabase")
+            WriteToLog(0, ex.Message, Me.strReportType, "StoreReportintodatabase")
         End Try
 
         StoreReportintoDatabase = blnReturn
@@ -427,18 +425,19 @@ Partial Public Class AzureReportCollection
 
 
 
-        ' When cj returns False, the audit report is logged as missing and nothing is written.
-        If cj(ResultedTable) Then
+        ' When ValidateReportName returns False, the audit report is logged as missing and nothing is
+        ' written.
+        If ValidateReportName(ResultedTable) Then
         Else
             WriteToLog(0, "Azure audit log custom Report doesnot exists in Database might get deleted", "Collect Audit Log report", "Azure Report Collection")
             Exit Sub
         End If
 
         GetDataBaseLocation(dbLocation)
-        If EVRENOCollectionCOM.Support.Common.CheckDBName(dbLocation) Then
+        If ARKADCollectionCOM.Support.Common.CheckDBName(dbLocation) Then
             ' Zap runs only when the table already exists. AuditLog runs in every branch.
-            If EVRENOCollectionCOM.Support.Common.TableExists(dbLocation, Zuh4rZ) Then
-                Zap(Zuh4rZ, dbLocation)
+            If ARKADCollectionCOM.Support.Common.TableExists(dbLocation, gstrTableName) Then
+                DirectoryHelpers.DeleteTableRows(gstrTableName, dbLocation)
                 AuditLog(ResultedTable)
             Else
                 AuditLog(ResultedTable)
@@ -446,9 +445,9 @@ Partial Public Class AzureReportCollection
         Else
             ' A missing database is created first, so AuditLog always has a file to write
             ' into.
-            EVRENOCollectionCOM.Support.Common.CreateDB(dbLocation)
-            If EVRENOCollectionCOM.Support.Common.TableExists(dbLocation, Zuh4rZ) Then
-                Zap(Zuh4rZ, dbLocation)
+            ARKADCollectionCOM.Support.Common.CreateDB(dbLocation)
+            If ARKADCollectionCOM.Support.Common.TableExists(dbLocation, gstrTableName) Then
+                DirectoryHelpers.DeleteTableRows(gstrTableName, dbLocation)
                 AuditLog(ResultedTable)
             Else
                 AuditLog(ResultedTable)
@@ -465,8 +464,8 @@ Partial Public Class AzureReportCollection
         Dim FinalResult As Boolean = True
         Dim dblocation As String = Nothing
         GetDataBaseLocation(dblocation)
-        If EVRENOCollectionCOM.Support.Common.CheckDBName(dblocation) Then
-            If EVRENOCollectionCOM.Support.Common.TableExists(dblocation, cc) Then
+        If ARKADCollectionCOM.Support.Common.CheckDBName(dblocation) Then
+            If ARKADCollectionCOM.Support.Common.TableExists(dblocation, gstrparentTableName) Then
                 If BlnRefresh Then
                     If User(Me.UserName) Then
                         FinalResult = True
@@ -486,8 +485,8 @@ Partial Public Class AzureReportCollection
         Else
             ' Only the user and audit paths create a missing database. Group, contact and
             ' tenant collection return False when the file is missing.
-            EVRENOCollectionCOM.Support.Common.CreateDB(dblocation)
-            If EVRENOCollectionCOM.Support.Common.TableExists(dblocation, cc) Then
+            ARKADCollectionCOM.Support.Common.CreateDB(dblocation)
+            If ARKADCollectionCOM.Support.Common.TableExists(dblocation, gstrparentTableName) Then
                 ' With the table present and no refresh, FinalResult keeps its initial True.
                 If BlnRefresh Then
                     If User(Me.UserName) Then
@@ -517,8 +516,8 @@ Partial Public Class AzureReportCollection
         Dim FinalResult As Boolean = False
         Dim dblocatio As String = Nothing
         GetDataBaseLocation(dblocatio)
-        If EVRENOCollectionCOM.Support.Common.CheckDBName(dblocatio) Then
-            If EVRENOCollectionCOM.Support.Common.TableExists(dblocatio, cc) Then
+        If ARKADCollectionCOM.Support.Common.CheckDBName(dblocatio) Then
+            If ARKADCollectionCOM.Support.Common.TableExists(dblocatio, gstrparentTableName) Then
                 If BlnRefresh Then
                     If Group(Me.UserName) Then
                         FinalResult = True
@@ -545,8 +544,8 @@ Partial Public Class AzureReportCollection
         Dim FinalResult As Boolean = False
         Dim dblocation As String = Nothing
         GetDataBaseLocation(dblocation)
-        If EVRENOCollectionCOM.Support.Common.CheckDBName(dblocation) Then
-            If EVRENOCollectionCOM.Support.Common.TableExists(dblocation, cc) Then
+        If ARKADCollectionCOM.Support.Common.CheckDBName(dblocation) Then
+            If ARKADCollectionCOM.Support.Common.TableExists(dblocation, gstrparentTableName) Then
                 If BlnRefresh Then
                     If Me.Contacts() Then
                         FinalResult = True
@@ -570,8 +569,8 @@ Partial Public Class AzureReportCollection
     Public Sub CollectDomainReports()
         Dim GetDB As String = Nothing
         GetDataBaseLocation(GetDB)
-        If EVRENOCollectionCOM.Support.Common.CheckDBName(GetDB) Then
-            If EVRENOCollectionCOM.Support.Common.TableExists(GetDB, cc) Then
+        If ARKADCollectionCOM.Support.Common.CheckDBName(GetDB) Then
+            If ARKADCollectionCOM.Support.Common.TableExists(GetDB, gstrparentTableName) Then
                 If Me.BlnRefresh Then
                     Me.User(Me.UserName)
 
@@ -591,8 +590,8 @@ Partial Public Class AzureReportCollection
         Dim blnResult As Boolean = False
         Dim DataDB As String = Nothing
         GetDataBaseLocation(DataDB)
-        If EVRENOCollectionCOM.Support.Common.CheckDBName(DataDB) Then
-            If EVRENOCollectionCOM.Support.Common.TableExists(DataDB, cc) Then
+        If ARKADCollectionCOM.Support.Common.CheckDBName(DataDB) Then
+            If ARKADCollectionCOM.Support.Common.TableExists(DataDB, gstrparentTableName) Then
                 If Me.BlnRefresh Then
                     If Me.TenantInformation() Then
 
@@ -620,13 +619,13 @@ Partial Public Class AzureReportCollection
     End Function
 
     Public Sub CollectData()
-        objStatusUpdater = New EVRENOCollectionCOM.Support.StatusUpdater
-        Dim StatusUpdaterInfo = New EVRENOCollectionCOM.Support.StatusUpdaterInfo
+        objStatusUpdater = New ARKADCollectionCOM.Support.StatusUpdater
+        Dim StatusUpdaterInfo = New ARKADCollectionCOM.Support.StatusUpdaterInfo
         StatusUpdaterInfo.DataCollectorObject = Me
         ' The updater is handed this object and this method name as a string. Renaming
         ' PrepareReport without changing this string breaks the callback.
         StatusUpdaterInfo.CallBackProcedureName = "PrepareReport"
-        StatusUpdaterInfo.StatusUpdaterType = EVRENOCollectionCOM.Support.Common.StatusUpdaterTypeEnum.TextSystemTrayMessage
+        StatusUpdaterInfo.StatusUpdaterType = ARKADCollectionCOM.Support.Common.StatusUpdaterTypeEnum.ShowNormalWithPercantage
         StatusUpdaterInfo.IsCancelButtonNeeded = True
         ' Scheduled runs use synchronous mode.
         StatusUpdaterInfo.ISSynchronousMode = IsScheduleTask

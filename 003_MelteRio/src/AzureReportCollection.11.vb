@@ -3,17 +3,18 @@ Imports System.Data.OleDb
 Imports System.Management.Automation.Runspaces
 Imports System.Security
 Imports System.Management.Automation
-Imports EVRENOCollectionCOM.Support
+Imports ARKADCollectionCOM.Support
 Imports System.DirectoryServices.AccountManagement
 Imports System.DirectoryServices
 Imports System.Net.Mail
 Imports System.Security.Permissions
 Imports System.Globalization
 Imports System.Data.SqlClient
-Imports EVRENOCollectionCOM
+Imports ARKADCollectionCOM
 Imports System.Security.Cryptography
 Imports System.Collections.ObjectModel
 Imports System.Windows.Forms
+Imports ActiveDirectory
 
 
 Partial Public Class AzureReportCollection
@@ -57,13 +58,13 @@ Partial Public Class AzureReportCollection
             If BlnRefresh Then
                 ' With refresh on, the report table is emptied so the new run does not add to old
                 ' rows.
-                objsql.Zap(TempReportTable, Location, "")
+                DirectoryHelpers.DeleteTableRows(gstrTableName, Location, "")
                 If SelectedReportTableName = "tblRecentUserLogon" Then
                     'sign in activity in nature is to delete everyting and re collect. 
                     DeleteTable(SelectedReportTableName)
                 End If
             ElseIf ReportNodeValue = "RecentlyCreatedUsers" Then
-                objsql.Zap(TempReportTable, Location, "")
+                DirectoryHelpers.DeleteTableRows(gstrTableName, Location, "")
             End If
 
             Select Case ReportNodeValue
@@ -126,8 +127,8 @@ Partial Public Class AzureReportCollection
                     Dim enddate As DateTime = New DateTime(Now.Year, Now.Month, Now.Day, 23, 59, 59, 59, DateTimeKind.Local)
                     ' The sign-in table is dropped, not just emptied, and only when it exists;
                     ' dropping a missing table would fail.
-                    If EVRENOCollectionCOM.Support.Common.TableExists(Location, TempReportTable) Then
-                        DeleteTable(TempReportTable)
+                    If ARKADCollectionCOM.Support.Common.TableExists(Location, gstrTableName) Then
+                        DeleteTable(gstrTableName)
                     End If
                     CollectAuditLog(KeyWords, ActionNames, currentdate, enddate)
 
@@ -143,7 +144,7 @@ Partial Public Class AzureReportCollection
 
         Catch ex As Exception
             ' Errors are logged and swallowed, so callers never see an exception from this report.
-            objsql.WriteToLog(0, ex.Message, ModuleName, "Azure_User_Report")
+            DirectoryHelpers.WriteToLog(0, ex.Message, strReportType, "Azure_User_Report")
             Exit Sub
         End Try
     End Sub
@@ -156,9 +157,9 @@ Partial Public Class AzureReportCollection
         Dim Location As String = Nothing
         GetDataBaseLocation(Location)
         If BlnRefresh Then
-            objsql.Zap(TempReportTable, Location, "")
+            DirectoryHelpers.DeleteTableRows(gstrTableName, Location, "")
         ElseIf ReportNodeValue = "RecentlyCreatedGroups" Then
-            objsql.Zap(TempReportTable, Location, "")
+            DirectoryHelpers.DeleteTableRows(gstrTableName, Location, "")
         End If
         Select Case ReportNodeValue
             Case "ListofGroups"
@@ -166,11 +167,11 @@ Partial Public Class AzureReportCollection
             Case "RecentlyCreatedGroups"
                 If DaySelection = Nothing Then DaySelection = "Today"
                 If IsScheduleTask Then
-                    collectListofRecentlyCreatedGroups(DaySelection, StartingDate, EndingDate)
+                    collectListofRecentlyCreatedGroups(DaySelection, gdtFromDate, gdtToDate)
                 Else
                     Dim _startingDate As New Date
                     ' Nothing for a Date parameter is the default date, DateTime.MinValue.
-                    collectListofRecentlyCreatedGroups(DaySelection, Nothing, EndingDate)
+                    collectListofRecentlyCreatedGroups(DaySelection, Nothing, gdtToDate)
 
                 End If
             Case "Group_that_have_no_members"
@@ -190,7 +191,7 @@ Partial Public Class AzureReportCollection
         Dim Location As String = Nothing
         GetDataBaseLocation(Location)
         If BlnRefresh Then
-            objsql.Zap(TempReportTable, Location, "")
+            DirectoryHelpers.DeleteTableRows(gstrTableName, Location, "")
         End If
         Select Case ReportNodeValue
             Case "ListofContacts"
@@ -205,7 +206,7 @@ Partial Public Class AzureReportCollection
             Dim Location As String = Nothing
             GetDataBaseLocation(Location)
             If BlnRefresh Then
-                objsql.Zap(TempReportTable, Location, "")
+                DirectoryHelpers.DeleteTableRows(gstrTableName, Location, "")
             End If
             Select Case ReportNodeValue
                 Case "ListofRoles"
@@ -214,7 +215,7 @@ Partial Public Class AzureReportCollection
                     CollectListofUsersandtheirRoles()
             End Select
         Catch ex As Exception
-            objsql.WriteToLog(0, ex.Message, ModuleName, "Azure_User_Report")
+            DirectoryHelpers.WriteToLog(0, ex.Message, strReportType, "Azure_User_Report")
             Exit Sub
         End Try
     End Sub
@@ -223,7 +224,7 @@ Partial Public Class AzureReportCollection
         Dim Location As String = Nothing
         GetDataBaseLocation(Location)
         If BlnRefresh Then
-            objsql.Zap(TempReportTable, Location, "")
+            DirectoryHelpers.DeleteTableRows(gstrTableName, Location, "")
         End If
         Select Case ReportNodeValue
             Case "ListofDomains"
@@ -237,7 +238,7 @@ Partial Public Class AzureReportCollection
         Dim Location As String = Nothing
         GetDataBaseLocation(Location)
         If BlnRefresh Then
-            objsql.Zap(TempReportTable, Location, "")
+            DirectoryHelpers.DeleteTableRows(gstrTableName, Location, "")
         End If
 
         Select Case ReportNodeValue
@@ -264,15 +265,15 @@ Partial Public Class AzureReportCollection
             AzureConn.Open()
 
             ' Table names are wrapped in brackets so names with spaces can be queried.
-            clsSqlAdapter = New OleDbDataAdapter("Select * from" & " [" & UserDetailsTable & "]", AzureConn)
+            clsSqlAdapter = New OleDbDataAdapter("Select * from" & " [" & gstrparentTableName & "]", AzureConn)
             clsSqlAdapter.Fill(dt)
 
-            clsSqlAdapter1 = New OleDbDataAdapter("Select * from" & " [" & TempReportTable & "]", AzureConn)
+            clsSqlAdapter1 = New OleDbDataAdapter("Select * from" & " [" & gstrTableName & "]", AzureConn)
             clsSqlAdapter1.Fill(dtTemp)
 
             ' With no source rows nothing is logged and Update writes no changes.
             If dt.Rows.Count > 0 Then
-                objsql.WriteToLog(0, "Collected Recent Password Changes count of " & dt.Rows.Count & ".", "Azure Report collection", "Recent Password Changes")
+                DirectoryHelpers.WriteToLog(0, "Collected Recent Password Changes count of " & dt.Rows.Count & ".", "Azure Report collection", "Recent Password Changes")
                 For i As Integer = 0 To dt.Rows.Count - 1
                     ' Rows are filled by index i, which lines up with the added row only while
                     ' dtTemp starts empty; existing rows would be overwritten and the new ones
@@ -312,6 +313,47 @@ Partial Public Class AzureReportCollection
 #End Region
 
 #Region "Common functions"
+
+    ''' <summary>
+    ''' Turns a date range option into its bounds: 00:00:01 of the first day to 23:59:59.059 of the
+    ''' last (Today, Yesterday, Last 7 Days, This Week and Last Week from Sunday, This Month, Last
+    ''' Month, Last 90 Days). Any other option ("On", "Between") leaves both values as they are.
+    ''' </summary>
+    Public Sub GetFromDateandToDate(ByVal FilterType As String, ByRef FromDateValue As Date, ByRef ToDateValue As Date)
+        Dim firstDay As Date = Today
+        Dim lastDay As Date = Today
+        Select Case FilterType
+            Case "Today"
+            Case "Yesterday"
+                firstDay = Today.AddDays(-1)
+                lastDay = firstDay
+            Case "Last 7 Days"
+                firstDay = Today.AddDays(-7)
+            Case "This Week"
+                firstDay = Today.AddDays(-Today.DayOfWeek)
+            Case "Last Week"
+                lastDay = Today.AddDays(-Today.DayOfWeek - 1)
+                firstDay = lastDay.AddDays(-6)
+            Case "This Month"
+                firstDay = New Date(Today.Year, Today.Month, 1)
+            Case "Last Month"
+                firstDay = New Date(Today.Year, Today.Month, 1).AddMonths(-1)
+                lastDay = firstDay.AddMonths(1).AddDays(-1)
+            Case "Last 90 Days"
+                firstDay = Today.AddDays(-89)
+            Case Else
+                Exit Sub
+        End Select
+        FromDateValue = New DateTime(firstDay.Year, firstDay.Month, firstDay.Day, 0, 0, 1, 0, DateTimeKind.Utc)
+        ToDateValue = New DateTime(lastDay.Year, lastDay.Month, lastDay.Day, 23, 59, 59, 59, DateTimeKind.Utc)
+    End Sub
+
+    ''' <summary>
+    ''' The range of the users created in the last 90 days, which RecentlyCreatedDate then lists.
+    ''' </summary>
+    Public Sub collectListofRecentlyCreatedUsers(ByRef FromDateValue As Date, ByRef ToDateValue As Date)
+        GetFromDateandToDate("Last 90 Days", FromDateValue, ToDateValue)
+    End Sub
 
     Public Function ConvertoDateTime(DateinString As String) As DateTime
         Dim ConverttoDate As DateTime
@@ -371,7 +413,7 @@ Partial Public Class AzureReportCollection
                 AzureConn.Close()
             End Using
         Catch ex As Exception
-            objsql.WriteToLog(0, ex.Message, ModuleName, "CheckTableContainRows")
+            DirectoryHelpers.WriteToLog(0, ex.Message, strReportType, "CheckTableContainRows")
         Finally
             dataAdapter.Dispose()
             dataAdapter = Nothing
@@ -396,7 +438,7 @@ Partial Public Class AzureReportCollection
             End Using
         Catch ex As Exception
             ' Errors, including a missing table, are logged and swallowed.
-            objsql.WriteToLog(0, ex.Message, ModuleName, "GetResultedTable")
+            DirectoryHelpers.WriteToLog(0, ex.Message, strReportType, "GetResultedTable")
         End Try
     End Sub
 
@@ -418,7 +460,7 @@ Partial Public Class AzureReportCollection
                 AzureConn.Close()
             End Using
         Catch ex As Exception
-            objsql.WriteToLog(0, ex.Message, ModuleName, "GetResultedTable")
+            DirectoryHelpers.WriteToLog(0, ex.Message, strReportType, "GetResultedTable")
         Finally
             dataLocation = Nothing
             ConnectionString = Nothing
@@ -445,7 +487,7 @@ Partial Public Class AzureReportCollection
                 AzureConn.Close()
             End Using
         Catch ex As Exception
-            objsql.WriteToLog(0, ex.Message, ModuleName, "GetResultedTable")
+            DirectoryHelpers.WriteToLog(0, ex.Message, strReportType, "GetResultedTable")
         Finally
             dataAdapter.Dispose()
             dataAdapter = Nothing
@@ -457,15 +499,15 @@ Partial Public Class AzureReportCollection
         Dim i As Integer = 0
 
         If ValidateInput() Then
-            Dim AzureUsername As String = AzureUser
+            Dim AzureUsername As String = gstrUsername
             Dim AzureUserpassword As String = vbNullString
-            AzureUserpassword = ProfileManagerBase.GetPasswordForProfile(AzureUser)
+            AzureUserpassword = ProfileManagerBase.GetPasswordForProfile(gstrUsername)
             ProfileManagerBase.GetProfiles()
             ' Without a stored password, only a log entry is written and the table is left
             ' unchanged.
             If String.IsNullOrEmpty(AzureUserpassword) Then
-                Cred = "EVRENO cannot find user credential in Credential Manager."
-                objsql.WriteToLog(0, Cred, ModuleName, "User")
+                gstrFaultStage = "EVRENO cannot find user credential in Credential Manager."
+                DirectoryHelpers.WriteToLog(0, gstrFaultStage, strReportType, "User")
             Else
 
 
@@ -529,7 +571,7 @@ Partial Public Class AzureReportCollection
                             TempReportTable.Columns.Add("MailAddress")
                             For Each p As PSObject In Results
                                 ' Cancelling stops the loop; rows added before it are kept.
-                                If Blncancelclicked = True Then
+                                If mblnCancelReport = True Then
                                     Exit For
                                 End If
                                 ' Rows are filled by the running index i, so the caller's table is
@@ -542,7 +584,7 @@ Partial Public Class AzureReportCollection
                         End If
 
                     Catch ex As Exception
-                        objsql.WriteToLog(0, ex.Message, ModuleName, "Collect List of uers with Admin Roles")
+                        DirectoryHelpers.WriteToLog(0, ex.Message, strReportType, "Collect List of uers with Admin Roles")
                     Finally
                         If runspace IsNot Nothing Then
                             runspace.Close()
@@ -556,7 +598,7 @@ Partial Public Class AzureReportCollection
                     End Try
 
                 Catch ex As Exception
-                    objsql.WriteToLog(0, ex.Message, ModuleName, "Collect List of uers with Admin Roles")
+                    DirectoryHelpers.WriteToLog(0, ex.Message, strReportType, "Collect List of uers with Admin Roles")
                 End Try
             End If
         End If
@@ -565,8 +607,8 @@ Partial Public Class AzureReportCollection
     End Sub
 
     ''' <summary>
-    ''' True only when SelectedReport exactly matches a "Report Name" value; an empty table gives
-    ''' False.
+    ''' True only when gstrReportNodeValue exactly matches a "Report Name" value; an empty table
+    ''' gives False.
     ''' </summary>
     Private Function ValidateReportName(ByVal ds As DataTable) As Boolean
         Dim blnvalidate As Boolean = False
@@ -574,7 +616,7 @@ Partial Public Class AzureReportCollection
         For i As Integer = 0 To ds.Rows.Count - 1
             Strlist.Add(ds.Rows(i)("Report Name").ToString)
         Next
-        If Strlist.Contains(SelectedReport) Then
+        If Strlist.Contains(gstrReportNodeValue) Then
             blnvalidate = True
         Else
             blnvalidate = False
@@ -587,7 +629,7 @@ Partial Public Class AzureReportCollection
     ''' The flag is only set here, never cleared, so it stays True for later loops in this instance.
     ''' </summary>
     Private Sub frmProgress_OnCancelClicked() Handles objStatusUpdater.OnCancelClicked
-        Blncancelclicked = True
+        mblnCancelReport = True
     End Sub
 
 #End Region

@@ -14,6 +14,7 @@ Imports System.Management.Automation.Runspaces
 Imports System.Collections.ObjectModel
 Imports System.Security
 Imports System.Windows.Forms
+Imports ActiveDirectory
 
 Partial Public Class AzureReportCollection
 
@@ -23,7 +24,6 @@ Partial Public Class AzureReportCollection
     Dim AllReportOnConfigTable As String
     Dim strError As String
     Dim strModule As String
-    Private Property objStatusUpdater As ARKADCollectionCOM.Support.StatusUpdater
 
     Public Sub CollectListofUserData()
 
@@ -53,18 +53,18 @@ Partial Public Class AzureReportCollection
                 DBConn.Open()
                 ' Exit Sub here still disposes the connection through Using, and the tables and
                 ' adapters in Finally. Nothing is written.
-                If flgCancel = True Then
+                If mblnCancelReport = True Then
                     Exit Sub
                 End If
 
                 ' Table names go into brackets unescaped, so they must not contain "]".
-                DA = New OleDbDataAdapter("Select * from [" & ListOfAllUsersDataTable & "]", DBConn)
+                DA = New OleDbDataAdapter("Select * from [" & gstrparentTableName & "]", DBConn)
                 DA.Fill(Dt)
 
-                tempDA = New OleDbDataAdapter("Select * from [" & AllReportOnConfigTable & "]", DBConn)
+                tempDA = New OleDbDataAdapter("Select * from [" & gstrTableName & "]", DBConn)
                 tempDA.Fill(tempDt)
                 If Dt.Rows.Count > 0 Then
-                    WriteToLog(LoggerEvents.const_Information_Log, "Collected Disabled Accounts Report count of " & Dt.Rows.Count, "Azure Report collection", "Collect disabled Accounts")
+                    WriteToLog(0, "Collected Disabled Accounts Report count of " & Dt.Rows.Count, "Azure Report collection", "Collect disabled Accounts")
                     For i = 0 To Dt.Rows.Count - 1
                         ' The report table is expected to be empty after Fill. Rows(i) counts from
                         ' its first row, so with 3 stored rows the copy of user 0 lands on stored
@@ -104,7 +104,7 @@ Partial Public Class AzureReportCollection
             End Using
 
         Catch ex As Exception
-            WriteToLog(LoggerEvents.const_Error_Log, ex.Message, "azure Report Collection", "Collect List of user Data")
+            WriteToLog(0, ex.Message, "azure Report Collection", "Collect List of user Data")
         Finally
             If Not tempDA Is Nothing Then
                 tempDA.Dispose()
@@ -143,19 +143,19 @@ Partial Public Class AzureReportCollection
         If ValidateInput() = True Then
 
             Cursor.Current = Cursors.WaitCursor
-            Dim TenantUser As String = strAuthenticationUsername
+            Dim TenantUser As String = gstrUsername
             Dim pwd As String = Nothing
-            pwd = ARKADCollectionCOM.Support.ProfileManagerBase.GetPasswordForProfile(strAuthenticationUsername)
+            pwd = ARKADCollectionCOM.Support.ProfileManagerBase.GetPasswordForProfile(gstrUsername)
             ARKADCollectionCOM.Support.ProfileManagerBase.GetProfiles()
 
             ' Checked before any connection is built, so a missing credential ends the run without
             ' opening a runspace.
             If String.IsNullOrEmpty(pwd) Then
-                strError = "ARKAD cannot find user credential in Credential Manager."
-                WriteToLog(0, strError, strModule, "User")
+                gstrFaultStage = "ARKAD cannot find user credential in Credential Manager."
+                WriteToLog(0, gstrFaultStage, strReportType, "User")
                 Exit Sub
             End If
-            GetResultedTable(AllReportOnConfigTable, TempDt)
+            GetResultedTable(gstrTableName, TempDt)
             Dim strTenantDomain As String = Nothing
             Dim SecurePassword As New SecureString
             ' PSCredential needs a SecureString, which is built here one character at a time from
@@ -216,7 +216,7 @@ Partial Public Class AzureReportCollection
                                 ' Leaving here still runs the inner Finally, so the runspace
                                 ' closes and the rows gathered so far are discarded rather than
                                 ' inserted.
-                                If flgCancel = True Then
+                                If mblnCancelReport = True Then
                                     Exit Sub
                                 End If
                                 ' A DBNull flag is skipped by the empty branch. Nothing passes
@@ -260,11 +260,11 @@ Partial Public Class AzureReportCollection
                     If TempDt.Rows.Count = 0 Then
                         WriteToLog(0, "ResultedNoValue in it.", "AzureReportCollection", "Collect List of uers with Admin Roles")
                     Else
-                        InsertintoTables(AllReportOnConfigTable, TempDt)
+                        InsertintoTables(gstrTableName, TempDt)
                     End If
 
                 Catch ex As Exception
-                    WriteToLog(0, ex.Message, strModule, "Collect Disabled User Accounts")
+                    WriteToLog(0, ex.Message, strReportType, "Collect Disabled User Accounts")
 
                 Finally
                     ' The runspace is closed before the PowerShell instance that uses it is
@@ -285,7 +285,7 @@ Partial Public Class AzureReportCollection
                 End Try
 
             Catch ex As Exception
-                WriteToLog(0, ex.Message, strModule, "Collect List of uers with Admin Roles")
+                WriteToLog(0, ex.Message, strReportType, "Collect List of uers with Admin Roles")
             Finally
 
             End Try
@@ -324,16 +324,16 @@ Partial Public Class AzureReportCollection
 
                 ' The flag is matched as the text 'True', so a row storing it in any other form is
                 ' not selected.
-                DA = New OleDbDataAdapter("Select * from [" & ListOfAllUsersDataTable & "] where [PasswordNeverExpires] = 'True'", DBConn)
+                DA = New OleDbDataAdapter("Select * from [" & gstrparentTableName & "] where [PasswordNeverExpires] = 'True'", DBConn)
                 DA.Fill(Dt)
-                tempDA = New OleDbDataAdapter("Select * from [" & AllReportOnConfigTable & "]", DBConn)
+                tempDA = New OleDbDataAdapter("Select * from [" & gstrTableName & "]", DBConn)
                 tempDA.Fill(tempDt)
                 If Dt.Rows.Count > 0 Then
-                    WriteToLog(LoggerEvents.const_Information_Log, "Collected user whose password never expire Report count of " & Dt.Rows.Count, "Azure Report collection", "Collect user whose password never expire")
+                    WriteToLog(0, "Collected user whose password never expire Report count of " & Dt.Rows.Count, "Azure Report collection", "Collect user whose password never expire")
                     For i = 0 To Dt.Rows.Count - 1
                         tempDt.Rows.Add()
                         ' This report fills a different column set ("User", "IsLicensed", "Title")
-                        ' than the others, so AllReportOnConfigTable must name a table that has
+                        ' than the others, so gstrTableName must name a table that has
                         ' these columns.
                         tempDt.Rows(i).Item("User") = Dt.Rows(i).Item("DisplayName")
                         tempDt.Rows(i).Item("First Name") = Dt.Rows(i).Item("FirstName")
@@ -364,7 +364,7 @@ Partial Public Class AzureReportCollection
 
             End Using
         Catch ex As Exception
-            WriteToLog(LoggerEvents.const_Error_Log, ex.Message, "azure Report Collection", "Collect User Whose Password never Expire")
+            WriteToLog(0, ex.Message, "azure Report Collection", "Collect User Whose Password never Expire")
         Finally
             If Not tempDA Is Nothing Then
                 tempDA.Dispose()
@@ -410,13 +410,13 @@ Partial Public Class AzureReportCollection
 
             ' Guest accounts carry #EXT# in their user principal name. % is the SQL wildcard, so
             ' the marker may sit anywhere in the name.
-            DA = New OleDbDataAdapter("Select * from [" & ListOfAllUsersDataTable & "] where [UserPrincipalName] like '%#EXT#%'", DBConn)
+            DA = New OleDbDataAdapter("Select * from [" & gstrparentTableName & "] where [UserPrincipalName] like '%#EXT#%'", DBConn)
             DA.Fill(Dt)
 
-            tempDA = New OleDbDataAdapter("Select * from [" & AllReportOnConfigTable & "]", DBConn)
+            tempDA = New OleDbDataAdapter("Select * from [" & gstrTableName & "]", DBConn)
             tempDA.Fill(tempDt)
             If Dt.Rows.Count > 0 Then
-                WriteToLog(LoggerEvents.const_Information_Log, "Collected List of External Users Report count of " & Dt.Rows.Count, "Azure Report collection", "Collect List of External Users")
+                WriteToLog(0, "Collected List of External Users Report count of " & Dt.Rows.Count, "Azure Report collection", "Collect List of External Users")
                 For i = 0 To Dt.Rows.Count - 1
                     tempDt.Rows.Add()
                     tempDt.Rows(i).Item("Display Name") = Dt.Rows(i).Item("DisplayName")
@@ -473,15 +473,15 @@ Partial Public Class AzureReportCollection
             ' Dates are concatenated in the current culture's text form and parsed by the database
             ' inside the # literal. Both bounds are exclusive, so a user created exactly at the
             ' start or end time is left out.
-            DA = New OleDbDataAdapter("Select * from [" & ListOfAllUsersDataTable & "] where [WhenCreated] > #" & SpecificStartDateTime & "# and [WhenCreated] < #" & SpecificEndDateTime & "#", DBConn)
+            DA = New OleDbDataAdapter("Select * from [" & gstrparentTableName & "] where [WhenCreated] > #" & SpecificStartDateTime & "# and [WhenCreated] < #" & SpecificEndDateTime & "#", DBConn)
 
             DA.Fill(Dt)
-            tempDA = New OleDbDataAdapter("Select * from [" & AllReportOnConfigTable & "]", DBConn)
+            tempDA = New OleDbDataAdapter("Select * from [" & gstrTableName & "]", DBConn)
             tempDA.Fill(tempDt)
 
             If Dt.Rows.Count > 0 Then
                 ' Only the start date is written to the log, not the end date.
-                WriteToLog(LoggerEvents.const_Information_Log, "Collected Recently Created Date Report count of " & Dt.Rows.Count & " of date " & SpecificStartDateTime.ToString, "Azure Report collection", "Recently Created Date")
+                WriteToLog(0, "Collected Recently Created Date Report count of " & Dt.Rows.Count & " of date " & SpecificStartDateTime.ToString, "Azure Report collection", "Recently Created Date")
                 For i = 0 To Dt.Rows.Count - 1
                     tempDt.Rows.Add()
                     tempDt.Rows(i).Item("Display Name") = Dt.Rows(i).Item("DisplayName")

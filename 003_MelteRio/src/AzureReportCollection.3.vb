@@ -3,6 +3,7 @@ Imports System.Windows.Forms
 Imports ARKADCollectionCOM.Support
 Imports System.Management.Automation
 Imports System.Management.Automation.Runspaces
+Imports ActiveDirectory
 Partial Public Class AzureReportCollection
 
 
@@ -26,19 +27,19 @@ Partial Public Class AzureReportCollection
         If ValidateInput() Then
 
             ' get the password for the selected profile
-            Dim username As String = Me.bz
+            Dim username As String = Me.gstrUsername
             Dim passwordForProfile As String = Nothing
-            passwordForProfile = ProfileManagerBase.GetPasswordForProfile(Me.bz)
+            passwordForProfile = ProfileManagerBase.GetPasswordForProfile(Me.gstrUsername)
 
             ProfileManagerBase.GetProfiles()
 
             ' if cannot find the password, log it and exit
             If String.IsNullOrEmpty(passwordForProfile) Then
-                cd = "ARKAD cannot find user credential in Credential Manager."
-                MODMain.WriteToLog(0, Me.cd, Me.ch, "User")
+                gstrFaultStage = "ARKAD cannot find user credential in Credential Manager."
+                DirectoryHelpers.WriteToLog(0, Me.gstrFaultStage, Me.strReportType, "User")
                 Exit Sub
             End If
-            GetResultedTable(Zuh4rZ, ResultedTable)
+            GetResultedTable(gstrTableName, ResultedTable)
             '' login
             '' convert password to secure string
             '' create session
@@ -95,17 +96,17 @@ Partial Public Class AzureReportCollection
                     ADCMDs.AddCommand("Get-MsolRole")
                     PowerShell.Commands = ADCMDs
                     PowerShell.Runspace = runspace
-                    MODMain.WriteToLog(0, "Invoking Powershell", "Azure Report collection", "Collect List of Users with Admin Roles")
+                    DirectoryHelpers.WriteToLog(0, "Invoking Powershell", "Azure Report collection", "Collect List of Users with Admin Roles")
                     Dim Result As Collection(Of PSObject) = PowerShell.Invoke()
 
                     ' A role list that is empty or Nothing leads straight to the no-rows log
                     ' below.
                     If Result IsNot Nothing AndAlso Result.Count > 0 Then
-                        MODMain.WriteToLog(0, "Collected List of Users with Admin Roles Report count of " & Result.Count, _
+                        DirectoryHelpers.WriteToLog(0, "Collected List of Users with Admin Roles Report count of " & Result.Count, _
                                            "Azure Report collection", "Collect List of Users with Admin Roles")
                         i = 0
                         For Each RoldObj As PSObject In Result
-                            If Uh23IZ = True Then
+                            If mblnCancelReport = True Then
                                 ' Exit Try leaves the inner Try, so InsertintoTables is skipped
                                 ' and the rows gathered so far are not written. The Finally block
                                 ' still closes the runspace. The same check runs again after the
@@ -131,7 +132,7 @@ Partial Public Class AzureReportCollection
                                     If Not IsScheduleTask Then
                                         objStatusUpdater.ReportProgress(_ReportTitle, "Collecting Report for " & Chr(34) & roleName & Chr(34), 0)
                                     End If
-                                    If Uh23IZ = True Then
+                                    If mblnCancelReport = True Then
                                         Exit Try
                                     End If
                                     For Each UserObj As PSObject In ResultMember
@@ -167,15 +168,15 @@ Partial Public Class AzureReportCollection
                     ' With no rows InsertintoTables is not called, so nothing is written for this
                     ' run.
                     If ResultedTable.Rows.Count = 0 Then
-                        MODMain.WriteToLog(0, "ResultedNoValue in it.", "AzureReportCollection", "Collect List of users with Admin Roles")
+                        DirectoryHelpers.WriteToLog(0, "ResultedNoValue in it.", "AzureReportCollection", "Collect List of users with Admin Roles")
                     Else
-                        InsertintoTables(Zuh4rZ, ResultedTable)
+                        InsertintoTables(gstrTableName, ResultedTable)
                     End If
 
                 Catch ex As Exception
                     ' Any failure after the runspace is created lands here. The Finally block then
                     ' closes and disposes the runspace and the PowerShell object.
-                    MODMain.WriteToLog(0, ex.Message, Me.ch, "Collect List of uers with Admin Roles")
+                    DirectoryHelpers.WriteToLog(0, ex.Message, Me.strReportType, "Collect List of uers with Admin Roles")
                 Finally
                     If runspace IsNot Nothing Then
                         runspace.Close()
@@ -191,7 +192,7 @@ Partial Public Class AzureReportCollection
             Catch ex As Exception
                 ' Catches failures from building the credential or the connection info, which
                 ' happen before the inner Try is entered.
-                MODMain.WriteToLog(0, ex.Message, Me.ch, "Collect List of uers with Admin Roles")
+                DirectoryHelpers.WriteToLog(0, ex.Message, Me.strReportType, "Collect List of uers with Admin Roles")
             End Try
         End If
 
@@ -213,10 +214,10 @@ Partial Public Class AzureReportCollection
 
         Dim DatabaseLoc As String = Nothing
         GetDataBaseLocation(DatabaseLoc)
-        ' The Zuh4rZ table is cleared before ValidateInput and the password check, so it stays
-        ' empty when either of them stops the collection.
-        If Common.TableExists(DatabaseLoc, Zuh4rZ) = True Then
-            MODMain.Zap(Zuh4rZ, DatabaseLoc, "")
+        ' The gstrTableName table is cleared before ValidateInput and the password check, so it
+        ' stays empty when either of them stops the collection.
+        If Common.TableExists(DatabaseLoc, gstrTableName) = True Then
+            DirectoryHelpers.DeleteTableRows(gstrTableName, DatabaseLoc, "")
         End If
 
 
@@ -232,21 +233,21 @@ Partial Public Class AzureReportCollection
         If ValidateInput() Then
             Cursor.Current = Cursors.WaitCursor
             ' get the password for the selected profile
-            Dim username As String = Me.bz
+            Dim username As String = Me.gstrUsername
             Dim passwordForProfile As String = Nothing
-            passwordForProfile = ProfileManagerBase.GetPasswordForProfile(Me.bz)
+            passwordForProfile = ProfileManagerBase.GetPasswordForProfile(Me.gstrUsername)
 
             ProfileManagerBase.GetProfiles()
 
             ' if cannot find the password, log it and exit
             If String.IsNullOrEmpty(passwordForProfile) Then
-                cd = "ARKAD cannot find user credential in Credential Manager."
-                MODMain.WriteToLog(0, Me.cd, Me.ch, "User")
+                gstrFaultStage = "ARKAD cannot find user credential in Credential Manager."
+                DirectoryHelpers.WriteToLog(0, Me.gstrFaultStage, Me.strReportType, "User")
                 Exit Sub
             End If
 
 
-            GetResultedTable(Zuh4rZ, ResultedTable)
+            GetResultedTable(gstrTableName, ResultedTable)
 
 
             ' login
@@ -300,7 +301,7 @@ Partial Public Class AzureReportCollection
 
                         PowerShell.Commands = ADCMDs
                         PowerShell.Runspace = runspace
-                        MODMain.WriteToLog(0, "Invoking Powershell", "Azure Report collection", "Collect User Permission")
+                        DirectoryHelpers.WriteToLog(0, "Invoking Powershell", "Azure Report collection", "Collect User Permission")
                         Dim Result As Collection(Of PSObject) = PowerShell.Invoke()
 
                         If Not IsScheduleTask Then
@@ -308,7 +309,7 @@ Partial Public Class AzureReportCollection
                         End If
 
                         If Result IsNot Nothing AndAlso Result.Count > 0 Then
-                            MODMain.WriteToLog(0, "Collected User Permission Report count of " & Result.Count, _
+                            DirectoryHelpers.WriteToLog(0, "Collected User Permission Report count of " & Result.Count, _
                                                "Azure Report collection", "Collect User Permission")
                             For Each UserObj As PSObject In Result
                                 If UserObj.Properties("Identity").Value IsNot Nothing Then
@@ -319,7 +320,7 @@ Partial Public Class AzureReportCollection
 
                                 ' Progress for the current entry is reported before this check, so
                                 ' a stop still shows the last identity reached.
-                                If Uh23IZ = True Then
+                                If mblnCancelReport = True Then
                                     Exit Try
                                 End If
 
@@ -349,14 +350,14 @@ Partial Public Class AzureReportCollection
 
 
                     If ResultedTable.Rows.Count = 0 Then
-                        MODMain.WriteToLog(0, "ResultedNoValue in it.", "AzureReportCollection", "Collect List of Users Permission")
+                        DirectoryHelpers.WriteToLog(0, "ResultedNoValue in it.", "AzureReportCollection", "Collect List of Users Permission")
                     Else
-                        InsertintoTables(Zuh4rZ, ResultedTable)
+                        InsertintoTables(gstrTableName, ResultedTable)
                     End If
 
 
                 Catch ex As Exception
-                    MODMain.WriteToLog(0, ex.Message, Me.ch, "Collect List of uers with Admin Roles")
+                    DirectoryHelpers.WriteToLog(0, ex.Message, Me.strReportType, "Collect List of uers with Admin Roles")
 
                 Finally
                     credential = Nothing
@@ -373,7 +374,7 @@ Partial Public Class AzureReportCollection
                 End Try
 
             Catch ex As Exception
-                MODMain.WriteToLog(0, ex.Message, Me.ch, "Collect List of uers with Admin Roles")
+                DirectoryHelpers.WriteToLog(0, ex.Message, Me.strReportType, "Collect List of uers with Admin Roles")
             End Try
         End If
     End Sub
@@ -413,19 +414,19 @@ Partial Public Class AzureReportCollection
             Cursor.Current = Cursors.WaitCursor
 
             ' get the password for the selected profile
-            Dim username As String = Me.bz
+            Dim username As String = Me.gstrUsername
             Dim passwordForProfile As String = Nothing
-            passwordForProfile = ProfileManagerBase.GetPasswordForProfile(Me.bz)
+            passwordForProfile = ProfileManagerBase.GetPasswordForProfile(Me.gstrUsername)
 
             ProfileManagerBase.GetProfiles()
 
             ' if cannot find the password, log it and exit
             If String.IsNullOrEmpty(passwordForProfile) Then
-                cd = "ARKAD cannot find user credential in Credential Manager."
-                MODMain.WriteToLog(0, Me.cd, Me.ch, "User")
+                gstrFaultStage = "ARKAD cannot find user credential in Credential Manager."
+                DirectoryHelpers.WriteToLog(0, Me.gstrFaultStage, Me.strReportType, "User")
                 Exit Sub
             End If
-            GetResultedTable(Zuh4rZ, ResultedTable)
+            GetResultedTable(gstrTableName, ResultedTable)
             '' login
             '' convert password to secure string
             '' create session
@@ -481,11 +482,11 @@ Partial Public Class AzureReportCollection
                     PowerShell.Runspace = runspace
                     PowerShell.Invoke()
 
-                    MODMain.WriteToLog(0, "Invoking Powershell", "Azure Report collection", "Collect List of Recently Deleted User")
+                    DirectoryHelpers.WriteToLog(0, "Invoking Powershell", "Azure Report collection", "Collect List of Recently Deleted User")
                     Dim Result As Collection(Of PSObject) = PowerShell.Invoke()
 
                     If Result IsNot Nothing AndAlso Result.Count > 0 Then
-                        MODMain.WriteToLog(0, "Collected List of Recently Deleted User Report count of " & Result.Count, _
+                        DirectoryHelpers.WriteToLog(0, "Collected List of Recently Deleted User Report count of " & Result.Count, _
                                            "Azure Report collection", "Collect List of Recently Deleted User")
 
                         For Each RoldObj As PSObject In Result
@@ -496,7 +497,7 @@ Partial Public Class AzureReportCollection
                                 End If
                             End If
 
-                            If Uh23IZ = True Then
+                            If mblnCancelReport = True Then
                                 Exit Try
                             End If
 
@@ -520,13 +521,13 @@ Partial Public Class AzureReportCollection
 
 
                     If ResultedTable.Rows.Count = 0 Then
-                        MODMain.WriteToLog(0, "ResultedNoValue in it.", "AzureReportCollection", "Collect List of uers with Admin Roles")
+                        DirectoryHelpers.WriteToLog(0, "ResultedNoValue in it.", "AzureReportCollection", "Collect List of uers with Admin Roles")
                     Else
-                        InsertintoTables(Zuh4rZ, ResultedTable)
+                        InsertintoTables(gstrTableName, ResultedTable)
                     End If
 
                 Catch ex As Exception
-                    MODMain.WriteToLog(0, ex.Message, Me.ch, "Collect List of uers with Admin Roles")
+                    DirectoryHelpers.WriteToLog(0, ex.Message, Me.strReportType, "Collect List of uers with Admin Roles")
 
                 Finally
                     If runspace IsNot Nothing Then
@@ -546,7 +547,7 @@ Partial Public Class AzureReportCollection
                     End If
                 End Try
             Catch ex As Exception
-                MODMain.WriteToLog(0, ex.Message, Me.ch, "Collect List of uers with Admin Roles")
+                DirectoryHelpers.WriteToLog(0, ex.Message, Me.strReportType, "Collect List of uers with Admin Roles")
             End Try
 
         End If

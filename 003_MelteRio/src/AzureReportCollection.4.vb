@@ -1,8 +1,8 @@
 Imports System.DirectoryServices
-Imports EVRENOCollectionCOM.Support.ActiveDirectoryToolkit
+Imports ARKADCollectionCOM.Support.ActiveDirectoryToolkit
 Imports System.Data.SqlClient
 Imports System.Data.OleDb
-Imports EVRENOCollectionCOM.Support
+Imports ARKADCollectionCOM.Support
 Imports Microsoft.VisualBasic.Compatibility
 Imports System.Security.Principal
 Imports System.IO
@@ -21,12 +21,13 @@ Imports System.Data.OleDb.OleDbConnection
 Imports System.Collections.Generic
 
 Imports System.Text.RegularExpressions
+Imports ActiveDirectory
 
 Partial Public Class AzureReportCollection
 
     ''' <summary>
     ''' Collects users deleted between FromDAte and ToDate through MSOnline and stores them in the
-    ''' Zuh4rZ table. Progress is reported only when not run as a scheduled task.
+    ''' gstrTableName table. Progress is reported only when not run as a scheduled task.
     ''' </summary>
     Public Sub collectListofRecentlyDeletedUsersforScheduleReport(ByVal FromDAte As Date, ByVal ToDate As Date)
         Dim status As String
@@ -42,24 +43,24 @@ Partial Public Class AzureReportCollection
         If ValidateInput() = True Then
             Windows.Forms.Cursor.Current = Cursors.WaitCursor
 
-            Dim adminName As String = Me.bz
+            Dim adminName As String = Me.gstrUsername
 
             Dim key As String = Nothing
 
 
-            key = ProfileManagerBase.GetPasswordForProfile(Me.bz)
+            key = ProfileManagerBase.GetPasswordForProfile(Me.gstrUsername)
             ProfileManagerBase.GetProfiles()
 
 
             ' An empty or missing credential is logged and the method returns without contacting
             ' the service.
             If String.IsNullOrEmpty(key) Then
-                cd = "EVRENO cannot find user credential in Credential Manager."
-                WriteToLog(Enums.EventType.Error, cd, Me.ch, "User")
+                gstrFaultStage = "EVRENO cannot find user credential in Credential Manager."
+                WriteToLog(0, gstrFaultStage, Me.strReportType, "User")
             Else
 
 
-                GetResultedTable(Me.Zuh4rZ, ResultedTable)
+                GetResultedTable(Me.gstrTableName, ResultedTable)
 
                 Dim password As String = Nothing
                 Dim securepassword As New System.Security.SecureString
@@ -140,10 +141,10 @@ Partial Public Class AzureReportCollection
                         powershell.Invoke()
 
 
-                        WriteToLog(Enums.EventType.Error, "Invoking Powershell", "Azure Report collection", "Collect List of Recently Deleted User")
+                        WriteToLog(0, "Invoking Powershell", "Azure Report collection", "Collect List of Recently Deleted User")
                         Dim results As Collections.ObjectModel.Collection(Of PSObject) = powershell.Invoke
                         If results IsNot Nothing AndAlso results.Count > 0 Then
-                            WriteToLog(Enums.EventType.Error, "Collected List of Recently Deleted User Report count of " & results.Count, "Azure Report collection", "Collect List of Recently Deleted User")
+                            WriteToLog(0, "Collected List of Recently Deleted User Report count of " & results.Count, "Azure Report collection", "Collect List of Recently Deleted User")
 
                             For Each result As PSObject In results
                                 ' Both bounds are strict, so a user deleted exactly at FromDAte or
@@ -157,10 +158,10 @@ Partial Public Class AzureReportCollection
 
                                         End If
                                     End If
-                                    ' When Uh23IZ is set, Exit Sub still runs both Finally blocks,
-                                    ' so the runspace and table are disposed, but nothing gathered
-                                    ' so far is inserted.
-                                    If Uh23IZ Then
+                                    ' When mblnCancelReport is set, Exit Sub still runs both Finally
+                                    ' blocks, so the runspace and table are disposed, but nothing
+                                    ' gathered so far is inserted.
+                                    If mblnCancelReport Then
                                         Exit Sub
                                     End If
                                     ' ContactCount starts at 0 and rises only with each added row,
@@ -186,15 +187,15 @@ Partial Public Class AzureReportCollection
                         End If
 
                         If ResultedTable.Rows.Count = 0 Then
-                            WriteToLog(Enums.EventType.Error, "ResultedNoValue in it.", "AzureReportCollection", "Collect List of uers with Admin Roles")
+                            WriteToLog(0, "ResultedNoValue in it.", "AzureReportCollection", "Collect List of uers with Admin Roles")
                         Else
 
 
-                            InsertintoTables(Me.Zuh4rZ, ResultedTable)
+                            InsertintoTables(Me.gstrTableName, ResultedTable)
                         End If
 
                     Catch ex As Exception
-                        WriteToLog(Enums.EventType.Error, ex.Message, Me.ch, "Collect List of uers with Admin Roles")
+                        WriteToLog(0, ex.Message, Me.strReportType, "Collect List of uers with Admin Roles")
                     Finally
                         If runspace IsNot Nothing Then
                             runspace.Close()
@@ -213,7 +214,7 @@ Partial Public Class AzureReportCollection
                     End Try
 
                 Catch ex As Exception
-                    WriteToLog(Enums.EventType.Error, ex.Message, Me.ch, "Collect List of uers with Admin Roles")
+                    WriteToLog(0, ex.Message, Me.strReportType, "Collect List of uers with Admin Roles")
                 Finally
 
                 End Try
@@ -232,7 +233,7 @@ Partial Public Class AzureReportCollection
         If LastLogontable.Rows.Count > 0 Then
 
 
-            WriteToLog(Enums.EventType.Error, "Collected Fill Last Logon Property Report count of " & LastLogontable.Rows.Count, "Azure Report collection", "Fill Last Logon Property")
+            WriteToLog(0, "Collected Fill Last Logon Property Report count of " & LastLogontable.Rows.Count, "Azure Report collection", "Fill Last Logon Property")
             For i = 0 To LastLogontable.Rows.Count - 1
 
                 For j = 0 To FilteredLogonTable.Rows.Count - 1
@@ -335,12 +336,12 @@ Partial Public Class AzureReportCollection
                     If ResultedTable.Rows.Count > 0 Then
 
 
-                        For Each data In query
+                        For Each entry In query
 
                             ' The id and date are joined with "?" and split again below, so
                             ' createFilter(0) holds the whole id only when the id itself contains
                             ' no "?".
-                            collectionofDates.Add(data.Name & "?" & data.Date)
+                            collectionofDates.Add(entry.Name & "?" & entry.Date)
                         Next
 
                         query = Nothing
@@ -380,13 +381,13 @@ Partial Public Class AzureReportCollection
 
                     End If
                 Else
-                    WriteToLog(Enums.EventType.Error, "Return count 0 from database from user logon report", "ResultedTable", "Collect recent User Logon Report")
+                    WriteToLog(0, "Return count 0 from database from user logon report", "ResultedTable", "Collect recent User Logon Report")
                 End If
             Else
-                WriteToLog(Enums.EventType.Error, "Return Empty data from database from user logon report", "ResultedTable", "Collect recent User Logon Report")
+                WriteToLog(0, "Return Empty data from database from user logon report", "ResultedTable", "Collect recent User Logon Report")
             End If
         Catch ex As Exception
-            WriteToLog(Enums.EventType.Error, ex.Message, "Azure Report collection", "Collect Recent User Logon")
+            WriteToLog(0, ex.Message, "Azure Report collection", "Collect Recent User Logon")
         End Try
 
 
@@ -422,13 +423,13 @@ Partial Public Class AzureReportCollection
             End Using
 
         Catch ex As Exception
-            WriteToLog(Enums.EventType.Error, ex.Message, Me.ch, "GetResultedTable")
+            WriteToLog(0, ex.Message, Me.strReportType, "GetResultedTable")
         End Try
     End Sub
 
     ''' <summary>
     ''' Collects all mail contacts with Get-Contact, builds the columns from their properties and
-    ''' replaces the rows of tblContacts. Returns False only when stopped through Uh23IZ.
+    ''' replaces the rows of tblContacts. Returns False only when stopped through mblnCancelReport.
     ''' </summary>
     Public Function Contacts() As Boolean
         Dim status As String
@@ -443,15 +444,15 @@ Partial Public Class AzureReportCollection
         Dim SearchValue As String = Nothing
         If ValidateInput() = True Then
 
-            Dim adminName As String = Me.bz
+            Dim adminName As String = Me.gstrUsername
             Dim key As String = Nothing
 
 
-            key = ProfileManagerBase.GetPasswordForProfile(Me.bz)
+            key = ProfileManagerBase.GetPasswordForProfile(Me.gstrUsername)
 
             If String.IsNullOrEmpty(key) Then
-                cd = "EVRENO cannot find user credential in Credential Manager."
-                WriteToLog(Enums.EventType.Error, cd, Me.ch, "User")
+                gstrFaultStage = "EVRENO cannot find user credential in Credential Manager."
+                WriteToLog(0, gstrFaultStage, Me.strReportType, "User")
             Else
 
 
@@ -501,14 +502,14 @@ Partial Public Class AzureReportCollection
                     powershell.Runspace = runspace
 
 
-                    ' Each Uh23IZ check leaves through Exit Try, so the Finally block still
-                    ' releases the runspace and the method returns False.
-                    If Me.Uh23IZ = True Then
+                    ' Each mblnCancelReport check leaves through Exit Try, so the Finally block
+                    ' still releases the runspace and the method returns False.
+                    If Me.mblnCancelReport = True Then
                         blnCleared = False
                         Exit Try
                     End If
 
-                    WriteToLog(Enums.EventType.Error, "Invoking Powershell", "Azure Report collection", "Contacts")
+                    WriteToLog(0, "Invoking Powershell", "Azure Report collection", "Contacts")
                     Dim results As Collections.ObjectModel.Collection(Of PSObject) = powershell.Invoke
                     ' The runspace is released right after Invoke, before the results are
                     ' processed. The Finally block checks for Nothing, so it does not close it a
@@ -530,7 +531,7 @@ Partial Public Class AzureReportCollection
 
                         End If
 
-                        WriteToLog(Enums.EventType.Error, "Collected Contact Report count of " & results.Count, "Azure Report collection", "Contacts")
+                        WriteToLog(0, "Collected Contact Report count of " & results.Count, "Azure Report collection", "Contacts")
 
 
                         ' The first pass collects every property name across all results, because
@@ -539,7 +540,7 @@ Partial Public Class AzureReportCollection
                         For Each result As PSObject In results
                             For Each prop As PSPropertyInfo In result.Properties
 
-                                If Me.Uh23IZ = True Then
+                                If Me.mblnCancelReport = True Then
                                     blnCleared = False
                                     Exit Try
                                 End If
@@ -558,7 +559,7 @@ Partial Public Class AzureReportCollection
                             Next
                         Next
                         StoreReportintoDatabase(Me.TenantName, "tblContacts", ResultedTable)
-                        If Me.Uh23IZ = True Then
+                        If Me.mblnCancelReport = True Then
                             blnCleared = False
                             Exit Try
                         End If
@@ -568,7 +569,7 @@ Partial Public Class AzureReportCollection
                         For Each result As PSObject In results
 
 
-                            If Me.Uh23IZ = True Then
+                            If Me.mblnCancelReport = True Then
                                 blnCleared = False
                                 Exit Try
                             End If
@@ -577,7 +578,7 @@ Partial Public Class AzureReportCollection
                             For Each prop As PSPropertyInfo In result.Properties
 
 
-                                If Me.Uh23IZ = True Then
+                                If Me.mblnCancelReport = True Then
                                     blnCleared = False
                                     Exit Try
                                 End If
@@ -599,16 +600,16 @@ Partial Public Class AzureReportCollection
                         Next
                     End If
                     GetDataBaseLocation(SearchValue)
-                    Zap("tblContacts", SearchValue, "")
+                    DirectoryHelpers.DeleteTableRows("tblContacts", SearchValue, "")
 
 
-                    If Me.Uh23IZ = True Then
+                    If Me.mblnCancelReport = True Then
                         blnCleared = False
                         Exit Try
                     End If
                     InsertintoTables("tblContacts", ResultedTable)
                 Catch ex As Exception
-                    WriteToLog(Enums.EventType.Error, ex.Message, Me.ch, "Contacts")
+                    WriteToLog(0, ex.Message, Me.strReportType, "Contacts")
                 Finally
                     ResultedTable = Nothing
                     If runspace IsNot Nothing Then
@@ -624,7 +625,8 @@ Partial Public Class AzureReportCollection
                 End Try
             End If
         End If
-        ' Only the Uh23IZ checks set this to False. An exception is logged and still returns True.
+        ' Only the mblnCancelReport checks set this to False. An exception is logged and still
+        ' returns True.
         Return blnCleared
 
     End Function

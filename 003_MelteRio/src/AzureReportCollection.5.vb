@@ -10,6 +10,7 @@ Imports System.Security.Cryptography
 Imports System.Runtime.Serialization.Formatters.Soap
 Imports System.Management.Automation.Runspaces
 Imports ARKADCollectionCOM.Support
+Imports ActiveDirectory
 Partial Public Class AzureReportCollection
     Private _loginName As String
     Private _isCanceled As Boolean
@@ -41,12 +42,12 @@ Partial Public Class AzureReportCollection
         Dim conn As New OleDbConnection(constr)
         Using conn
             conn.Open()
-            Dim da As New OleDbDataAdapter("Select * from [" & _sourceTableName & "]", conn)
+            Dim da As New OleDbDataAdapter("Select * from [" & gstrparentTableName & "]", conn)
             da.Fill(dt)
-            daRes = New OleDbDataAdapter("Select * from [" & _resultTableName & "]", conn)
+            daRes = New OleDbDataAdapter("Select * from [" & gstrTableName & "]", conn)
             daRes.Fill(rDT)
             If dt.Rows.Count > 0 Then
-                Logger.WriteToLog(0, "Collected List of Contacts Report count of " & dt.Rows.Count.ToString, "Azure Report collection", "Collect List of Contacts")
+                DirectoryHelpers.WriteToLog(0, "Collected List of Contacts Report count of " & dt.Rows.Count.ToString, "Azure Report collection", "Collect List of Contacts")
                 For i = 0 To dt.Rows.Count - 1
                     rDT.Rows.Add()
                     rDT.Rows(i)("Name") = dt.Rows(i)("Name")
@@ -102,12 +103,12 @@ Partial Public Class AzureReportCollection
         Dim conn As New OleDbConnection(constr)
         Using conn
             conn.Open()
-            Dim da As New OleDbDataAdapter("Select * from [" & _sourceTableName & "]", conn)
+            Dim da As New OleDbDataAdapter("Select * from [" & gstrparentTableName & "]", conn)
             da.Fill(dt)
-            daRes = New OleDbDataAdapter("Select * from [" & _resultTableName & "]", conn)
+            daRes = New OleDbDataAdapter("Select * from [" & gstrTableName & "]", conn)
             daRes.Fill(rDT)
             If dt.Rows.Count > 0 Then
-                Logger.WriteToLog(0, "Collected Contact General Information Report count of " & dt.Rows.Count.ToString, "Azure Report collection", "collect Contact General Information")
+                DirectoryHelpers.WriteToLog(0, "Collected Contact General Information Report count of " & dt.Rows.Count.ToString, "Azure Report collection", "collect Contact General Information")
                 For i = 0 To dt.Rows.Count - 1
                     rDT.Rows.Add()
                     rDT.Rows(i)("Name") = dt.Rows(i)("Name")
@@ -151,9 +152,9 @@ Partial Public Class AzureReportCollection
         End If
         CollectContactSummary(ResultTable)
         If ResultTable.Rows.Count = 0 Then
-            Logger.WriteToLog(0, "ResultedNoValue in it.", "AzureReportCollection", "Collect List of uers with Admin Roles")
+            DirectoryHelpers.WriteToLog(0, "ResultedNoValue in it.", "AzureReportCollection", "Collect List of uers with Admin Roles")
         Else
-            InsertintoTables(_resultTableName, ResultTable)
+            InsertintoTables(gstrTableName, ResultTable)
         End If
 
     End Sub
@@ -180,7 +181,7 @@ Partial Public Class AzureReportCollection
                     For Each typeValue As String In type
                         ' On cancel, lines already added stay in the table. The Finally block
                         ' still runs.
-                        If _isCanceled Then Exit Sub
+                        If mblnCancelReport Then Exit Sub
                         If typeValue = "Total Number of users" Then
                             totalcount = tempResultTable.Rows.Count
                             ResultedTable.Rows.Add()
@@ -216,7 +217,7 @@ Partial Public Class AzureReportCollection
             Catch ex As Exception
                 ' Lines written before the exception are kept, and CollectDomainSummaryReport goes
                 ' on to the group summary.
-                Logger.WriteToLog(0, ex.Message, "Collect Domain Summary", "Collect User Summary")
+                DirectoryHelpers.WriteToLog(0, ex.Message, "Collect Domain Summary", "Collect User Summary")
             Finally
                 type = Nothing
                 tempResultTable = Nothing
@@ -245,7 +246,7 @@ Partial Public Class AzureReportCollection
             Try
                 If tempResultTable IsNot Nothing AndAlso tempResultTable.Rows.Count > 0 Then
                     For Each typeValue As String In type
-                        If _isCanceled Then Exit Sub
+                        If mblnCancelReport Then Exit Sub
                         If typeValue = "Total Number of Groups" Then
                             totalcount = tempResultTable.Rows.Count
                             ResultedTable.Rows.Add()
@@ -293,7 +294,7 @@ Partial Public Class AzureReportCollection
                     Next
                 End If
             Catch ex As Exception
-                Logger.WriteToLog(0, ex.Message, "Collect Domain Summary", "Collect Group Summary")
+                DirectoryHelpers.WriteToLog(0, ex.Message, "Collect Domain Summary", "Collect Group Summary")
             Finally
                 type = Nothing
                 tempResultTable = Nothing
@@ -317,7 +318,7 @@ Partial Public Class AzureReportCollection
             Try
                 If tempResultTable IsNot Nothing AndAlso tempResultTable.Rows.Count > 0 Then
                     For Each typeValue As String In type
-                        If _isCanceled Then Exit Sub
+                        If mblnCancelReport Then Exit Sub
                         If typeValue = "Total Number of Contact" Then
                             totalcount = tempResultTable.Rows.Count
                             ResultedTable.Rows.Add()
@@ -327,7 +328,7 @@ Partial Public Class AzureReportCollection
                     Next
                 End If
             Catch ex As Exception
-                Logger.WriteToLog(0, ex.Message, "Collect Domain Summary", "Collect contact Summary")
+                DirectoryHelpers.WriteToLog(0, ex.Message, "Collect Domain Summary", "Collect contact Summary")
             Finally
                 type = Nothing
                 tempResultTable = Nothing
@@ -338,7 +339,7 @@ Partial Public Class AzureReportCollection
 #End Region
 #Region "List of DOmain"
     ''' <summary>
-    ''' Reads the stored password for _loginName, signs in to MSOnline in a local runspace, and
+    ''' Reads the stored password for gstrUsername, signs in to MSOnline in a local runspace, and
     ''' writes one row per domain returned by Get-MsolDomain. Nothing happens when ValidateInput
     ''' fails.
     ''' </summary>
@@ -351,18 +352,18 @@ Partial Public Class AzureReportCollection
         Dim strDBPath As String = Nothing
         Dim CurrentRecord As Integer = 0
         If ValidateInput() = True Then
-            Dim UserName As String = _loginName
+            Dim UserName As String = gstrUsername
             Dim Password As String = Nothing
-            Password = ProfileManagerBase.GetPasswordForProfile(_loginName)
+            Password = ProfileManagerBase.GetPasswordForProfile(gstrUsername)
             ProfileManagerBase.GetProfiles()
             ' A missing or empty password stops the collection after logging, and no table is
             ' touched.
             If String.IsNullOrEmpty(Password) Then
-                _statusMessage = "ARKAD cannot find user credential in Credential Manager."
-                Logger.WriteToLog(0, _statusMessage, _logSource, "User")
+                gstrFaultStage = "ARKAD cannot find user credential in Credential Manager."
+                DirectoryHelpers.WriteToLog(0, gstrFaultStage, strReportType, "User")
             Else
-                If _isCanceled Then Exit Sub
-                GetResultedTable(_resultTableName, ResultTable)
+                If mblnCancelReport Then Exit Sub
+                GetResultedTable(gstrTableName, ResultTable)
                 Dim DefaultPassword As String = Nothing
                 ' PSCredential accepts only a SecureString, so the plain password is copied into
                 ' one character by character.
@@ -400,7 +401,7 @@ Partial Public Class AzureReportCollection
                         runspace.Open()
                         ' Exit Try on cancel still reaches the Finally, so the runspace is closed
                         ' and nothing is inserted.
-                        If _isCanceled Then Exit Try
+                        If mblnCancelReport Then Exit Try
                         powershell = PowerShell.Create()
                         Dim command As New PSCommand()
                         ' Connect-MsolService must run before Get-MsolDomain on the same runspace,
@@ -416,12 +417,12 @@ Partial Public Class AzureReportCollection
                         ' keeps it bound to the signed-in runspace.
                         powershell.Commands = command1
                         powershell.Runspace = runspace
-                        Logger.WriteToLog(0, "Invoking Powershell", "Azure Report collection", "Collect List of Domain")
+                        DirectoryHelpers.WriteToLog(0, "Invoking Powershell", "Azure Report collection", "Collect List of Domain")
                         Dim groupvar As Collections.ObjectModel.Collection(Of PSObject) = powershell.Invoke()
                         If groupvar IsNot Nothing AndAlso groupvar.Count > 0 Then
 
-                            If _isCanceled Then Exit Try
-                            Logger.WriteToLog(0, "Collected Collect List of Domain Report count of " & groupvar.Count.ToString, "Azure Report collection", "Collect List of Domain")
+                            If mblnCancelReport Then Exit Try
+                            DirectoryHelpers.WriteToLog(0, "Collected Collect List of Domain Report count of " & groupvar.Count.ToString, "Azure Report collection", "Collect List of Domain")
                             ' Each returned domain object becomes one row. CurrentRecord advances
                             ' with every object, so it matches the row added on each pass.
                             For Each group As PSObject In groupvar
@@ -445,13 +446,13 @@ Partial Public Class AzureReportCollection
 
                         ' When no domains are returned, only a log entry is written.
                         If ResultTable.Rows.Count = 0 Then
-                            Logger.WriteToLog(0, "ResultedNoValue in it.", "AzureReportCollection", "Collect List of uers with Admin Roles")
+                            DirectoryHelpers.WriteToLog(0, "ResultedNoValue in it.", "AzureReportCollection", "Collect List of uers with Admin Roles")
                         Else
-                            InsertintoTables(_resultTableName, ResultTable)
+                            InsertintoTables(gstrTableName, ResultTable)
                         End If
 
                     Catch ex As Exception
-                        Logger.WriteToLog(0, ex.Message, _logSource, "Collect List of uers with Admin Roles")
+                        DirectoryHelpers.WriteToLog(0, ex.Message, strReportType, "Collect List of uers with Admin Roles")
                     Finally
                         ' The runspace is closed and disposed on every path, including cancel and
                         ' exceptions, and the PowerShell instance is disposed afterwards.
@@ -466,7 +467,7 @@ Partial Public Class AzureReportCollection
                         End If
                     End Try
                 Catch ex As Exception
-                    Logger.WriteToLog(0, ex.Message, _logSource, "Collect List of uers with Admin Roles")
+                    DirectoryHelpers.WriteToLog(0, ex.Message, strReportType, "Collect List of uers with Admin Roles")
                 Finally
                 End Try
             End If

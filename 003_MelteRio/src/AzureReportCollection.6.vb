@@ -2,6 +2,7 @@ Imports System.Collections.ObjectModel
 Imports System.Data.OleDb
 Imports System.Management.Automation
 Imports System.Management.Automation.Runspaces
+Imports ActiveDirectory
 
 Partial Public Class AzureReportCollection
 
@@ -32,15 +33,15 @@ Partial Public Class AzureReportCollection
 
             Dim connProfileName As String
 
-            connProfileName = connectionProfile
+            connProfileName = gstrUsername
             Dim password As String = Nothing
-            password = ARKADCollectionCOM.Support.ProfileManagerBase.GetPasswordForProfile(connectionProfile)
+            password = ARKADCollectionCOM.Support.ProfileManagerBase.GetPasswordForProfile(gstrUsername)
             ARKADCollectionCOM.Support.ProfileManagerBase.GetProfiles()
             ' With no stored password nothing is collected, and the stored tables are left as they
             ' were.
             If String.IsNullOrEmpty(password) Then
-                strStatusMessage = "ARKAD cannot find user credential in Credential Manager."
-                DataSupport.Utility.WriteToLog(0, strStatusMessage, strForm, "Group")
+                gstrFaultStage = "ARKAD cannot find user credential in Credential Manager."
+                DirectoryHelpers.WriteToLog(0, gstrFaultStage, strReportType, "Group")
             Else
 
                 ' PSCredential takes a SecureString, so the password is copied into one character
@@ -68,7 +69,7 @@ Partial Public Class AzureReportCollection
 
                 Try
 
-                    If CancelRequest Then
+                    If mblnCancelReport Then
                         CancelEntry = False
                         Exit Try
                     End If
@@ -83,7 +84,7 @@ Partial Public Class AzureReportCollection
                     runSpace = Runspaces.RunspaceFactory.CreateRunspace(iss)
                     runSpace.Open()
 
-                    If CancelRequest Then
+                    If mblnCancelReport Then
                         CancelEntry = False
                         Exit Try
                     End If
@@ -99,7 +100,7 @@ Partial Public Class AzureReportCollection
                     ' runspace reuse it.
                     powerShell.Invoke()
 
-                    If CancelRequest Then
+                    If mblnCancelReport Then
                         CancelEntry = False
                         Exit Try
                     End If
@@ -109,11 +110,11 @@ Partial Public Class AzureReportCollection
                     script.AddParameter("All")
                     powerShell.Commands = script
                     powerShell.Runspace = runSpace
-                    DataSupport.Utility.WriteToLog(0, "Invoking Powershell", "Azure Report collection", "Group")
+                    DirectoryHelpers.WriteToLog(0, "Invoking Powershell", "Azure Report collection", "Group")
 
                     Dim results As Collection(Of PSObject) = powerShell.Invoke()
 
-                    If CancelRequest Then
+                    If mblnCancelReport Then
                         CancelEntry = False
                         Exit Try
                     End If
@@ -123,10 +124,10 @@ Partial Public Class AzureReportCollection
                     ' With no groups returned, dt stays without columns, and the steps after this
                     ' block still run on it.
                     If results.Count > 0 Then
-                        DataSupport.Utility.WriteToLog(0, "Collected Group Report count of " & results.Count, "Azure Report collection", "Group")
+                        DirectoryHelpers.WriteToLog(0, "Collected Group Report count of " & results.Count, "Azure Report collection", "Group")
                         For Each result In results
                             For Each column As PSPropertyInfo In result.Properties
-                                If CancelRequest Then
+                                If mblnCancelReport Then
                                     CancelEntry = False
                                     Exit Try
                                 End If
@@ -156,7 +157,7 @@ Partial Public Class AzureReportCollection
                         For Each result In results
                             dt.Rows.Add()
                             For Each column As PSPropertyInfo In result.Properties
-                                If CancelRequest Then
+                                If mblnCancelReport Then
                                     CancelEntry = False
                                     Exit Try
                                 End If
@@ -185,7 +186,7 @@ Partial Public Class AzureReportCollection
 
                         For Each result In results
 
-                            If CancelRequest Then
+                            If mblnCancelReport Then
                                 CancelEntry = False
                                 Exit Try
                             End If
@@ -205,7 +206,7 @@ Partial Public Class AzureReportCollection
                                     If members.Count > 0 Then
                                         For Each Member In members
 
-                                            If CancelRequest Then
+                                            If mblnCancelReport Then
                                                 CancelEntry = False
                                                 Exit Try
                                             End If
@@ -254,17 +255,17 @@ Partial Public Class AzureReportCollection
                     credentials = Nothing
 
                     GetDataBaseLocation(strDatabaseLocation)
-                    DataSupport.Utility.Zap("tblGroup", strDatabaseLocation, "")
+                    DirectoryHelpers.DeleteTableRows("tblGroup", strDatabaseLocation, "")
                     ' A cancel seen here stops after the call above and before the insert, so the
                     ' rows are never written.
-                    If CancelRequest Then
+                    If mblnCancelReport Then
                         CancelEntry = False
                         Exit Try
                     End If
                     InsertintoTables("tblGroup", dt)
 
                 Catch exception As Exception
-                    DataSupport.Utility.WriteToLog(0, exception.Message, strForm, "Group")
+                    DirectoryHelpers.WriteToLog(0, exception.Message, strReportType, "Group")
                 Finally
                     dt = Nothing
                     If Not runSpace Is Nothing Then
@@ -307,15 +308,15 @@ Partial Public Class AzureReportCollection
         strConnectionStringDB = AzureConnectionDB & strDatabaseLocation
         Using db As OleDbConnection = New OleDbConnection(strConnectionStringDB)
             db.Open()
-            Dim adapter As OleDbDataAdapter = New OleDbDataAdapter("Select * from [" & strGroup & "]", db)
+            Dim adapter As OleDbDataAdapter = New OleDbDataAdapter("Select * from [" & gstrparentTableName & "]", db)
             adapter.Fill(dtList)
 
-            dtGetMembership = New OleDbDataAdapter("Select * from [" & strGroupMemberShip & "]", db)
+            dtGetMembership = New OleDbDataAdapter("Select * from [" & gstrTableName & "]", db)
 
             dtGetMembership.Fill(dtReport)
 
             If dtList.Rows.Count > 0 Then
-                DataSupport.Utility.WriteToLog(0, "Collected List of Group Data Report count of " & dtList.Rows.Count, "Azure Report collection", "List of Group Data")
+                DirectoryHelpers.WriteToLog(0, "Collected List of Group Data Report count of " & dtList.Rows.Count, "Azure Report collection", "List of Group Data")
                 For intCount As Integer = 0 To dtList.Rows.Count - 1
 
                     ' The row just added is Rows(intCount) only while the membership table is
@@ -376,13 +377,13 @@ Partial Public Class AzureReportCollection
 
             Dim connProfileName As String
 
-            connProfileName = connectionProfile
+            connProfileName = gstrUsername
             Dim password As String = Nothing
-            password = ARKADCollectionCOM.Support.ProfileManagerBase.GetPasswordForProfile(connectionProfile)
+            password = ARKADCollectionCOM.Support.ProfileManagerBase.GetPasswordForProfile(gstrUsername)
             ARKADCollectionCOM.Support.ProfileManagerBase.GetProfiles()
             If String.IsNullOrEmpty(password) Then
-                strStatusMessage = "ARKAD cannot find user credential in Credential Manager."
-                DataSupport.Utility.WriteToLog(0, strStatusMessage, strForm, "Group")
+                gstrFaultStage = "ARKAD cannot find user credential in Credential Manager."
+                DirectoryHelpers.WriteToLog(0, gstrFaultStage, strReportType, "Group")
             Else
 
                 Dim pwd = New System.Security.SecureString()
@@ -417,7 +418,7 @@ Partial Public Class AzureReportCollection
                     script.AddParameter("ResultSize", "Unlimited")
                     powerShell.Commands = script
                     powerShell.Runspace = runSpace
-                    DataSupport.Utility.WriteToLog(0, "Invoking Powershell", "Azure Report collection", "Group")
+                    DirectoryHelpers.WriteToLog(0, "Invoking Powershell", "Azure Report collection", "Group")
 
                     Dim results As Collection(Of PSObject) = powerShell.Invoke()
                     ' The results stay usable after the runspace is closed, so the session is
@@ -432,7 +433,7 @@ Partial Public Class AzureReportCollection
                     Dim intRowCount As Integer = 0
                     Dim ObjOwnerDisplayName As List(Of String) = New List(Of String)
                     If results.Count > 0 Then
-                        DataSupport.Utility.WriteToLog(0, "Collected Group Report count of " & results.Count, "Azure Report collection", "Group")
+                        DirectoryHelpers.WriteToLog(0, "Collected Group Report count of " & results.Count, "Azure Report collection", "Group")
                         For Each result In results
                             For Each column As PSPropertyInfo In result.Properties
 
@@ -491,11 +492,11 @@ Partial Public Class AzureReportCollection
                     End If
 
                     GetDataBaseLocation(strDatabaseLocation)
-                    DataSupport.Utility.Zap(TableName, strDatabaseLocation, "")
+                    DirectoryHelpers.DeleteTableRows(TableName, strDatabaseLocation, "")
                     InsertintoTables(TableName, dt)
 
                 Catch exception As Exception
-                    DataSupport.Utility.WriteToLog(0, exception.Message, strForm, "Group")
+                    DirectoryHelpers.WriteToLog(0, exception.Message, strReportType, "Group")
                 Finally
                     dt = Nothing
                     If Not runSpace Is Nothing Then
@@ -570,15 +571,15 @@ Partial Public Class AzureReportCollection
         Using db As OleDbConnection = New OleDbConnection(strConnectionStringDB)
             db.Open()
             ' These are the groups for which Group stored no member names.
-            Dim adapter As OleDbDataAdapter = New OleDbDataAdapter("Select * from [" & strGroup & "] where [Members] is null", db)
+            Dim adapter As OleDbDataAdapter = New OleDbDataAdapter("Select * from [" & gstrparentTableName & "] where [Members] is null", db)
             adapter.Fill(dtList)
 
-            dtGetMembership = New OleDbDataAdapter("Select * from [" & strGroupMemberShip & "]", db)
+            dtGetMembership = New OleDbDataAdapter("Select * from [" & gstrTableName & "]", db)
 
             dtGetMembership.Fill(dtReport)
 
             If dtList.Rows.Count > 0 Then
-                DataSupport.Utility.WriteToLog(0, "Collected List of Group Data Report count of " & dtList.Rows.Count, "Azure Report collection", "List of Group Data")
+                DirectoryHelpers.WriteToLog(0, "Collected List of Group Data Report count of " & dtList.Rows.Count, "Azure Report collection", "List of Group Data")
                 For intCount As Integer = 0 To dtList.Rows.Count - 1
 
                     ' As in CollectListofGroupsData, Rows(intCount) is the new row only while the

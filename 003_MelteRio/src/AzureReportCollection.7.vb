@@ -13,7 +13,7 @@ Imports System.ServiceProcess
 Imports System.Security.AccessControl
 Imports System.Collections.ObjectModel
 Imports System.Data
-Imports EVRENOCollectionCOM.Support
+Imports ARKADCollectionCOM.Support
 Imports System.Security
 Imports System.Security.Principal
 Imports System.ComponentModel
@@ -21,6 +21,7 @@ Imports System.DirectoryServices
 Imports System.Collections.Generic
 Imports System.Web
 Imports System.Data.OleDb
+Imports ActiveDirectory
 #End Region
 
 
@@ -70,19 +71,19 @@ Partial Public Class AzureReportCollection
                 sqlConnection.Open()
 
                 DataAdapter = New OleDbDataAdapter( _
-                                "Select [DisplayName] from [" & cc & "]", _
+                                "Select [DisplayName] from [" & gstrparentTableName & "]", _
                                 sqlConnection)
                 ' Only display names are loaded here, to test members against them; the full rows
                 ' come from the next query.
                 DataAdapter.Fill(GroupDataTable)
 
                 DataAdapter = New OleDbDataAdapter( _
-                              "Select * from [" & cc & "]", _
+                              "Select * from [" & gstrparentTableName & "]", _
                               sqlConnection)
                 DataAdapter.Fill(GroupMembertable)
 
                 NewDataAdapter = New OleDbDataAdapter( _
-                                 "Select * from [" & Zuh4rZ & "]", _
+                                 "Select * from [" & gstrTableName & "]", _
                                   sqlConnection)
                 NewDataAdapter.Fill(ReportTable)
 
@@ -165,7 +166,7 @@ bExit:
 
             ' Errors are logged and swallowed here. The other report methods let them propagate
             ' once Using has closed the connection.
-            WriteToLog(LogLevel.ErrorLog, ex.Message, ch, "CollectGroup_that_are_not_a_member_of_anyother_group")
+            WriteToLog(0, ex.Message, strReportType, "CollectGroup_that_are_not_a_member_of_anyother_group")
         Finally
             gMember = Nothing
             memberCounts = Nothing
@@ -204,19 +205,19 @@ bExit:
 
             ' Only rows whose GroupType is exactly 'DistributionList' are reported.
             NewDataAdapter = New OleDbDataAdapter( _
-            "Select * from [" & cc & "] where [GroupType] = 'DistributionList'", _
+            "Select * from [" & gstrparentTableName & "] where [GroupType] = 'DistributionList'", _
                              SqlConnection)
             NewDataAdapter.Fill(GroupDataTable)
 
             DataAdapter = New OleDbDataAdapter( _
-                            "Select * from [" & Zuh4rZ & "]", _
+                            "Select * from [" & gstrTableName & "]", _
                               SqlConnection)
             DataAdapter.Fill(ReportTable)
 
             If GroupDataTable.Rows.Count > 0 Then
                 ' Nothing is logged when no rows match. Update still runs and has nothing to
                 ' write.
-                WriteToLog(LogLevel._LogConstantsInfo, _
+                WriteToLog(0, _
                        "Collected List of Group Data Report count of " & (GroupDataTable.Rows.Count), _
                        "Azure Report collection", _
                        "List of Group Data")
@@ -250,7 +251,7 @@ bExit:
             End If
 
             ' The builder must wrap the adapter that filled ReportTable, because its INSERT is
-            ' derived from that adapter's SELECT on Zuh4rZ.
+            ' derived from that adapter's SELECT on gstrTableName.
             CommandBuilder = New OleDbCommandBuilder(DataAdapter)
             CommandBuilder.QuotePrefix = "["
             CommandBuilder.QuoteSuffix = "]"
@@ -284,16 +285,16 @@ bExit:
             SqlConnection.Open()
 
             NewDataAdapter = New OleDbDataAdapter( _
-           "Select * from [" & cc & "] where [GroupType] = 'Security'", _
+           "Select * from [" & gstrparentTableName & "] where [GroupType] = 'Security'", _
                               SqlConnection)
             NewDataAdapter.Fill(GroupDataTable)
 
             DataAdapter = New OleDbDataAdapter( _
-                            "Select * from [" & Zuh4rZ & "]", _
+                            "Select * from [" & gstrTableName & "]", _
                               SqlConnection)
             DataAdapter.Fill(ReportTable)
             If GroupDataTable.Rows.Count > 0 Then
-                WriteToLog(LogLevel._LogConstantsInfo, _
+                WriteToLog(0, _
                        "Collected List of Group Data Report count of " & (GroupDataTable.Rows.Count), _
                        "Azure Report collection", _
                        "List of Group Data")
@@ -354,11 +355,11 @@ bExit:
             NewDataAdapter.Fill(GroupDataTable)
 
             DataAdapter = New OleDbDataAdapter( _
-                            "Select * from [" & Zuh4rZ & "]", _
+                            "Select * from [" & gstrTableName & "]", _
                               SqlConnection)
             DataAdapter.Fill(ReportTable)
             If GroupDataTable.Rows.Count > 0 Then
-                WriteToLog(LogLevel._LogConstantsInfo, _
+                WriteToLog(0, _
                        "Collected Recently Created Group Report count of " & (GroupDataTable.Rows.Count), _
                        "Azure Report collection", _
                        "Recently Created Group")
@@ -414,16 +415,16 @@ bExit:
             SqlConnection.Open()
 
             NewDataAdapter = New OleDbDataAdapter( _
-           "Select * from [" & cc & "] where [GroupType] = 'MailEnabledSecurity'", _
+           "Select * from [" & gstrparentTableName & "] where [GroupType] = 'MailEnabledSecurity'", _
                               SqlConnection)
             NewDataAdapter.Fill(GroupDataTable)
 
             DataAdapter = New OleDbDataAdapter( _
-                            "Select * from [" & Zuh4rZ & "]", _
+                            "Select * from [" & gstrTableName & "]", _
                               SqlConnection)
             DataAdapter.Fill(ReportTable)
             If GroupDataTable.Rows.Count > 0 Then
-                WriteToLog(LogLevel._LogConstantsInfo, _
+                WriteToLog(0, _
                        "Collected List of Group Data Report count of " & (GroupDataTable.Rows.Count), _
                        "Azure Report collection", _
                        "List of Group Data")

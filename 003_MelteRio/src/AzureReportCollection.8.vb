@@ -1,4 +1,4 @@
-Imports EVRENOCollectionCOM.Support
+Imports ARKADCollectionCOM.Support
 Imports System.Data.OleDb
 Imports System.Data.SqlClient
 Imports System.Management.Automation
@@ -8,7 +8,8 @@ Imports System.Security
 Imports System.DirectoryServices
 Imports System.DirectoryServices.AccountManagement
 Imports Microsoft.VisualBasic.FileIO
-Imports EVRENOCollectionCOM.AzureReportStructure
+Imports ARKADCollectionCOM.AzureReportStructure
+Imports ActiveDirectory
 Partial Public Class AzureReportCollection
 
 #Region " Variables "
@@ -18,16 +19,13 @@ Partial Public Class AzureReportCollection
     Dim ReportTableName As String
     Dim Statusmessage As String
     Dim AzureReportName As String
-    Private Property objStatusUpdater As EVRENOCollectionCOM.Support.StatusUpdater
-    Public Property SelectedReportParentTableName As String
-    Public Property TenantName As String
 #End Region
 
 #Region " Functions "
 #Region " Company Information "
     ''' <summary>
     ''' Runs Get-MsolCompanyInformation and writes the result to SelectedReportParentTableName and
-    ''' ReportTableName. False is returned only on cancellation. A missing credential or any
+    ''' gstrTableName. False is returned only on cancellation. A missing credential or any
     ''' exception is logged, and the function still returns True.
     ''' </summary>
     Public Function TenantInformation() As Boolean
@@ -42,19 +40,19 @@ Partial Public Class AzureReportCollection
         Dim intCntTenantInfo = 0
 
         If ValidateInput() Then
-            If isCancelled Then
+            If mblnCancelReport Then
                 isSuccess = False
                 Return isSuccess
             End If
             Cursor.Current = Cursors.WaitCursor
-            Dim objUName As String = AzureserviceUserName
+            Dim objUName As String = gstrUsername
             Dim ObjPasswd As String = Nothing
-            ObjPasswd = ProfileManagerBase.GetPasswordForProfile(AzureserviceUserName)
+            ObjPasswd = ProfileManagerBase.GetPasswordForProfile(gstrUsername)
 
             ProfileManagerBase.GetProfiles()
             If String.IsNullOrEmpty(ObjPasswd) Then
-                Statusmessage = "EVRENO cannot find user credential in Credential Manager."
-                clsMAzure.WriteToLog(Common.EventLogType.ErrorType, Statusmessage, AzureReportName, "User")
+                gstrFaultStage = "EVRENO cannot find user credential in Credential Manager."
+                DirectoryHelpers.WriteToLog(0, gstrFaultStage, strReportType, "User")
             Else
                 Dim userName As String = Nothing
                 Dim password As SecureString = New SecureString()
@@ -88,7 +86,7 @@ Partial Public Class AzureReportCollection
                     ' signs in inside it using the same credential.
                     runSpace = RunspaceFactory.CreateRunspace(sessionState)
                     runSpace.Open()
-                    If isCancelled Then
+                    If mblnCancelReport Then
                         isSuccess = False
                         Return isSuccess
                     End If
@@ -100,7 +98,7 @@ Partial Public Class AzureReportCollection
                     targetPowerShell.Commands = command1
                     targetPowerShell.Runspace = runSpace
                     targetPowerShell.Invoke()
-                    If isCancelled Then
+                    If mblnCancelReport Then
                         isSuccess = False
                         Return isSuccess
                     End If
@@ -109,10 +107,10 @@ Partial Public Class AzureReportCollection
                     command2.AddCommand("Get-MsolCompanyInformation")
                     targetPowerShell.Commands = command2
                     targetPowerShell.Runspace = runSpace
-                    clsMAzure.WriteToLog(Common.EventLogType.ErrorType, "Invoking Powershell", "Azure Report collection", "Tenant Information")
+                    DirectoryHelpers.WriteToLog(0, "Invoking Powershell", "Azure Report collection", "Tenant Information")
                     Dim psObjects As System.Collections.ObjectModel.Collection(Of PSObject) = targetPowerShell.Invoke()
 
-                    If isCancelled Then
+                    If mblnCancelReport Then
                         isSuccess = False
                         Return isSuccess
                     End If
@@ -129,7 +127,7 @@ Partial Public Class AzureReportCollection
                     Dim lstHeaders As New List(Of String)
                     If Not psObjects Is Nothing Then
                         If psObjects.Count > 0 Then
-                            clsMAzure.WriteToLog(Common.EventLogType.ErrorType, "Collected Tenant Information Report count of " + psObjects.Count.ToString, "Azure Report collection", "Tenant Information")
+                            DirectoryHelpers.WriteToLog(0, "Collected Tenant Information Report count of " + psObjects.Count.ToString, "Azure Report collection", "Tenant Information")
                             If IsScheduleTask = False Then
                                 objStatusUpdater.ReportProgress(stSection, "Collecting Tenant Information...", 0)
                             End If
@@ -138,7 +136,7 @@ Partial Public Class AzureReportCollection
                             ' later values are stored as text.
                             For Each pObj As PSObject In psObjects
                                 For Each prop As PSPropertyInfo In pObj.Properties
-                                    If isCancelled Then
+                                    If mblnCancelReport Then
                                         isSuccess = False
                                         Return isSuccess
                                     End If
@@ -152,7 +150,7 @@ Partial Public Class AzureReportCollection
                             ' This is called after the columns exist but before any row is added,
                             ' so it receives the schema of an empty table.
                             StoreReportintoDatabase(TenantName, SelectedReportParentTableName, dtTenantTable)
-                            If isCancelled Then
+                            If mblnCancelReport Then
                                 isSuccess = False
                                 Return isSuccess
                             End If
@@ -163,7 +161,7 @@ Partial Public Class AzureReportCollection
                                 ' index of the row just added.
                                 dtTenantTable.Rows.Add()
                                 For Each prop As PSPropertyInfo In pObj.Properties
-                                    If isCancelled Then
+                                    If mblnCancelReport Then
                                         isSuccess = False
                                         Return isSuccess
                                     End If
@@ -283,23 +281,23 @@ Partial Public Class AzureReportCollection
                         End If
                         ' When the collection is empty, this still runs. The parent table is
                         ' passed to Zap, and an empty table is then inserted.
-                        If isCancelled Then
+                        If mblnCancelReport Then
                             isSuccess = False
                             Return isSuccess
                         End If
                         ' Azurecon is used by Zap only after GetDataBaseLocation has been called
                         ' with it. The parent table is passed to Zap before the insert.
                         Call GetDataBaseLocation(Azurecon)
-                        clsMAzure.Zap(SelectedReportParentTableName, Azurecon, "")
+                        DirectoryHelpers.DeleteTableRows(SelectedReportParentTableName, Azurecon, "")
                         InsertintoTables(SelectedReportParentTableName, dtTenantTable)
 
                     End If
                     ' This insert sits outside the psObjects check, so it runs after every
                     ' successful invoke. When psObjects is Nothing it writes the table with no
                     ' columns or rows.
-                    InsertintoTables(ReportTableName, dtTenantTable)
+                    InsertintoTables(gstrTableName, dtTenantTable)
                 Catch ex As Exception
-                    clsMAzure.WriteToLog(Common.EventLogType.ErrorType, ex.Message, AzureReportName, "Tenant Information")
+                    DirectoryHelpers.WriteToLog(0, ex.Message, strReportType, "Tenant Information")
                 Finally
                     dtTenantTable = Nothing
                     If runSpace IsNot Nothing Then
@@ -323,9 +321,10 @@ Partial Public Class AzureReportCollection
 #Region " Collecting Company Information Report "
 
     ''' <summary>
-    ''' Reads the raw rows saved in TenantTable and copies selected columns into ReportTableName
-    ''' under readable column names. The first table's raw property names must all exist as columns.
-    ''' A missing one throws, and the Catch logs it before Update runs, so nothing is written.
+    ''' Reads the raw rows saved in gstrparentTableName and copies selected columns into
+    ''' gstrTableName under readable column names. The first table's raw property names must all
+    ''' exist as columns. A missing one throws, and the Catch logs it before Update runs, so nothing
+    ''' is written.
     ''' </summary>
     Public Sub CollectCompanyInformations()
         Dim stSection As String = "Collecting Company Information Report..."
@@ -348,15 +347,15 @@ Partial Public Class AzureReportCollection
         Try
             Using conn = New OleDbConnection(strConnString)
                 conn.Open()
-                Dim adp As New OleDbDataAdapter("Select * from [" & TenantTable & "]", conn)
+                Dim adp As New OleDbDataAdapter("Select * from [" & gstrparentTableName & "]", conn)
                 adp.Fill(dt)
                 ' The existing report rows are loaded so the adapter can write the new rows back
                 ' through its own SELECT.
-                oleDBDataAdp = New OleDbDataAdapter("Select * from [" & ReportTableName & "]", conn)
+                oleDBDataAdp = New OleDbDataAdapter("Select * from [" & gstrTableName & "]", conn)
                 oleDBDataAdp.Fill(dtTenantTable)
                 ' An empty tenant table adds no rows, so Update has nothing to insert.
                 If dt.Rows.Count > 0 Then
-                    clsMAzure.WriteToLog(Common.EventLogType.ErrorType, "Collected Comapny Information Report count of " + dt.Rows.Count.ToString, "Azure Report collection", "Comapny Information")
+                    DirectoryHelpers.WriteToLog(0, "Collected Comapny Information Report count of " + dt.Rows.Count.ToString, "Azure Report collection", "Comapny Information")
                     For bind = 0 To dt.Rows.Count - 1
                         ' A null DisplayName only skips the progress message. The row is still
                         ' copied.
@@ -367,7 +366,7 @@ Partial Public Class AzureReportCollection
                         End If
                         ' Cancelling leaves the loop early, but Update below still runs and saves
                         ' the rows already filled.
-                        If isCancelled Then
+                        If mblnCancelReport Then
                             Exit For
                         End If
                         ' Rows(bind) refers to the row just added only while the report table
@@ -425,7 +424,7 @@ Partial Public Class AzureReportCollection
                 conn.Close()
             End Using
         Catch ex As Exception
-            clsMAzure.WriteToLog(Common.EventLogType.ErrorType, ex.Message, "Azure Report Collection", "Collect comapny Information")
+            DirectoryHelpers.WriteToLog(0, ex.Message, "Azure Report Collection", "Collect comapny Information")
         End Try
     End Sub
 

@@ -4,6 +4,7 @@ Imports System.Management.Automation.Runspaces
 Imports System.Text
 Imports ARKADCollectionCOM.Support
 Imports ARKADCollectionCOM
+Imports ActiveDirectory
 
 Partial Public Class AzureReportCollection
 
@@ -29,9 +30,9 @@ Partial Public Class AzureReportCollection
         ' On failed validation the method returns without a log entry or progress message here.
         If Not ValidateInput() Then Exit Sub
 
-        Dim tstrProfileUserName As String = bz
+        Dim tstrProfileUserName As String = gstrUsername
         Dim tstrPassword As [String] = Nothing
-        tstrPassword = ProfileManagerBase.GetPasswordForProfile(bz)
+        tstrPassword = ProfileManagerBase.GetPasswordForProfile(gstrUsername)
 
         ProfileManagerBase.GetProfiles()
 
@@ -39,13 +40,13 @@ Partial Public Class AzureReportCollection
         ' A missing or empty password ends the run with only a log entry, before any session is
         ' created.
         If String.IsNullOrEmpty(tstrPassword) Then
-            cd = "ARKAD cannot find user credential in Credential Manager."
-            objCommon.WriteToLog(0, cd, ch, "User")
+            gstrFaultStage = "ARKAD cannot find user credential in Credential Manager."
+            DirectoryHelpers.WriteToLog(0, gstrFaultStage, strReportType, "User")
             Exit Sub
         End If
 
         'to get DataBase and field properties-these function are commonly used
-        GetResultedTable(Zuh4rZ, objTable)
+        GetResultedTable(gstrTableName, objTable)
         Dim EmailID As String = Nothing
 
         'Establish Windows Powershell Session
@@ -91,7 +92,7 @@ Partial Public Class AzureReportCollection
 
             '---------------------------------------------------------------------
 
-            If Uh23IZ = True Then
+            If mblnCancelReport = True Then
                 Exit Sub
             End If
 
@@ -111,12 +112,12 @@ Partial Public Class AzureReportCollection
 
             pipeline.Commands = policyCmd
             pipeline.Runspace = exchSession
-            objCommon.WriteToLog(0, "Invoking Powershell", "Azure Report collection", "Collect Partner Inforamtion")
+            DirectoryHelpers.WriteToLog(0, "Invoking Powershell", "Azure Report collection", "Collect Partner Inforamtion")
 
             Dim results As Collection(Of PSObject) = pipeline.Invoke()
 
 
-            If Uh23IZ Then
+            If mblnCancelReport Then
                 Exit Sub
             End If
 
@@ -130,9 +131,9 @@ Partial Public Class AzureReportCollection
             Creds = Nothing
             Dim PartnerSupportEmails As New List(Of String)
             If (Not results Is Nothing AndAlso results.Count > 0) Then
-                objCommon.WriteToLog(0, "Collected Collect Partner Inforamtion Report count of " & results.Count, "Azure Report collection", "Partner Information")
+                DirectoryHelpers.WriteToLog(0, "Collected Collect Partner Inforamtion Report count of " & results.Count, "Azure Report collection", "Partner Information")
                 For Each result As PSObject In results
-                    If Uh23IZ Then
+                    If mblnCancelReport Then
                         Exit Sub
                     End If
 
@@ -198,15 +199,15 @@ Partial Public Class AzureReportCollection
 
             End If
             ' This runs even when no partner was returned, and then passes a table with no rows.
-            InsertintoTables(Zuh4rZ, objTable)
-            If Uh23IZ Then
+            InsertintoTables(gstrTableName, objTable)
+            If mblnCancelReport Then
 
                 Exit Sub
             End If
         Catch ex As Exception
             ' Only the message is logged; the Finally block still closes the runspace and
             ' pipeline.
-            objCommon.WriteToLog(0, ex.Message, ch, "Partner Information")
+            DirectoryHelpers.WriteToLog(0, ex.Message, strReportType, "Partner Information")
             Exit Sub
         Finally
             objTable = Nothing
@@ -236,16 +237,16 @@ Partial Public Class AzureReportCollection
 
         Dim statusMessage As String = "Collecting Audit Report..."
 
-        Dim tstrProfileUserName As String = bz
+        Dim tstrProfileUserName As String = gstrUsername
         Dim tstrPassword As [String] = Nothing
-        tstrPassword = ProfileManagerBase.GetPasswordForProfile(bz)
+        tstrPassword = ProfileManagerBase.GetPasswordForProfile(gstrUsername)
 
         ProfileManagerBase.GetProfiles()
 
 
         If String.IsNullOrEmpty(tstrPassword) Then
-            cd = "ARKAD cannot find user credential in Credential Manager."
-            objCommon.WriteToLog(0, cd, ch, "User")
+            gstrFaultStage = "ARKAD cannot find user credential in Credential Manager."
+            DirectoryHelpers.WriteToLog(0, gstrFaultStage, strReportType, "User")
             Exit Sub
         End If
         If Not IsScheduleTask Then
@@ -253,7 +254,7 @@ Partial Public Class AzureReportCollection
             objStatusUpdater.ReportProgress(statusMessage, "Preparing to collect report...", 0)
         End If
 
-        If Uh23IZ = True Then
+        If mblnCancelReport = True Then
 
             Exit Sub
         End If
@@ -292,7 +293,7 @@ Partial Public Class AzureReportCollection
             '---------------------------------------------------------------------
 
 
-            If Uh23IZ = True Then
+            If mblnCancelReport = True Then
 
                 Exit Sub
             End If
@@ -319,7 +320,7 @@ Partial Public Class AzureReportCollection
 
             pipeline.Commands = policyCmd
             pipeline.Runspace = exchSession
-            If Uh23IZ = True Then
+            If mblnCancelReport = True Then
 
                 Exit Sub
             End If
@@ -345,7 +346,7 @@ Partial Public Class AzureReportCollection
             objTable.Columns.Add("ObjectState", Type.[GetType]("System.String"))
 
             StoreReportintoDatabase(TenantName, SelectedReportTableName, objTable)
-            If Uh23IZ = True Then
+            If mblnCancelReport = True Then
 
                 Exit Sub
             End If
@@ -363,7 +364,7 @@ Partial Public Class AzureReportCollection
 
 
         Catch ex As Exception
-            objCommon.WriteToLog(0, ex.Message, ch, "User")
+            DirectoryHelpers.WriteToLog(0, ex.Message, strReportType, "User")
             Exit Sub
         Finally
             objTable = Nothing
@@ -390,11 +391,11 @@ Partial Public Class AzureReportCollection
     ''' </summary>
     Public Sub CollectedAuditLogToDataBase(ByVal PowerShell As Management.Automation.PowerShell, ByVal CollectedObj As Collections.ObjectModel.Collection(Of Management.Automation.PSObject), ByVal CurrentCount As Integer)
 
-        If Uh23IZ Then
+        If mblnCancelReport Then
             Exit Sub
         End If
         CollectedObj = PowerShell.Invoke()
-        If Uh23IZ Then
+        If mblnCancelReport Then
             Exit Sub
         End If
         Dim TotalCount As Integer
@@ -406,9 +407,9 @@ Partial Public Class AzureReportCollection
                 ' this page. If it cannot be read, TotalCount stays 0 and paging continues until a
                 ' page comes back empty.
                 TotalCount = CollectedObj(0).Properties("ResultCount").Value
-                objCommon.WriteToLog(0, "Total Count of Audit Log report " & TotalCount, "Azure report Collection", "Collect Audit log to database")
+                DirectoryHelpers.WriteToLog(0, "Total Count of Audit Log report " & TotalCount, "Azure report Collection", "Collect Audit log to database")
             Catch ex As Exception
-                objCommon.WriteToLog(0, ex.Message, "Azure report Collection", "Collect Audit log to database")
+                DirectoryHelpers.WriteToLog(0, ex.Message, "Azure report Collection", "Collect Audit log to database")
 
             End Try
 
@@ -443,7 +444,7 @@ Partial Public Class AzureReportCollection
         objTable.Columns.Add("ObjectState", Type.[GetType]("System.String"))
         For Each result As PSObject In results
 
-            If Uh23IZ Then
+            If mblnCancelReport Then
                 Exit Sub
             End If
 
@@ -454,14 +455,14 @@ Partial Public Class AzureReportCollection
             For Each resultProperty As PSPropertyInfo In result.Properties
 
 
-                If Uh23IZ Then
+                If mblnCancelReport Then
                     Exit Sub
                 End If
                 ' The Name property only drives the progress text and is then stored like any
                 ' other property.
                 If resultProperty.Name = "Name" Then
                     If Not IsScheduleTask Then
-                        objStatusUpdater.ReportProgress(ch, "Collecting Report for """ & resultProperty.Value & """", 0)
+                        objStatusUpdater.ReportProgress(strReportType, "Collecting Report for """ & resultProperty.Value & """", 0)
                     End If
 
                 End If
@@ -489,7 +490,7 @@ Partial Public Class AzureReportCollection
 
             lngCount = lngCount + 1
         Next
-        objCommon.WriteToLog(0, "Total Log Count carried on this iteration " & objTable.Rows.Count, "Azure Report Collection", "Write To Database")
+        DirectoryHelpers.WriteToLog(0, "Total Log Count carried on this iteration " & objTable.Rows.Count, "Azure Report Collection", "Write To Database")
         ' One batch of inserts is made per page.
         InsertAuditLogValues(objTable)
     End Sub
@@ -533,11 +534,11 @@ Partial Public Class AzureReportCollection
             ' When the database check fails or the table does not exist, nothing is written and
             ' nothing is logged.
             If CheckDB(strDBPath) AndAlso Common.TableExists(strDBPath, SelectedReportTableName) Then
-                If objCommon.OpenConnection(con, strDBPath) Then
+                If DirectoryHelpers.OpenConnection(con, strDBPath) Then
 
                     'Append values to the insert statement
                     For row As Integer = 0 To Tableval.Rows.Count - 1
-                        If Uh23IZ = True Then 'When report is canceled this returns true. Then exit from the report.
+                        If mblnCancelReport = True Then 'When report is canceled this returns true. Then exit from the report.
 
                             Exit Sub
                         End If
@@ -574,7 +575,7 @@ Partial Public Class AzureReportCollection
                     Next
 
 
-                    objCommon.CloseConnection(con)
+                    DirectoryHelpers.CloseConnection(con)
 
                 End If
 
@@ -583,9 +584,9 @@ Partial Public Class AzureReportCollection
         Catch ex As Exception
             ' On error the connection is closed here, because the close after the loop is skipped.
             If Not (con Is Nothing) Then
-                objCommon.CloseConnection(con)
+                DirectoryHelpers.CloseConnection(con)
             End If
-            objCommon.WriteToLog(0, ex.Message, ch, "StoreReportintodatabase-Connection")
+            DirectoryHelpers.WriteToLog(0, ex.Message, strReportType, "StoreReportintodatabase-Connection")
         Finally
 
             If Not collist Is Nothing Then
@@ -622,8 +623,8 @@ Partial Public Class AzureReportCollection
         FromDate = Nothing
         ToDate = Nothing
         For sno As Integer = 0 To PropertyTable.Rows.Count - 1 Step +1
-            ' Only the first row whose Report Name equals cb is used.
-            If PropertyTable.Rows(sno)("Report Name") = cb Then
+            ' Only the first row whose Report Name equals gstrReportNodeValue is used.
+            If PropertyTable.Rows(sno)("Report Name") = gstrReportNodeValue Then
                 ' User FilterName is read as a Boolean. When it is True, Listofuser stays empty
                 ' and the search is not limited to any user.
                 Reports = PropertyTable.Rows(sno)("User FilterName")
@@ -643,7 +644,7 @@ Partial Public Class AzureReportCollection
             End If
         Next
 
-        If Uh23IZ Then
+        If mblnCancelReport Then
             Exit Sub
         End If
         If Reports = True Then
@@ -656,7 +657,7 @@ Partial Public Class AzureReportCollection
             End If
 
         End If
-        If Uh23IZ Then
+        If mblnCancelReport Then
             Exit Sub
         End If
         If String.IsNullOrEmpty(SelectedEvents) Then
@@ -669,7 +670,7 @@ Partial Public Class AzureReportCollection
             Next
 
         End If
-        If Uh23IZ Then
+        If mblnCancelReport Then
             Exit Sub
         End If
         ' The test is case-sensitive. Other filter names get their range from

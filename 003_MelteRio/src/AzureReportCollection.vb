@@ -14,6 +14,7 @@ Imports System.Management.Automation
 Imports System.Management.Automation.Runspaces
 
 Imports ARKADCollectionCOM.Support
+Imports ActiveDirectory
 
 
 Partial Public Class AzureReportCollection
@@ -131,15 +132,15 @@ Partial Public Class AzureReportCollection
         End Set
     End Property
     ''' <summary>
-    ''' Backed by the shared ARKADPublic.gstrAppPath, so setting it on one instance changes it for
-    ''' every instance.
+    ''' Backed by the shared ActiveDirectoryConstants.gstrAppPath, so setting it on one instance
+    ''' changes it for every instance.
     ''' </summary>
     Property AppPath() As String
         Get
-            Return ARKADPublic.gstrAppPath
+            Return ActiveDirectoryConstants.gstrAppPath
         End Get
         Set(ByVal value As String)
-            ARKADPublic.gstrAppPath = value
+            ActiveDirectoryConstants.gstrAppPath = value
         End Set
     End Property
     Public Property DaySelection() As String
@@ -200,7 +201,7 @@ Partial Public Class AzureReportCollection
             If String.IsNullOrEmpty(strPassword) Then
                 gstrFaultStage = "ARKAD cannot find user credential in Credential Manager."
                 strErrorDescription = gstrFaultStage
-                ObjClsLog.WriteToLog(0, strErrorDescription, strReportType, "User")
+                DirectoryHelpers.WriteToLog(0, strErrorDescription, strReportType, "User")
                 Exit Sub
             End If
 
@@ -276,7 +277,7 @@ Partial Public Class AzureReportCollection
                         Exit Sub
                     End If
 
-                    ObjClsLog.WriteToLog(0, "Invoke Powershell", "Azure Report collection", "Collect List of Roles")
+                    DirectoryHelpers.WriteToLog(0, "Invoke Powershell", "Azure Report collection", "Collect List of Roles")
 
                     Dim CltMsolRoleObj As Collection(Of PSObject) = objPSExchange.Invoke()
                     If mblnCancelReport Then
@@ -285,7 +286,7 @@ Partial Public Class AzureReportCollection
 
                     If CltMsolRoleObj IsNot Nothing Then
                         If CltMsolRoleObj.Count > 0 Then
-                            ObjClsLog.WriteToLog(0, "Collected List of Role Report count of " & CltMsolRoleObj.Count, "Azure Report collection", "Collect List of Roles")
+                            DirectoryHelpers.WriteToLog(0, "Collected List of Role Report count of " & CltMsolRoleObj.Count, "Azure Report collection", "Collect List of Roles")
                             For Each row As PSObject In CltMsolRoleObj
                                 ' Progress is shown only for roles with a name. The row is still
                                 ' added when Name is Nothing.
@@ -312,7 +313,7 @@ Partial Public Class AzureReportCollection
 
                     ' An empty result is only logged, and no insert happens.
                     If dtFinalTable.Rows.Count = 0 Then
-                        ObjClsLog.WriteToLog(0, "ResultedNoValue in it.", "AzureReportCollection", "Collect List of uers with Admin Roles")
+                        DirectoryHelpers.WriteToLog(0, "ResultedNoValue in it.", "AzureReportCollection", "Collect List of uers with Admin Roles")
                     Else
                         InsertintoTables(gstrTableName, dtFinalTable)
                     End If
@@ -320,7 +321,7 @@ Partial Public Class AzureReportCollection
                 Catch ex As Exception
                     ' Exceptions are only logged here and do not reach the caller. The Finally
                     ' still releases the runspace and the PowerShell object.
-                    ObjClsLog.WriteToLog(0, ex.Message, strReportType, "Collect List of uers with Admin Roles")
+                    DirectoryHelpers.WriteToLog(0, ex.Message, strReportType, "Collect List of uers with Admin Roles")
                 Finally
                     If objExchangeRunSpace IsNot Nothing Then
                         objExchangeRunSpace.Close()
@@ -334,7 +335,7 @@ Partial Public Class AzureReportCollection
                 End Try
 
             Catch ex As Exception
-                ObjClsLog.WriteToLog(0, ex.Message, strReportType, "Collect List of uers with Admin Roles")
+                DirectoryHelpers.WriteToLog(0, ex.Message, strReportType, "Collect List of uers with Admin Roles")
             Finally
 
             End Try
@@ -370,7 +371,7 @@ Partial Public Class AzureReportCollection
             If String.IsNullOrEmpty(strPassword) Then
                 gstrFaultStage = "ARKAD cannot find user credential in Credential Manager."
                 strErrorDescription = gstrFaultStage
-                ObjClsLog.WriteToLog(0, strErrorDescription, strReportType, "User")
+                DirectoryHelpers.WriteToLog(0, strErrorDescription, strReportType, "User")
                 Exit Sub
             End If
             If mblnCancelReport = True Then
@@ -433,14 +434,14 @@ Partial Public Class AzureReportCollection
                     cmdMsoluser.AddParameter("All")
                     objPSExchange.Commands = cmdMsoluser
                     objPSExchange.Runspace = objExchangeRunSpace
-                    ObjClsLog.WriteToLog(0, "Invoking Powershell", "Azure Report collection", "Collect List of users and their Roles")
+                    DirectoryHelpers.WriteToLog(0, "Invoking Powershell", "Azure Report collection", "Collect List of users and their Roles")
                     Dim cltMsolUsers As Collection(Of PSObject) = objPSExchange.Invoke()
                     If cltMsolUsers IsNot Nothing Then
                         If cltMsolUsers.Count > 0 Then
                             If IsScheduleTask = False Then
                                 objStatusUpdater.ReportProgress(strMessage, "Collecting user details...", 0)
                             End If
-                            ObjClsLog.WriteToLog(0, "Collected List of users and their Roles Report count of " & cltMsolUsers.Count, "Azure Report collection", "Collect List of users and their Roles")
+                            DirectoryHelpers.WriteToLog(0, "Collected List of users and their Roles Report count of " & cltMsolUsers.Count, "Azure Report collection", "Collect List of users and their Roles")
 
                             i = 0
                             For Each rowUsers As PSObject In cltMsolUsers
@@ -502,13 +503,13 @@ Partial Public Class AzureReportCollection
                     End If
 
                     If dtFinalTable.Rows.Count = 0 Then
-                        ObjClsLog.WriteToLog(0, "ResultedNoValue in it.", "AzureReportCollection", "Collect List of users with Admin Roles")
+                        DirectoryHelpers.WriteToLog(0, "ResultedNoValue in it.", "AzureReportCollection", "Collect List of users with Admin Roles")
                     Else
                         InsertintoTables(gstrTableName, dtFinalTable)
                     End If
 
                 Catch ex As Exception
-                    ObjClsLog.WriteToLog(0, ex.Message, strReportType, "Collect List of uers with Admin Roles")
+                    DirectoryHelpers.WriteToLog(0, ex.Message, strReportType, "Collect List of uers with Admin Roles")
                 Finally
                     If objExchangeRunSpace IsNot Nothing Then
                         objExchangeRunSpace.Close()
@@ -522,7 +523,7 @@ Partial Public Class AzureReportCollection
                 End Try
 
             Catch ex As Exception
-                ObjClsLog.WriteToLog(0, ex.Message, strReportType, "Collect List of uers with Admin Roles")
+                DirectoryHelpers.WriteToLog(0, ex.Message, strReportType, "Collect List of uers with Admin Roles")
             End Try
         End If
     End Sub
@@ -549,7 +550,7 @@ Partial Public Class AzureReportCollection
             If String.IsNullOrEmpty(strPassword) Then
                 gstrFaultStage = "ARKAD cannot find user credential in Credential Manager."
                 strErrorDescription = gstrFaultStage
-                ObjClsLog.WriteToLog(0, strErrorDescription, strReportType, "User")
+                DirectoryHelpers.WriteToLog(0, strErrorDescription, strReportType, "User")
                 ' blnResult is still True here, so a missing credential returns True. The reason
                 ' is left only in FaultStage and the log.
                 Return blnResult
@@ -628,7 +629,7 @@ Partial Public Class AzureReportCollection
                 cmdmsolUser.AddParameter("All")
                 objPSExchange.Commands = cmdmsolUser
                 objPSExchange.Runspace = objExchangeRunSpace
-                ObjClsLog.WriteToLog(0, "Invoking Powershell", "Azure Report collection", "User")
+                DirectoryHelpers.WriteToLog(0, "Invoking Powershell", "Azure Report collection", "User")
                 Dim cltMsolUser As Collection(Of PSObject) = objPSExchange.Invoke()
 
                 If mblnCancelReport = True Then
@@ -655,7 +656,7 @@ Partial Public Class AzureReportCollection
                 Dim lstUserColumns As New List(Of String)
 
                 If cltMsolUser.Count > 0 Then
-                    ObjClsLog.WriteToLog(0, "Collected User Report count of " & cltMsolUser.Count, "Azure Report collection", "User")
+                    DirectoryHelpers.WriteToLog(0, "Collected User Report count of " & cltMsolUser.Count, "Azure Report collection", "User")
                     If mblnCancelReport = True Then
                         blnResult = False
 
@@ -717,10 +718,10 @@ Partial Public Class AzureReportCollection
                 ' Reached even when Get-MsolUser returned no users. In that case dtUserTable has
                 ' no columns and no rows when it reaches the calls below.
                 Call GetDataBaseLocation(strDatabaseLocation)
-                ObjClsLog.Zap("tblUser", strDatabaseLocation, "")
+                DirectoryHelpers.DeleteTableRows("tblUser", strDatabaseLocation, "")
                 InsertintoTables("tblUser", dtUserTable)
             Catch ex As Exception
-                ObjClsLog.WriteToLog(0, ex.Message, strReportType, "User")
+                DirectoryHelpers.WriteToLog(0, ex.Message, strReportType, "User")
             Finally
 
                 ' dtUserTable is disposed on every path, including cancel and exception, and only

@@ -1,5 +1,6 @@
 ' Stand-in for System.Management.Automation.PSObject (Windows PowerShell): an object whose
-' named properties are read through Properties("Name").Value.
+' named properties are read through Properties("Name").Value, or a wrapped .NET object
+' (BaseObject), as remoting hands back a collection.
 Namespace System.Management.Automation
 
     Public Class PSPropertyInfo
@@ -38,5 +39,13 @@ Namespace System.Management.Automation
 
     Public Class PSObject
         Public ReadOnly Property Properties As New PSMemberInfoCollection()
+        Public ReadOnly Property BaseObject As Object
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(ByVal obj As Object)
+            BaseObject = obj
+        End Sub
     End Class
 End Namespace
