@@ -189,9 +189,8 @@ Partial Public Class AzureReportCollection
                             ResultedTable.Rows(rows)("Description") = typeValue & " : " & totalcount
                             rows = rows + 1
                         ElseIf typeValue = "Total Number of users licensed" Then
-                            ' Any non-null assignedlicense counts as licensed, including an empty
-                            ' string.
-                            Dim totalLicense = tempResultTable.AsEnumerable.Select(Function(Rs1) Rs1).Where(Function(Rs) Not (Rs("assignedlicense")) Is DBNull.Value).Select(Function(Rs2) Rs2)
+                            ' A user counts as licensed when its IsLicensed is True.
+                            Dim totalLicense = tempResultTable.AsEnumerable.Select(Function(Rs1) Rs1).Where(Function(Rs) Rs("IsLicensed") = "True").Select(Function(Rs2) Rs2)
                             totalcount = totalLicense.Count
                             ResultedTable.Rows.Add()
                             ResultedTable.Rows(rows)("Description") = typeValue & " : " & totalcount
@@ -265,27 +264,23 @@ Partial Public Class AzureReportCollection
                             ResultedTable.Rows(rows)("Description") = typeValue & " : " & totalcount
                             rows = rows + 1
                         ElseIf typeValue = "Total Number of Distribution Group" Then
-                            ' GroupType is matched exactly, so only "None" and "Universal" count
-                            ' as distribution groups. Or does not short-circuit, so a null
-                            ' GroupType throws, and the remaining group lines are skipped by the
-                            ' Catch.
-                            Dim totalDG = tempResultTable.AsEnumerable.Select(Function(Rs1) Rs1).Where(Function(Rs) Rs("GroupType") = "None" Or Rs("GroupType") = "Universal").Select(Function(Rs2) Rs2)
+                            ' GroupType is Get-MsolGroup's, matched exactly as in the group reports:
+                            ' DistributionList, Security and MailEnabledSecurity (the Office groups
+                            ' report's). A null GroupType throws, and the remaining group lines are
+                            ' skipped by the Catch.
+                            Dim totalDG = tempResultTable.AsEnumerable.Select(Function(Rs1) Rs1).Where(Function(Rs) Rs("GroupType") = "DistributionList").Select(Function(Rs2) Rs2)
                             totalcount = totalDG.Count
                             ResultedTable.Rows.Add()
                             ResultedTable.Rows(rows)("Description") = typeValue & " : " & totalcount
                             rows = rows + 1
                         ElseIf typeValue = "Total Number of Security Group" Then
-                            ' Security groups are counted only for the exact values "Security,
-                            ' None" and "Security, Universal". Other GroupType strings fall into
-                            ' none of the three type counts.
-                            Dim totalSG = tempResultTable.AsEnumerable.Select(Function(Rs1) Rs1).Where(Function(Rs) Rs("GroupType") = "Security, None" Or Rs("GroupType") = "Security, Universal").Select(Function(Rs2) Rs2)
+                            Dim totalSG = tempResultTable.AsEnumerable.Select(Function(Rs1) Rs1).Where(Function(Rs) Rs("GroupType") = "Security").Select(Function(Rs2) Rs2)
                             totalcount = totalSG.Count
                             ResultedTable.Rows.Add()
                             ResultedTable.Rows(rows)("Description") = typeValue & " : " & totalcount
                             rows = rows + 1
                         ElseIf typeValue = "Total Number of Office 365 Group" Then
-                            ' Only GroupType "Unified" is counted as an Office 365 group.
-                            Dim total365 = tempResultTable.AsEnumerable.Select(Function(Rs1) Rs1).Where(Function(Rs) Rs("GroupType") = "Unified").Select(Function(Rs2) Rs2)
+                            Dim total365 = tempResultTable.AsEnumerable.Select(Function(Rs1) Rs1).Where(Function(Rs) Rs("GroupType") = "MailEnabledSecurity").Select(Function(Rs2) Rs2)
                             totalcount = total365.Count
                             ResultedTable.Rows.Add()
                             ResultedTable.Rows(rows)("Description") = typeValue & " : " & totalcount

@@ -155,7 +155,7 @@ Partial Public Class AzureReportCollection
                     objTable.Rows(lngCount)("Company Type") = result.Properties("CompanyType").Value
                     objTable.Rows(lngCount)("Contracts") = result.Properties("Contracts").Value
                     objTable.Rows(lngCount)("DAP Enabled") = result.Properties("DapEnabled").Value
-                    If (IsDBNull(result.Properties("PartnerSupportEmails").Value)) Then
+                    If Not (IsDBNull(result.Properties("PartnerSupportEmails").Value)) Then
                         Dim SupportEmailList As New List(Of String)
                         Dim tempsupportEmails As New StringBuilder
                         Dim supportmails As [String] = Nothing
@@ -166,14 +166,13 @@ Partial Public Class AzureReportCollection
                             Next
                             supportmails = tempsupportEmails.ToString()
                             tempsupportEmails.Clear()
-                            supportmails = supportmails.TrimEnd(","c)
+                            supportmails = supportmails.TrimEnd(","c, " "c)
                         End If
-                        supportmails = Nothing
                         objTable.Rows(lngCount)("Partner Support Email") = supportmails
                     Else
                         objTable.Rows(lngCount)("Partner Support Email") = Nothing
                     End If
-                    If (IsDBNull(result.Properties("PartnerSupportTelephones").Value)) Then
+                    If Not (IsDBNull(result.Properties("PartnerSupportTelephones").Value)) Then
                         Dim PartnerSupportTelephone As New List(Of String)
                         Dim tempsupportTelephone As New StringBuilder
                         Dim TempTelephone As [String] = Nothing
@@ -184,9 +183,8 @@ Partial Public Class AzureReportCollection
                             Next
                             TempTelephone = tempsupportTelephone.ToString()
                             tempsupportTelephone.Clear()
-                            TempTelephone = TempTelephone.TrimEnd(","c)
+                            TempTelephone = TempTelephone.TrimEnd(","c, " "c)
                         End If
-                        TempTelephone = Nothing
                         objTable.Rows(lngCount)("Partner Support Telephones") = TempTelephone
                     Else
                         objTable.Rows(lngCount)("Partner Support Telephones") = Nothing

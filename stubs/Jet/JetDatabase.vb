@@ -2,7 +2,9 @@
 ' through Mono.Data.Sqlite. Shared by the ADODB/ADOX classes here and the System.Data.OleDb
 ' stand-in (OleDb/), so its public surface uses System.Data.Common types only.
 Imports System.Data.Common
+Imports System.Globalization
 Imports System.IO
+Imports System.Text.RegularExpressions
 Imports Mono.Data.Sqlite
 
 Namespace Jet
@@ -90,9 +92,27 @@ Namespace Jet
             If Global.Jet.JetSql.ParseSelectInto(jetSql, selectSql, target, inFile) Then
                 Return SelectInto(selectSql, target, inFile, values)
             End If
-            Using cmd = CreateCommand(jetSql, values)
+            Using cmd = CreateCommand(jetSql, DatesOf(jetSql, values))
                 Return cmd.ExecuteNonQuery()
             End Using
+        End Function
+
+        ''' <summary>
+        ''' The values of an INSERT's ? markers, those that go into a Date column turned from text into
+        ''' dates (current culture), as Jet converts them; SQLite would keep text that can't be read
+        ''' back as a date.
+        ''' </summary>
+        Private Function DatesOf(jetSql As String, values As IEnumerable(Of Object)) As IEnumerable(Of Object)
+            Dim insert = Regex.Match(jetSql, "^\s*INSERT\s+INTO\s+\[?([^\](]+?)\]?\s*\(([^)]*)\)\s*VALUES\s*\([\s?,]*\)\s*$", RegexOptions.IgnoreCase)
+            If values Is Nothing OrElse Not insert.Success Then Return values
+            Dim dateColumns As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+            Using cmd = NewCommand("PRAGMA table_info(""" & insert.Groups(1).Value.Trim() & """)", Nothing), reader = cmd.ExecuteReader()
+                While reader.Read()
+                    If reader.GetString(2).StartsWith("DATE", StringComparison.OrdinalIgnoreCase) Then dateColumns.Add(reader.GetString(1))
+                End While
+            End Using
+            Dim columns = insert.Groups(2).Value.Split(","c).Select(Function(c) c.Trim().Trim("["c, "]"c).Trim()).ToList()
+            Return values.Select(Function(v, i) If(TypeOf v Is String AndAlso i < columns.Count AndAlso dateColumns.Contains(columns(i)), Convert.ToDateTime(v, CultureInfo.CurrentCulture), v)).ToList()
         End Function
 
         ''' <summary>

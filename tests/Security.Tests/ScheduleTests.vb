@@ -18,13 +18,13 @@ Public Class ScheduleTests
     Private Shared ReadOnly Dc As DcSettings = DcSettings.Load()
     Private ReadOnly dataRoot As String = Path.Combine(Path.GetTempPath(), "schedule-" & Guid.NewGuid().ToString("N"))
     ''' <summary>The data folder that ARKADCONFIGMANAGER.xml names.</summary>
-    Private ReadOnly dataFolder As String = Path.Combine(dataRoot, "ARKAD")
-    Private ReadOnly exportFolder As String = Path.Combine(dataRoot, "export")
+    Friend ReadOnly dataFolder As String = Path.Combine(dataRoot, "ARKAD")
+    Friend ReadOnly exportFolder As String = Path.Combine(dataRoot, "export")
     ''' <summary>The test's output folder, where ARKADSchedule.exe is.</summary>
     Private Shared ReadOnly ProgramFolder As String = AppDomain.CurrentDomain.BaseDirectory
     Private ReadOnly installState As String = Path.Combine(ProgramFolder, "ARKADInstaller.InstallState")
     Private ReadOnly settingsDB As String = Path.Combine(dataFolder, "ARKADSettings.src")
-    Private ReadOnly logFile As String = Path.Combine(dataFolder, "ARKADErrorLog.Log")
+    Friend ReadOnly logFile As String = Path.Combine(dataFolder, "ARKADErrorLog.Log")
 
     Public Sub New()
         Directory.CreateDirectory(dataFolder)
@@ -45,7 +45,7 @@ Public Class ScheduleTests
     End Sub
 
     ''' <summary>Makes the settings database from the schema script, as the README says.</summary>
-    Private Sub CreateSettingsDatabase()
+    Friend Sub CreateSettingsDatabase()
         Dim root As String = ProgramFolder
         Do Until File.Exists(Path.Combine(root, "Security.slnx"))
             root = Path.GetDirectoryName(root.TrimEnd("/"c))
@@ -59,7 +59,7 @@ Public Class ScheduleTests
         End Using
     End Sub
 
-    Private Sub Insert(table As String, ParamArray values As Object())
+    Friend Sub Insert(table As String, ParamArray values As Object())
         Using cn As New OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & settingsDB)
             cn.Open()
             Dim cmd As New OleDb.OleDbCommand("INSERT INTO [" & table & "] VALUES (" & String.Join(",", values.Select(Function(v) "?")) & ")", cn)
@@ -130,7 +130,7 @@ Public Class ScheduleTests
     End Sub
 
     ''' <summary>A local SMTP server that accepts every message and keeps its text.</summary>
-    Private NotInheritable Class SmtpSink
+    Friend NotInheritable Class SmtpSink
         Implements IDisposable
         Private ReadOnly listener As New TcpListener(IPAddress.Loopback, 0)
         Public ReadOnly Messages As New List(Of String)

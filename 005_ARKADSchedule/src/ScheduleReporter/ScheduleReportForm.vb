@@ -449,7 +449,7 @@ CleanUp:
         ' This is the first of four progress steps; Load set the maximum to 4 for Azure tasks.
         pbrStatus.Value = pbrStatus.Value + 1
         'Check for the Tenantname.ark file in the path. If it is present, donot create the file. If it is not present, create.
-        If Len(Dir$(strExportSubFolder & "\" & ObjTaskInfonew.TenantName, FileAttribute.ReadOnly + FileAttribute.Hidden + FileAttribute.System)) = 0 Then
+        If Len(Dir$(CurrentPath(ObjTaskInfonew.TenantName & ".ark", True), FileAttribute.ReadOnly + FileAttribute.Hidden + FileAttribute.System)) = 0 Then
 
             Dim objArkDB As ADObjectInfoBase
             Dim strPath As String
@@ -457,9 +457,9 @@ CleanUp:
 
             objArkDB = New ADObjectInfoBase
             strPath = CurrentPath("", True)
-            ' The tenant database lives in the install folder as <TenantName>.ark, not in the
-            ' export folder. CleanUp deletes the same path.
-            strArkName = strPath & ObjTaskInfonew.TenantName & ".ark"
+            ' The tenant database lives in the data folder as <TenantName>.ark, where the collection
+            ' reads it (its AppPath below), not in the export folder. CleanUp deletes the same path.
+            strArkName = CurrentPath(ObjTaskInfonew.TenantName & ".ark", True)
             objArkDB.AppInstallFolderPath = CurrentPath("", True)
             CreateDB(strArkName)
             ADObjectInfoBase.CreateDataBase(ObjTaskInfonew.TenantName.ToString(), strArkName, ObjTaskInfonew.ParentName)
