@@ -1,4 +1,6 @@
 Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
 
 ''' <summary>
 ''' What the tests of ARKADSchedule (part 005) share: a data folder of their own
@@ -15,7 +17,7 @@ Public MustInherit Class ScheduleTestBase
     Private ReadOnly settingsDB As String = Path.Combine(dataFolder, "ARKADSettings.src")
     Protected ReadOnly logFile As String = Path.Combine(dataFolder, "ARKADErrorLog.Log")
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overridable Sub Dispose() Implements IDisposable.Dispose
         data.Dispose()
     End Sub
 
@@ -44,5 +46,58 @@ Public MustInherit Class ScheduleTestBase
             cmd.ExecuteNonQuery()
         End Using
     End Sub
+
+    ''' <summary>A local SMTP server that accepts every message and keeps its text.</summary>
+    Friend NotInheritable Class SmtpSink
+        Implements IDisposable
+        Private ReadOnly listener As New TcpListener(IPAddress.Loopback, 0)
+        Public ReadOnly Messages As New List(Of String)
+
+        Public Sub New()
+            listener.Start()
+            Call New Threading.Thread(AddressOf Serve) With {.IsBackground = True}.Start()
+        End Sub
+
+        Public ReadOnly Property Port As Integer
+            Get
+                Return CType(listener.LocalEndpoint, IPEndPoint).Port
+            End Get
+        End Property
+
+        Private Sub Serve()
+            Try
+                Do
+                    Using client As TcpClient = listener.AcceptTcpClient(), stream As NetworkStream = client.GetStream()
+                        Dim reader As New StreamReader(stream), writer As New StreamWriter(stream) With {.AutoFlush = True, .NewLine = vbCrLf}
+                        writer.WriteLine("220 sink")
+                        Dim line As String = reader.ReadLine()
+                        Do While line IsNot Nothing AndAlso Not line.StartsWith("QUIT")
+                            If line.StartsWith("DATA") Then
+                                writer.WriteLine("354 go on")
+                                Dim text As New Text.StringBuilder()
+                                line = reader.ReadLine()
+                                Do Until line = "."
+                                    text.Append(line).Append(vbCrLf)
+                                    line = reader.ReadLine()
+                                Loop
+                                SyncLock Messages
+                                    Messages.Add(text.ToString())
+                                End SyncLock
+                            End If
+                            writer.WriteLine("250 OK")
+                            line = reader.ReadLine()
+                        Loop
+                        writer.WriteLine("221 bye")
+                    End Using
+                Loop
+            Catch ex As SocketException
+            Catch ex As ObjectDisposedException
+            End Try
+        End Sub
+
+        Public Sub Dispose() Implements IDisposable.Dispose
+            listener.Stop()
+        End Sub
+    End Class
 
 End Class

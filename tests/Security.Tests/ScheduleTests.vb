@@ -1,7 +1,5 @@
 Imports System.IO
 Imports System.IO.Compression
-Imports System.Net
-Imports System.Net.Sockets
 Imports System.Text.RegularExpressions
 Imports ARKADCollectionCOM.Support
 Imports ScheduleReporter
@@ -72,58 +70,5 @@ Partial Public Class ScheduleTests
             End Using
         End Using
     End Sub
-
-    ''' <summary>A local SMTP server that accepts every message and keeps its text.</summary>
-    Private NotInheritable Class SmtpSink
-        Implements IDisposable
-        Private ReadOnly listener As New TcpListener(IPAddress.Loopback, 0)
-        Public ReadOnly Messages As New List(Of String)
-
-        Public Sub New()
-            listener.Start()
-            Call New Threading.Thread(AddressOf Serve) With {.IsBackground = True}.Start()
-        End Sub
-
-        Public ReadOnly Property Port As Integer
-            Get
-                Return CType(listener.LocalEndpoint, IPEndPoint).Port
-            End Get
-        End Property
-
-        Private Sub Serve()
-            Try
-                Do
-                    Using client As TcpClient = listener.AcceptTcpClient(), stream As NetworkStream = client.GetStream()
-                        Dim reader As New StreamReader(stream), writer As New StreamWriter(stream) With {.AutoFlush = True, .NewLine = vbCrLf}
-                        writer.WriteLine("220 sink")
-                        Dim line As String = reader.ReadLine()
-                        Do While line IsNot Nothing AndAlso Not line.StartsWith("QUIT")
-                            If line.StartsWith("DATA") Then
-                                writer.WriteLine("354 go on")
-                                Dim text As New Text.StringBuilder()
-                                line = reader.ReadLine()
-                                Do Until line = "."
-                                    text.Append(line).Append(vbCrLf)
-                                    line = reader.ReadLine()
-                                Loop
-                                SyncLock Messages
-                                    Messages.Add(text.ToString())
-                                End SyncLock
-                            End If
-                            writer.WriteLine("250 OK")
-                            line = reader.ReadLine()
-                        Loop
-                        writer.WriteLine("221 bye")
-                    End Using
-                Loop
-            Catch ex As SocketException
-            Catch ex As ObjectDisposedException
-            End Try
-        End Sub
-
-        Public Sub Dispose() Implements IDisposable.Dispose
-            listener.Stop()
-        End Sub
-    End Class
 
 End Class
