@@ -95,14 +95,14 @@ Public Class AuditTaskRunnerTests
     End Sub
 
     ''' <summary>
-    ''' The form for the task, its worker's work run directly, as Load starts it behind the licence
+    ''' The form for a task, its worker's work run directly, as Load starts it behind the licence
     ''' check: Load's first log line names the task folder that the worker reads.
     ''' </summary>
-    Private Shared Sub RunWorker()
+    Friend Shared Sub RunWorker(Optional task As String = AuditTaskRunnerTests.Task)
         Const Flags As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
         Using form As New TaskRunner()
-            GetType(TaskRunner).GetField("taskName", Flags).SetValue(form, Task)
-            GetType(TaskRunner).GetMethod("WriteToLog", Flags).Invoke(form, New Object() {"AuditTaskRunner_TaskRunner", "TaskRunner_Load", "Schedule task started - " & Task, 0L, ""})
+            GetType(TaskRunner).GetField("taskName", Flags).SetValue(form, task)
+            GetType(TaskRunner).GetMethod("WriteToLog", Flags).Invoke(form, New Object() {"AuditTaskRunner_TaskRunner", "TaskRunner_Load", "Schedule task started - " & task, 0L, ""})
             GetType(TaskRunner).GetMethod("bgWorker_DoWork", Flags).Invoke(form, New Object() {form, New DoWorkEventArgs(Nothing)})
         End Using
     End Sub

@@ -190,34 +190,35 @@ Public Class AzureTests
     End Sub
 
     <Fact>
-    Public Sub TrafficLogsFillTheTenantsAuditDatabase()
-        ' As AuditTaskRunner's traffic branch calls it, on its worker thread: no source, every
-        ' event, from ten days back to the end of today.
-        For run As Integer = 1 To 2
-            Dim worker As New Threading.Thread(Sub() Call New AuditDataCollector().InitiateDataCollection("", Now.AddDays(-10).Date, Today.AddHours(23).AddMinutes(59).AddSeconds(59), True, Admin, Tenant, Tenant, "app-id", "https://localhost", False))
-            worker.Start()
-            worker.Join()
-        Next
-        ' Read as AuditTaskRunner's export reads it.
-        Dim found As New Dictionary(Of String, DataTable)
-        Using cn As New OleDb.OleDbConnection("Provider = Microsoft.jet.oledb.4.0; data source =" & Path.Combine(dataFolder, "AuditLogs", Tenant & ".ark"))
-            cn.Open()
-            For Each table As String In {"AzureActiveDirectory", "Exchange", "GeneralEvents"}
-                found(table) = New DataTable()
-                Dim query As New OleDb.OleDbDataAdapter("select * from [" & table & "] where ([Operation] = ? or [Operation] = ? or [Operation] = ?) and ([CreationTime] >= #" & Today.AddDays(-30).ToString("yyyy-MM-dd HH:mm:ss") & "# and [CreationTime] <= #" & Today.AddDays(1).ToString("yyyy-MM-dd HH:mm:ss") & "#)", cn)
-                For Each operation As String In {"UserLoggedIn", "Set-Mailbox", "FileAccessed"}
-                    query.SelectCommand.Parameters.AddWithValue("@p" & query.SelectCommand.Parameters.Count, operation)
-                Next
-                query.Fill(found(table))
-            Next
-        End Using
-        ' Each event of the period once, however often the task runs, in its workload's table; the
-        ' sign-in of 20 days ago is outside the period.
-        Assert.Equal({"adele@contoso.com", "megan@contoso.com"}, found("AzureActiveDirectory").Rows.Cast(Of DataRow)().Select(Function(r) CStr(r("UserId"))).OrderBy(Function(u) u))
-        Assert.Equal("Set-Mailbox", found("Exchange").Rows.Cast(Of DataRow)().Single()("Operation"))
-        Dim fileEvent As DataRow = found("GeneralEvents").Rows.Cast(Of DataRow)().Single()
-        Assert.Equal("SharePointFileOperation", fileEvent("RecordType"))
-        Assert.StartsWith("ObjectId: https: //contoso.sharepoint.com/Budget.xlsx", CStr(fileEvent("AuditData")))
+    Public Sub TrafficLogsTaskFillsTheAuditDatabaseThatTheAuditExportReports()
+        ' AuditTaskRunner's traffic-logs task: its settings file names the tenant and its user.
+        Dim settings As String = Common.ApplicationSettingsPath("AuditLogs\ARKAD_AuditLogs_Schedule_Daily")
+        Directory.CreateDirectory(settings)
+        Call New XElement("Task", New XElement("TaskProperties", New XElement("ApplicationId", "app-id"), New XElement("DateRangeOption", "Last 7 Days"),
+            New XElement("RedirectUrl", "https://localhost"), New XElement("TenantName", Tenant), New XElement("TaskUserName", Admin))).Save(Path.Combine(settings, "TaskProperties.xml"))
+        ' Run twice: the days it collects again are not stored twice.
+        AuditTaskRunnerTests.RunWorker("ARKAD_TrafficLogs_Schedule_Daily")
+        AuditTaskRunnerTests.RunWorker("ARKAD_TrafficLogs_Schedule_Daily")
+
+        ' An audit export task of the last 7 days on that tenant reports the events collected.
+        Const Task As String = "Tenant audit"
+        Dim taskFolder As String = Path.Combine(dataFolder, "TaskSettings", "AuditReports", Task)
+        Dim report As String = Path.Combine(exportFolder, "Audit.CSV")
+        Directory.CreateDirectory(taskFolder)
+        Directory.CreateDirectory(exportFolder)
+        Call New XElement("Recipients", From user In {"adele@contoso.com", "megan@contoso.com", Admin} Select New XElement("User", New XElement("smtpAddress", user))).Save(Path.Combine(taskFolder, "Recipients.xml"))
+        Call New XElement("Events", New XElement("Mappings", From ev In {"Azure Active Directory/UserLoggedIn", "Exchange/Set-Mailbox", "SharePoint/FileAccessed"} Select New XElement("Event", New XElement("EventName", ev)))).Save(Path.Combine(taskFolder, "Events.xml"))
+        Call New XElement("Task", New XElement("TaskProperties", New XElement("ApplicationId", "app-id"), New XElement("DateRangeOption", "Last 7 Days"), New XElement("ExportChecked", "True"),
+            New XElement("ExportPath", report), New XElement("RedirectUrl", "https://localhost"), New XElement("ReportEndDate", Today.ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture)),
+            New XElement("ReportStartDate", Today.AddDays(-7).ToString("MM/dd/yyyy", Globalization.CultureInfo.InvariantCulture)),
+            New XElement("ReportUserType", "Selected"), New XElement("TenantName", Tenant), New XElement("UserName", Admin))).Save(Path.Combine(taskFolder, Task & ".xml"))
+        AuditTaskRunnerTests.RunWorker(Task)
+
+        Dim rows As List(Of String()) = ReportServicesTests.CsvRows(report)
+        Dim columns As String() = rows.First(Function(r) r.Contains("Operation"))
+        Dim events = rows.Skip(rows.IndexOf(columns) + 1).Select(Function(r) r(Array.IndexOf(columns, "Operation")) & " " & r(Array.IndexOf(columns, "UserId"))).ToList()
+        ' Each event of the period once; the sign-in of 20 days ago is outside it.
+        Assert.Equal({"FileAccessed adele@contoso.com", "Set-Mailbox " & Admin, "UserLoggedIn adele@contoso.com", "UserLoggedIn megan@contoso.com"}, events.OrderBy(Function(e) e, StringComparer.Ordinal))
     End Sub
 
 End Class

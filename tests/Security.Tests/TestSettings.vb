@@ -64,7 +64,8 @@ End Class
 ''' <summary>
 ''' A data folder for the programs in a temporary folder: ARKADCONFIGMANAGER.xml names it; this
 ''' process reads that file directly, a program started from the test's output folder finds it
-''' through the install state beside the program.
+''' through the install state beside the program. The install state beside this process's
+''' startup program names the install-state data folder here (Common.ApplicationSettingsPath).
 ''' </summary>
 Friend NotInheritable Class TestDataFolder
     Implements IDisposable
@@ -74,20 +75,24 @@ Friend NotInheritable Class TestDataFolder
     Public ReadOnly Root As String = Path.Combine(Path.GetTempPath(), "data-" & Guid.NewGuid().ToString("N"))
     ''' <summary>The data folder that ARKADCONFIGMANAGER.xml names.</summary>
     Public ReadOnly Folder As String = Path.Combine(Root, "ARKAD")
-    Private ReadOnly installState As String = Path.Combine(ProgramFolder, "ARKADInstaller.InstallState")
+    Private ReadOnly installStates As String() = {ProgramFolder, Application.StartupPath}.Distinct().Select(Function(f) Path.Combine(f, "ARKADInstaller.InstallState")).ToArray()
 
     Public Sub New()
         Directory.CreateDirectory(Folder)
         Dim nested As New Hashtable From {{"ProgramData", Root}}
-        Using stream As FileStream = IO.File.Create(installState)
-            Call New SoapFormatter().Serialize(stream, New Hashtable From {{"_reserved_nestedSavedStates", New IDictionary() {nested}}})
-        End Using
+        For Each installState As String In installStates
+            Using stream As FileStream = IO.File.Create(installState)
+                Call New SoapFormatter().Serialize(stream, New Hashtable From {{"_reserved_nestedSavedStates", New IDictionary() {nested}}})
+            End Using
+        Next
         IO.File.WriteAllText(Path.Combine(Root, Common.CONFIG_FILE), "<ProductConfig><CommonAppDataPath>" & Folder & "</CommonAppDataPath></ProductConfig>")
         Common.mstrAppdataConfigurationFilePath = Path.Combine(Root, Common.CONFIG_FILE)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        IO.File.Delete(installState)
+        For Each installState As String In installStates
+            IO.File.Delete(installState)
+        Next
         Common.mstrAppdataConfigurationFilePath = String.Empty
         Directory.Delete(Root, True)
     End Sub
