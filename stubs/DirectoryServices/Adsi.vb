@@ -64,10 +64,15 @@ Namespace ActiveDs
             Return New AdsObject(entry)
         End Function
 
-        ''' <summary>One value as is, several as an Object(); a property not in the cache raises E_ADS_PROPERTY_NOT_FOUND.</summary>
+        ''' <summary>
+        ''' One value as is, several as an Object(), a security descriptor as IADsSecurityDescriptor;
+        ''' a property not in the cache raises E_ADS_PROPERTY_NOT_FOUND.
+        ''' </summary>
         Public Function [Get](bstrName As String) As Object
             Dim values As List(Of Object) = mEntry.Values(bstrName, LargeIntegerForm.AsLargeInteger)
             If values.Count = 0 Then Throw New COMException("The directory property cannot be found in the cache.", LdapErrors.PropertyNotFound)
+            Dim def As AttributeDef = Nothing
+            If mEntry.Schema.Attributes.TryGetValue(bstrName, def) AndAlso def.Syntax = ActiveDirectory.ActiveDirectorySyntax.SecurityDescriptor Then Return New SecurityDescriptor(CType(values(0), Byte()), mEntry)
             If values.Count = 1 Then Return values(0)
             Return values.ToArray()
         End Function
