@@ -209,12 +209,11 @@ ErrTrapMain:
                         colExtendedRights.Add(objIadsACE.Trustee, objUserExtendedRight)
                         objUserExtendedRight = Nothing
                     Else
-                        ' For a trustee already recorded, only ExtendedRightCount grows.
-                        ' CreateRightCount and DeleteRightCount are set only when the entry is
-                        ' first made.
                         If IsCreateOrDeleteRightPresentInACL = False Then IsCreateOrDeleteRightPresentInACL = True
                         objExtendedRight.ExtendedRightPresent = True
                         objExtendedRight.UserName = objIadsACE.Trustee
+                        If objIadsACE.AccessMask <> ActiveDirectoryConstants.AccessRights.ADS_RIGHT_DS_DELETE_CHILD Then objExtendedRight.CreateRightCount += 1
+                        If objIadsACE.AccessMask <> ActiveDirectoryConstants.AccessRights.ADS_RIGHT_DS_CREATE_CHILD Then objExtendedRight.DeleteRightCount += 1
                         objExtendedRight.ExtendedRightCount += 1
                     End If
                     Err.Clear()
