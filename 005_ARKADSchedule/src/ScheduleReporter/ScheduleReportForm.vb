@@ -860,6 +860,7 @@ CleanUp:
                     SetDescription("Collecting data for " & strReportTitle & " report...")
                     objADObjectInfo = New ARKADManager60.QuickReports
                     objADObjectInfo.AppPath = strExportPath & "\"
+                    objADObjectInfo.TaskName = sTaskInfo.TaskName
                     objADObjectInfo.AppInstallFolderPath = CurrentPath("", True)
                     ' The database name is looked up with the quick-report type, even when the
                     ' task's type is 10, and with the row's Report ID.
@@ -962,6 +963,7 @@ CleanUp:
 
                     objADObjectInfo = New ARKADManager60.BuiltinSecurityReports
                     objADObjectInfo.AppPath = strExportPath & "\"
+                    objADObjectInfo.TaskName = sTaskInfo.TaskName
                     objADObjectInfo.AppInstallFolderPath = CurrentPath("", True)
                     ' The database name comes from the report ID stored in the selection, not from
                     ' this row's Report ID.
