@@ -1106,7 +1106,8 @@ CleanUp:
     Private Sub GetBuiltinSecurityReportItemObject(ByVal sTaskName As String, ByVal sReportID As String, ByRef objReportSelInfo As Object)
         Try
             ' Each reader catches and logs its own errors, so a failure in one leaves its part of
-            ' the selection unset while the others still run. All three select by task name alone.
+            ' the selection unset while the others still run. The accounts and containers are the
+            ' task's, the details the report's.
             SetBuiltinSecurityDetails(sTaskName, sReportID, objReportSelInfo)
             SetBuiltinSecurityAccount(sTaskName, sReportID, objReportSelInfo)
             SetContainersDetails(sTaskName, sReportID, objReportSelInfo)
@@ -1143,8 +1144,11 @@ CleanUp:
                 If OpenRecordSet(rs, "Select * From tblBrSecurityRptDetails WHERE [Task Name]=" & Quotes(sTaskName), cn, CursorTypeEnum.adOpenForwardOnly, LockTypeEnum.adLockReadOnly, CursorLocationEnum.adUseServer) Then
                     ' Read the selection data from table.
                     Do While (Not rs.EOF)
-                        ' Every row of the task overwrites these properties, so the last row
-                        ' returned wins.
+                        ' The row of this report's ID gives its selection.
+                        If rs("Report ID").Value <> sReportID Then
+                            rs.MoveNext()
+                            Continue Do
+                        End If
                         objReportSelInfo.ReportName = rs("Report Name").Value
                         objReportSelInfo.ReportID = rs("Report ID").Value
                         objReportSelInfo.ReportType = rs("Report Template ID").Value
