@@ -46,7 +46,8 @@ provision() {
 }
 
 # The seeded directory: OUs, users with the attributes the reports read, groups with members,
-# computers with several operating systems, a contact. GPOs and sites come with the domain.
+# computers with several operating systems, a contact, a delegation on OU=Sales. GPOs and sites
+# come with the domain.
 seed() {
     /usr/bin/python3 - "$CONF" "$REALM_LC" <<'PY'
 import sys
@@ -54,6 +55,9 @@ import ldb
 from samba.samdb import SamDB
 from samba.auth import system_session
 from samba.param import LoadParm
+from samba.sd_utils import SDUtils
+from samba.ndr import ndr_unpack
+from samba.dcerpc import security
 from samba.dsdb import (UF_NORMAL_ACCOUNT, UF_ACCOUNTDISABLE, UF_DONT_EXPIRE_PASSWD,
                         UF_WORKSTATION_TRUST_ACCOUNT, GTYPE_SECURITY_GLOBAL_GROUP,
                         GTYPE_SECURITY_UNIVERSAL_GROUP, GTYPE_SECURITY_DOMAIN_LOCAL_GROUP)
@@ -121,6 +125,13 @@ db.modify(m)
 
 add("CN=Carol Vendor,OU=Sales," + base, objectClass="contact", givenName="Carol", sn="Vendor",
     displayName="Carol Vendor", mail="carol@vendor.example", company="Vendor Ltd")
+
+# delegation on OU=Sales, as the Delegation of Control wizard grants "Reset user passwords and
+# force password change at next logon" to "Sales Team": the reset-password right and pwdLastSet
+# read/write, inherited to user objects
+sid = str(ndr_unpack(security.dom_sid, db.search(base=base, expression="(sAMAccountName=SalesTeam)", attrs=["objectSid"])[0]["objectSid"][0]))
+SDUtils(db).dacl_add_ace("OU=Sales," + base, "(OA;CIIO;CR;00299570-246d-11d0-a768-00aa006e0529;bf967aba-0de6-11d0-a285-00aa003049e2;%s)"
+                         "(OA;CIIO;RPWP;bf967a0a-0de6-11d0-a285-00aa003049e2;bf967aba-0de6-11d0-a285-00aa003049e2;%s)" % (sid, sid))
 PY
 }
 
