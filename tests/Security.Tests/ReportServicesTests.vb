@@ -51,7 +51,7 @@ Public Class ReportServicesTests
         rep.EndReportProcessing("")
     End Sub
 
-    Private Shared Function CsvRows(file As String) As List(Of String())
+    Friend Shared Function CsvRows(file As String) As List(Of String())
         Dim rows As New List(Of String())
         Using p As New TextFieldParser(file) With {.Delimiters = {","}, .HasFieldsEnclosedInQuotes = True}
             While Not p.EndOfData

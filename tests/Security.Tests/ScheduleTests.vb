@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.IO.Compression
 Imports System.Net
 Imports System.Net.Sockets
-Imports System.Runtime.Serialization.Formatters.Soap
 Imports System.Text.RegularExpressions
 Imports ARKADCollectionCOM.Support
 Imports ScheduleReporter
@@ -16,58 +15,23 @@ Public Class ScheduleTests
     Implements IDisposable
 
     Private Shared ReadOnly Dc As DcSettings = DcSettings.Load()
-    Private ReadOnly dataRoot As String = Path.Combine(Path.GetTempPath(), "schedule-" & Guid.NewGuid().ToString("N"))
-    ''' <summary>The data folder that ARKADCONFIGMANAGER.xml names.</summary>
-    Private ReadOnly dataFolder As String = Path.Combine(dataRoot, "ARKAD")
-    Private ReadOnly exportFolder As String = Path.Combine(dataRoot, "export")
-    ''' <summary>The test's output folder, where ARKADSchedule.exe is.</summary>
-    Private Shared ReadOnly ProgramFolder As String = AppDomain.CurrentDomain.BaseDirectory
-    Private ReadOnly installState As String = Path.Combine(ProgramFolder, "ARKADInstaller.InstallState")
+    Private ReadOnly data As New TestDataFolder()
+    Private ReadOnly dataFolder As String = data.Folder
+    Private ReadOnly exportFolder As String = Path.Combine(data.Root, "export")
+    Private Shared ReadOnly ProgramFolder As String = TestDataFolder.ProgramFolder
     Private ReadOnly settingsDB As String = Path.Combine(dataFolder, "ARKADSettings.src")
     Private ReadOnly logFile As String = Path.Combine(dataFolder, "ARKADErrorLog.Log")
 
-    Public Sub New()
-        Directory.CreateDirectory(dataFolder)
-        ' The install state beside the program names the folder of ARKADCONFIGMANAGER.xml, which
-        ' names the data folder; this process reads that file directly.
-        Dim nested As New Hashtable From {{"ProgramData", dataRoot}}
-        Using stream As FileStream = File.Create(installState)
-            Call New SoapFormatter().Serialize(stream, New Hashtable From {{"_reserved_nestedSavedStates", New IDictionary() {nested}}})
-        End Using
-        File.WriteAllText(Path.Combine(dataRoot, Common.CONFIG_FILE), "<ProductConfig><CommonAppDataPath>" & dataFolder & "</CommonAppDataPath></ProductConfig>")
-        Common.mstrAppdataConfigurationFilePath = Path.Combine(dataRoot, Common.CONFIG_FILE)
-    End Sub
-
     Public Sub Dispose() Implements IDisposable.Dispose
-        File.Delete(installState)
-        Common.mstrAppdataConfigurationFilePath = String.Empty
-        Directory.Delete(dataRoot, True)
+        data.Dispose()
     End Sub
 
-    ''' <summary>Makes the settings database from the schema script, as the README says.</summary>
     Private Sub CreateSettingsDatabase()
-        Dim root As String = ProgramFolder
-        Do Until File.Exists(Path.Combine(root, "Security.slnx"))
-            root = Path.GetDirectoryName(root.TrimEnd("/"c))
-        Loop
-        Dim script As String = File.ReadAllText(Path.Combine(root, "005_ARKADSchedule", "src", "ARKADSettings.sql"))
-        Using sqlite As Process = Process.Start(New ProcessStartInfo("sqlite3", """" & settingsDB & """") With {.UseShellExecute = False, .RedirectStandardInput = True})
-            sqlite.StandardInput.Write(script)
-            sqlite.StandardInput.Close()
-            sqlite.WaitForExit()
-            Assert.Equal(0, sqlite.ExitCode)
-        End Using
+        SettingsDatabase.Create(settingsDB)
     End Sub
 
     Private Sub Insert(table As String, ParamArray values As Object())
-        Using cn As New OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & settingsDB)
-            cn.Open()
-            Dim cmd As New OleDb.OleDbCommand("INSERT INTO [" & table & "] VALUES (" & String.Join(",", values.Select(Function(v) "?")) & ")", cn)
-            For Each value In values
-                cmd.Parameters.AddWithValue("?", value)
-            Next
-            cmd.ExecuteNonQuery()
-        End Using
+        SettingsDatabase.Insert(settingsDB, table, values)
     End Sub
 
     ''' <summary>Runs ARKADSchedule.exe for a task and returns the log lines it wrote.</summary>
