@@ -276,7 +276,8 @@ Public Class ComputerAccount
         Return Nothing
     End Function
 
-    Private Shared Function FirstValue(ByVal objResult As SearchResult, ByVal strPropertyName As String) As Object
+    ''' <summary>The first value of a property of a search result; Nothing when it has none.</summary>
+    Public Shared Function FirstValue(ByVal objResult As SearchResult, ByVal strPropertyName As String) As Object
         If objResult.Properties(strPropertyName).Count = 0 Then Return Nothing
         Return objResult.Properties(strPropertyName)(0)
     End Function

@@ -112,13 +112,13 @@ Public Class QuickReports
                     objRS("DomainName") = DomainName
                     objRS("HostName") = HostName
                     objRS("Report ID") = strReportID
-                    objRS("Object Name") = FirstValue(objResult, "name")
+                    objRS("Object Name") = MelteRio.ComputerAccount.FirstValue(objResult, "name")
                     ' The last objectClass value is the most specific class.
                     objRS("Object Class") = GetStandardizedObjectClassNamesAsDefinedPreviously(CStr(objClasses(objClasses.Count - 1)))
-                    objRS("Distinguished Name") = FirstValue(objResult, "distinguishedName")
-                    objRS("Description") = FirstValue(objResult, "description")
-                    objRS("Created") = FirstValue(objResult, "whenCreated")
-                    objRS("Modified") = FirstValue(objResult, "whenChanged")
+                    objRS("Distinguished Name") = MelteRio.ComputerAccount.FirstValue(objResult, "distinguishedName")
+                    objRS("Description") = MelteRio.ComputerAccount.FirstValue(objResult, "description")
+                    objRS("Created") = MelteRio.ComputerAccount.FirstValue(objResult, "whenCreated")
+                    objRS("Modified") = MelteRio.ComputerAccount.FirstValue(objResult, "whenChanged")
                     objRS.Update()
                 Next
                 objResults.Dispose()
@@ -129,10 +129,5 @@ Public Class QuickReports
             CloseConnection(objConn)
         End Try
     End Sub
-
-    Private Shared Function FirstValue(ByVal objResult As SearchResult, ByVal strPropertyName As String) As Object
-        If objResult.Properties(strPropertyName).Count = 0 Then Return Nothing
-        Return objResult.Properties(strPropertyName)(0)
-    End Function
 
 End Class
