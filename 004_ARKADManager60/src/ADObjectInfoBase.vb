@@ -12,7 +12,7 @@ Imports ActiveDirectory
 ''' they live) and its own report columns; Collect and Query report them all alike. A report class
 ''' of another shape declares its own Collect and Query with Shadows.
 ''' </summary>
-Public Class ADObjectInfoBase
+Partial Public Class ADObjectInfoBase
 
     Private Const MODULE_NAME As String = "ADObjectInfoBase"
     ''' <summary>The directory's "There is no such object on the server."</summary>
