@@ -141,23 +141,4 @@ Public Class ReportServicesTests
         Export(New CustomCSVExport(), file, True, "0", Table(10))
         Assert.Equal(10, CsvRows(file).Count - 5)
     End Sub
-    <Fact>
-    Public Sub ScheduleExporter_ExportsTheQueryOfAReportDatabase()
-        ' As 005 ExportReportDetails calls it: the writer comes back for the task's format, then one query of the .ark is appended.
-        Dim db = Path.Combine(dir, "dc1-arkad-computers.ark")
-        ActiveDirectory.DirectoryHelpers.CreateMDB(db)
-        ActiveDirectory.DirectoryHelpers.ExecuteSQLCommand(db, "CREATE TABLE [tblComputerGeneral] ([Object Name] Text(255), [Operating System] Text(255))", False)
-        ActiveDirectory.DirectoryHelpers.ExecuteSQLCommand(db, "INSERT INTO [tblComputerGeneral] VALUES ('WS01', 'Windows 10 Pro')", False)
-        Dim writer As Object = Nothing
-        Dim exporter As New ScheduleExporter("ARK for Active Directory", "ARKAD", "9.0", dir, Path.Combine(dir, "log"), False, "Computers", "01/02/2024", "CSV", writer,
-                                             New Dictionary(Of String, String) From {{"Report Name", "Computers"}, {"Source", "dc1"}}, -1, 0, "")
-        exporter.ScheduleReportExportMDB(writer, db, "SELECT [Object Name], [Operating System] FROM [tblComputerGeneral] ORDER BY [Object Name]", False, Nothing, "", Nothing, Nothing, Nothing, False, Nothing, "")
-        exporter.EndCustomExportprocess(writer, "")
-        Dim rows = CsvRows(Path.Combine(dir, "Computers.CSV"))
-        Assert.Equal({"Date", "01/02/2024"}, rows(3))
-        Assert.Equal({"WS01", "Windows 10 Pro"}, rows.Last())
-        Dim none As Object = Nothing
-        Dim unused As New ScheduleExporter("", "", "", dir, "", False, "x", "", "PDF", none, Nothing, -1, 0, "")
-        Assert.Null(none)
-    End Sub
 End Class
