@@ -2,7 +2,6 @@ Imports ARKADCollectionCOM.Support
 Imports ARKADCollectionCOM.Support.Common
 Imports System.DirectoryServices.AccountManagement
 Imports System.ComponentModel
-Imports ActiveDirectory
 
 Public Class AccountSearch
     ''' <summary>

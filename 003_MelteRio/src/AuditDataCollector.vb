@@ -1,7 +1,6 @@
 Imports System.Data.OleDb
 Imports System.IO
 Imports ARKADCollectionCOM.Support
-Imports ActiveDirectory
 
 ''' <summary>
 ''' Collects a tenant's audit ("traffic") logs of a period into its audit database,

@@ -1,7 +1,6 @@
 Imports System.Data.OleDb
 Imports System.Text
 Imports MelteRio.Support.ReportHelper
-Imports ActiveDirectory
 
 Partial Public Class AzureReportCollection
 

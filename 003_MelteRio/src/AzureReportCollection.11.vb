@@ -14,7 +14,6 @@ Imports ARKADCollectionCOM
 Imports System.Security.Cryptography
 Imports System.Collections.ObjectModel
 Imports System.Windows.Forms
-Imports ActiveDirectory
 
 
 Partial Public Class AzureReportCollection

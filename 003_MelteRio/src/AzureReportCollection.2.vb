@@ -14,7 +14,6 @@ Imports System.Management.Automation.Runspaces
 Imports System.Collections.ObjectModel
 Imports System.Security
 Imports System.Windows.Forms
-Imports ActiveDirectory
 
 Partial Public Class AzureReportCollection
 

@@ -3,7 +3,6 @@ Imports System.Windows.Forms
 Imports ARKADCollectionCOM.Support
 Imports System.Management.Automation
 Imports System.Management.Automation.Runspaces
-Imports ActiveDirectory
 Partial Public Class AzureReportCollection
 
 

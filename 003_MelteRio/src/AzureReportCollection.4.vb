@@ -21,7 +21,6 @@ Imports System.Data.OleDb.OleDbConnection
 Imports System.Collections.Generic
 
 Imports System.Text.RegularExpressions
-Imports ActiveDirectory
 
 Partial Public Class AzureReportCollection
 

@@ -10,7 +10,6 @@ Imports System.Security.Cryptography
 Imports System.Runtime.Serialization.Formatters.Soap
 Imports System.Management.Automation.Runspaces
 Imports ARKADCollectionCOM.Support
-Imports ActiveDirectory
 Partial Public Class AzureReportCollection
     Private _loginName As String
     Private _isCanceled As Boolean

@@ -2,7 +2,6 @@ Imports System.Collections.ObjectModel
 Imports System.Data.OleDb
 Imports System.Management.Automation
 Imports System.Management.Automation.Runspaces
-Imports ActiveDirectory
 
 Partial Public Class AzureReportCollection
 

@@ -21,7 +21,6 @@ Imports System.DirectoryServices
 Imports System.Collections.Generic
 Imports System.Web
 Imports System.Data.OleDb
-Imports ActiveDirectory
 #End Region
 
 

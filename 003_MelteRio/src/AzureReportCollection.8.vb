@@ -9,7 +9,6 @@ Imports System.DirectoryServices
 Imports System.DirectoryServices.AccountManagement
 Imports Microsoft.VisualBasic.FileIO
 Imports ARKADCollectionCOM.AzureReportStructure
-Imports ActiveDirectory
 Partial Public Class AzureReportCollection
 
 #Region " Variables "

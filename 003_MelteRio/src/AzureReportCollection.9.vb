@@ -4,7 +4,6 @@ Imports System.Management.Automation.Runspaces
 Imports System.Text
 Imports ARKADCollectionCOM.Support
 Imports ARKADCollectionCOM
-Imports ActiveDirectory
 
 Partial Public Class AzureReportCollection
 

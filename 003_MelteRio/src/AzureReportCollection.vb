@@ -14,7 +14,6 @@ Imports System.Management.Automation
 Imports System.Management.Automation.Runspaces
 
 Imports ARKADCollectionCOM.Support
-Imports ActiveDirectory
 
 
 Partial Public Class AzureReportCollection

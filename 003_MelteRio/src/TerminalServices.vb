@@ -1,5 +1,4 @@
 Imports ARKADCollectionCOM.Support
-Imports ActiveDirectory
 Imports System.DirectoryServices.AccountManagement
 Imports System.DirectoryServices
 Imports System.DirectoryServices.ActiveDirectory

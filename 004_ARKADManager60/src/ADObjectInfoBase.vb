@@ -262,7 +262,7 @@ Partial Public Class ADObjectInfoBase
     ''' <summary>
     ''' Runs a statement on the database strDBName with the values of its "?" in order.
     ''' </summary>
-    Private Shared Sub ExecuteCommand(ByVal strDBName As String, ByVal strSQL As String, ByVal ParamArray varValues() As Object)
+    Protected Shared Sub ExecuteCommand(ByVal strDBName As String, ByVal strSQL As String, ByVal ParamArray varValues() As Object)
         Dim objConn As Object = Nothing
         Dim objCmd As Object
 

@@ -83,7 +83,6 @@ Public Class BuiltinSecurityReports
         Dim strHeaderDBName As String = CurrentPath(strDatabaseName)
         Dim strReportDBName As String = String.Empty
         Dim strStatus As String = ActiveDirectoryConstants.DB_REPORT_STATUS_COLLECTED
-        Dim strReportCondition As String = "[DomainName] = " & Quotes(DomainName) & " and [HostName] = " & Quotes(HostName)
 
         GetReportDatabaseName(HostName, iReportType, String.Empty, objSelection.ReportID, strReportDBName)
         strReportDBName = CurrentPath(strReportDBName)
@@ -95,11 +94,11 @@ Public Class BuiltinSecurityReports
             Return False
         End If
 
-        DeleteTableRows("tblReportInfo", strHeaderDBName, "[Domain Name] = " & Quotes(DomainName) & " and [Host Name] = " & Quotes(HostName) & " and [Report Name] = " & Quotes(objSelection.ReportID))
+        ExecuteCommand(strHeaderDBName, "Delete from [tblReportInfo] where [Domain Name] = ? and [Host Name] = ? and [Report Name] = ?", DomainName, HostName, objSelection.ReportID)
         For Each strTable As String In {"tblBRPermissions", "tblBRAccountRights", "tblBRDelegation", "tblStatus"}
-            DeleteTableRows(strTable, strReportDBName, strReportCondition)
+            ExecuteCommand(strReportDBName, "Delete from [" & strTable & "] where [DomainName] = ? and [HostName] = ?", DomainName, HostName)
         Next
-        DeleteTableRows("tblError", strReportDBName, "[Src] = " & Quotes(HostName) & " and [ReportName] = " & Quotes(objSelection.ReportID))
+        ExecuteCommand(strReportDBName, "Delete from [tblError] where [Src] = ? and [ReportName] = ?", HostName, objSelection.ReportID)
         Try
             For Each strDN As String In GetObjectsToScan(objSelection)
                 AddPermissions(strReportDBName, strDN, objSelection.AccountName)
@@ -205,21 +204,24 @@ Public Class BuiltinSecurityReports
         IsCreateOrDeleteRightPresentInACL(objAcl, colExtendedRights)
 
         If Not OpenConnection(objConn, strDBName) Then Throw New InvalidOperationException("Could not open " & strDBName)
-        For Each objEntry As AccessControlEntry In colSecurityInfo
-            AddRow(objConn, "tblBRPermissions", strDN, objEntry.AccountName, "ACE Type", objEntry.ACEType, "Permission", objEntry.Permission, "Applies To", objEntry.ObjectNameToWhichACEApplies, "Inherited", objEntry.InheritedAce)
-        Next
-        For Each objRight As ExtendedRightInfo In colExtendedRights.Values
-            If IsSelectedAccount(objRight.UserName, varAccountNames) Then
-                AddRow(objConn, "tblBRAccountRights", strDN, objRight.UserName, "Read", CStr(objRight.ReadRightPresent), "Write", CStr(objRight.WriteRightPresent), "Create Child Objects", objRight.CreateRightCount, "Delete Child Objects", objRight.DeleteRightCount)
-            End If
-        Next
-        For Each objDelegated As DelegatedRightInfo In colDelegatedRights.Values
-            InterpretDelegatedAccessMask(objDelegated)
-            For Each strTask As String In objDelegated.DelegatedTasks
-                AddRow(objConn, "tblBRDelegation", strDN, objDelegated.AccountName, "Delegated Task", strTask)
+        Try
+            For Each objEntry As AccessControlEntry In colSecurityInfo
+                AddRow(objConn, "tblBRPermissions", strDN, objEntry.AccountName, "ACE Type", objEntry.ACEType, "Permission", objEntry.Permission, "Applies To", objEntry.ObjectNameToWhichACEApplies, "Inherited", objEntry.InheritedAce)
             Next
-        Next
-        CloseConnection(objConn)
+            For Each objRight As ExtendedRightInfo In colExtendedRights.Values
+                If IsSelectedAccount(objRight.UserName, varAccountNames) Then
+                    AddRow(objConn, "tblBRAccountRights", strDN, objRight.UserName, "Read", CStr(objRight.ReadRightPresent), "Write", CStr(objRight.WriteRightPresent), "Create Child Objects", objRight.CreateRightCount, "Delete Child Objects", objRight.DeleteRightCount)
+                End If
+            Next
+            For Each objDelegated As DelegatedRightInfo In colDelegatedRights.Values
+                InterpretDelegatedAccessMask(objDelegated)
+                For Each strTask As String In objDelegated.DelegatedTasks
+                    AddRow(objConn, "tblBRDelegation", strDN, objDelegated.AccountName, "Delegated Task", strTask)
+                Next
+            Next
+        Finally
+            CloseConnection(objConn)
+        End Try
     End Sub
 
     ''' <summary>True with no account names, or when strTrustee ("CORP\SalesTeam") or its name after the "\" is one of them.</summary>

@@ -38,9 +38,9 @@ Public Class QuickReports
         strCollectionStatus = GetReportStatus(strReportID, strDBName, DomainName, HostName)
         If Not blnRefreshData AndAlso strCollectionStatus = ActiveDirectoryConstants.REPORT_STATUS_COLLECTED Then Return False
 
-        DeleteTableRows("tblQuickReports", strDBName, "[DomainName] = " & Quotes(DomainName) & " and [HostName] = " & Quotes(HostName) & " and [Report ID] = " & Quotes(strReportID))
-        DeleteTableRows("tblStatus", strDBName, "[DomainName] = " & Quotes(DomainName) & " and [HostName] = " & Quotes(HostName) & " and [ReportID] = " & Quotes(strReportID))
-        DeleteTableRows("tblError", strDBName, "[Src] = " & Quotes(HostName) & " and [ReportName] = " & Quotes(strReportID))
+        ExecuteCommand(strDBName, "Delete from [tblQuickReports] where [DomainName] = ? and [HostName] = ? and [Report ID] = ?", DomainName, HostName, strReportID)
+        ExecuteCommand(strDBName, "Delete from [tblStatus] where [DomainName] = ? and [HostName] = ? and [ReportID] = ?", DomainName, HostName, strReportID)
+        ExecuteCommand(strDBName, "Delete from [tblError] where [Src] = ? and [ReportName] = ?", HostName, strReportID)
         Try
             If strReportName = CUSTOM_QUERIES_REPORT_NAME Then
                 GetCustomQueryDetailsFromDB(strReportID, strReportID, strFilter, strScopes, strOneLevel, AppInstallFolderPath)

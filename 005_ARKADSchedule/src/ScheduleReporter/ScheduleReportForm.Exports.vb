@@ -28,7 +28,7 @@ Partial Friend Class ScheduleReportForm
 
     ''' <summary>
     ''' The evaluation row limit of the licence: "Unlimited" gives -1, any other value is a
-    ''' whole number (empty: 0).
+    ''' whole number (Nothing: 0).
     ''' </summary>
     Private Function TotalNumberOfUnits() As Long
         If String.Equals(gstrTotalNumberOfUnits, "Unlimited", StringComparison.InvariantCultureIgnoreCase) Then Return -1
