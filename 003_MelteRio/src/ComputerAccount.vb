@@ -210,7 +210,7 @@ Public Class ComputerAccount
     ''' One row per entry of the computer's permissions or, for the Auditing report, of its
     ''' auditing entries.
     ''' </summary>
-    Private Sub AddAccessRuleRows(ByVal objRS As Object, ByVal objResult As SearchResult, ByVal objFQDN As Object, ByVal blnAuditing As Boolean)
+    Public Sub AddAccessRuleRows(ByVal objRS As Object, ByVal objResult As SearchResult, ByVal objFQDN As Object, ByVal blnAuditing As Boolean)
         Dim objDescriptor As New RawSecurityDescriptor(CType(FirstValue(objResult, "nTSecurityDescriptor"), Byte()), 0)
         Dim objAcl As RawAcl = If(blnAuditing, objDescriptor.SystemAcl, objDescriptor.DiscretionaryAcl)
         Dim strOwner As String = GetAccountName(objDescriptor.Owner)

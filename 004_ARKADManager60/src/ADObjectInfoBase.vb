@@ -22,6 +22,8 @@ Partial Public Class ADObjectInfoBase
     Protected Const CONFIGURATION_PARTITION As String = "configurationNamingContext"
     ''' <summary>The columns of every object report, before those of its class.</summary>
     Private Const GENERAL_FIELDS As String = "[Object Name],[Fully qualified domain name of object],[Distinguished Name],[Description],[Created],[Modified]"
+    ''' <summary>The columns of a permissions report, as in ComputerAccount's Security report.</summary>
+    Private Const PERMISSIONS_FIELDS As String = "[Object Name],[Fully qualified domain name of object],[Owner],[Name],[Type],[Permissions],[Inherited],[Apply To]"
 
     Private _AppPath As String
     Private m_InstallFolderPath As String
@@ -29,6 +31,8 @@ Partial Public Class ADObjectInfoBase
     Private ReadOnly m_NamingContext As String
     Private ReadOnly m_SearchContainer As String
     Private ReadOnly m_Columns As String() = New String() {}
+    ''' <summary>Set by Collect for a permissions report: the access entries of the objects.</summary>
+    Private m_blnPermissions As Boolean
 
     Public Property HostName As String
     Public Property TargetHostName As String
@@ -83,7 +87,7 @@ Partial Public Class ADObjectInfoBase
 
     Private ReadOnly Property TableName As String
         Get
-            Return "tbl" & ClassName & "General"
+            Return "tbl" & ClassName & If(m_blnPermissions, "Security", "General")
         End Get
     End Property
 
@@ -142,10 +146,12 @@ Partial Public Class ADObjectInfoBase
         Dim strLDAPPath As String
         Dim strColumns As String = String.Empty
 
+        m_blnPermissions = (iReportType = ARKADCollectionCOM.Support.Common.ReportTypeEnum.ReportTypeObjectBasedPermissionsReport)
         For i As Integer = 0 To UBound(m_Columns) Step 2
             strColumns &= ", [" & m_Columns(i) & "] Memo"
         Next
-        If Not CreateReportDatabase(strDBName, "Create table [" & TableName & "] ([DomainName] Text(255), [HostName] Text(255), [Object Name] Text(255), [Fully qualified domain name of object] Memo, [Distinguished Name] Memo, [Description] Memo, [Created] Date, [Modified] Date" & strColumns & ")") Then Return False
+        If Not CreateReportDatabase(strDBName, "Create table [" & TableName & "] ([DomainName] Text(255), [HostName] Text(255), [Object Name] Text(255), [Fully qualified domain name of object] Memo, " &
+            If(m_blnPermissions, "[Owner] Memo, [Name] Memo, [Type] Text(25), [Permissions] Memo, [Inherited] Text(6), [Apply To] Text(50))", "[Distinguished Name] Memo, [Description] Memo, [Created] Date, [Modified] Date" & strColumns & ")")) Then Return False
 
         strCollectionStatus = GetReportStatus(strReportID, strDBName, DomainName, HostName)
         If Not blnRefreshData AndAlso strCollectionStatus <> "Not collected" Then Return False
@@ -175,11 +181,13 @@ Partial Public Class ADObjectInfoBase
 
     ''' <summary>
     ''' The report of the class's objects, whatever the report ID: the general columns, then the
-    ''' class's own, by object name.
+    ''' class's own, by object name; after a permissions report's Collect, their access entries.
     ''' </summary>
     Public Overridable ReadOnly Property Query(ByVal strReportID As String) As String
         Get
             Dim strFields As String = GENERAL_FIELDS
+
+            If m_blnPermissions Then Return "Select " & PERMISSIONS_FIELDS & " From [" & TableName & "] ORDER BY [Object Name], [Name]"
 
             For i As Integer = 0 To UBound(m_Columns) Step 2
                 strFields &= ",[" & m_Columns(i) & "]"
@@ -189,7 +197,8 @@ Partial Public Class ADObjectInfoBase
     End Property
 
     ''' <summary>
-    ''' Searches strLDAPPath for the class's objects and adds the rows of each to its table.
+    ''' Searches strLDAPPath for the class's objects and adds the rows of each to its table: for a
+    ''' permissions report one per access entry, as in MelteRio.ComputerAccount's Security report.
     ''' </summary>
     Private Sub CollectObjects(ByVal strLDAPPath As String, ByVal strDBName As String)
         Dim objConn As Object = Nothing
@@ -197,16 +206,22 @@ Partial Public Class ADObjectInfoBase
         Dim objRoot As DirectoryEntry = Nothing
         Dim objSearcher As DirectorySearcher = Nothing
         Dim strAttributes As New List(Of String) From {"name", "canonicalName", "distinguishedName", "description", "whenCreated", "whenChanged"}
+        Dim objAccessRules As New MelteRio.ComputerAccount With {.HostName = HostName, .DomainName = DomainName}
 
         For i As Integer = 1 To UBound(m_Columns) Step 2
             strAttributes.Add(m_Columns(i))
         Next
+        If m_blnPermissions Then strAttributes.AddRange({"cn", "nTSecurityDescriptor"})
         Try
             If OpenConnection(objConn, strDBName) AndAlso OpenRecordSet(objRS, "SELECT * FROM [" & TableName & "] WHERE 1=2", objConn, CursorType.adOpenForwardOnly, LockType.adLockOptimistic, AdoUseLocation.adUseServer) _
                 AndAlso OpenDirectoryEntryObject(strLDAPPath, ConnectAsUser, ConnectAsPassword, AuthenticationTypes.Secure, objRoot) _
                 AndAlso ARKADCollectionCOM.Support.Common.OpenDirectorySearcher(objRoot, SearchScope.Subtree, strAttributes.Distinct().ToArray(), m_LDAPFilter, objSearcher) Then
                 For Each objResult As SearchResult In objSearcher.FindAll()
-                    AddObjectRows(objRS, objResult)
+                    If m_blnPermissions Then
+                        objAccessRules.AddAccessRuleRows(objRS, objResult, AttributeText(objResult, "canonicalName"), False)
+                    Else
+                        AddObjectRows(objRS, objResult)
+                    End If
                 Next
             End If
         Finally

@@ -95,6 +95,9 @@ ErrHandler:
 		Dim strDBName As String
 		
 		strDBName = ""
+		' Before the first Collect (a built-in report item is made first) the folders and the host
+		' are kept here, as Collect keeps them.
+		If ISEmpty(_ErrorLogFile) Then InitializePaths(ActiveDirectoryConstants.DB_NAME_AD_ENUMERATION_DATABASE)
 
 		' The name is resolved only once, while cXDCA is blank. Later calls reuse it even if pvuy6
 		' or ReportType change. For example, gh "C:\Reports" and cXDCA "a.mdb" give

@@ -3,8 +3,9 @@ Imports ARKADCollectionCOM.Support
 Imports ScheduleReporter
 
 ''' <summary>
-''' ARKADSchedule's custom LDAP query, quick report and built-in security report tasks, run by the
-''' form behind the licence check against the test DC, exporting CSV.
+''' ARKADSchedule's custom LDAP query, quick report, built-in security and object report, FSMO
+''' role holder and object permissions tasks, run by the form behind the licence check against
+''' the test DC, exporting CSV.
 ''' </summary>
 Public Class QueryAndSecurityReportTests
     Inherits ScheduleTestBase
@@ -18,7 +19,7 @@ Public Class QueryAndSecurityReportTests
 
     ''' <summary>
     ''' Runs a task of the report type with one report a {Report ID, Object Name, Report Title},
-    ''' exporting CSV, and returns each report's column row and rows by its title.
+    ''' exporting CSV, and returns each exported report's column row and rows by its title.
     ''' </summary>
     Private Function RunTask(task As String, reportType As Integer, ParamArray reports As String()()) As Dictionary(Of String, List(Of String()))
         Insert("tblScheduleMain", task, reportType)
@@ -32,7 +33,7 @@ Public Class QueryAndSecurityReportTests
         Application.Run(New ScheduleReportForm())
 
         ' The product, report name, source and date lines come before the column row.
-        Return reports.ToDictionary(Function(r) r(2), Function(r) ReportServicesTests.CsvRows(Path.Combine(exportFolder, task, r(2) & ".CSV")).Skip(4).ToList())
+        Return reports.Where(Function(r) File.Exists(Path.Combine(exportFolder, task, r(2) & ".CSV"))).ToDictionary(Function(r) r(2), Function(r) ReportServicesTests.CsvRows(Path.Combine(exportFolder, task, r(2) & ".CSV")).Skip(4).ToList())
     End Function
 
     <Fact>
@@ -85,6 +86,48 @@ Public Class QueryAndSecurityReportTests
         ' Account Operators may create and delete users, groups, computers and inetOrgPersons.
         Assert.Equal({"False", "False", "4", "4"}, reports("Account rights").Single(Function(r) r(1) = "BUILTIN\Account Operators").Skip(2))
         Assert.Contains(reports("Permissions"), Function(r) r(0).EndsWith("\SalesTeam") AndAlso r(2) = "User-Force-Change-Password, user objects")
+    End Sub
+
+    <Fact>
+    Public Sub BuiltinObjectReportTaskExportsEachItemWithTheTasksParameters()
+        ' Item 15 lists the computers directly in the container the task's settings name.
+        Insert("tblBuiltinReportSettings", "Builtin", "BRComputerAccountReportItem15", "0", "ComputerAccount", "Container Name", 2, Dc.Realm & "/Workstations")
+        Insert("tblBuiltinReportSettings", "Builtin", "BRComputerAccountReportItem15", "0", "ComputerAccount", "Includesubcontainers", 2, "False")
+
+        Dim reports = RunTask("Builtin", 5, {"BRComputerAccountReportItem5", "ComputerAccount", "Domain Controllers"}, {"BRComputerAccountReportItem15", "ComputerAccount", "Workstations"},
+                              {"BRComputerAccountReportItem8", "ComputerAccount", "Computers and OS"}, {"BRUserReportItem1", "User", "Users"})
+
+        Assert.Equal({Dc.HostName.ToUpperInvariant()}, reports("Domain Controllers").Skip(1).Select(Function(r) r(0)))
+        Assert.Equal({"WS01", "WS02"}, reports("Workstations").Skip(1).Select(Function(r) r(0)))
+        Assert.Contains(reports("Computers and OS"), Function(r) r(0) = "SRV01" AndAlso r(2) = "Windows Server 2019 Standard")
+        ' User has no built-in report items: its row is logged and skipped.
+        Assert.False(reports.ContainsKey("Users"))
+        Assert.Contains(File.ReadAllLines(logFile), Function(l) l.Contains("User has no built-in reports; BRUserReportItem1 skipped."))
+    End Sub
+
+    <Fact>
+    Public Sub FsmoTaskListsTheFiveRolesWithTheirHolder()
+        Dim roles = RunTask("Roles", 3, {"DomainFSMO", "Domain", "FSMO Roles"})("FSMO Roles")
+
+        Assert.Equal({"FSMO Role", "Role Holder", "Role Owner"}, roles(0))
+        Assert.Equal({"Schema master", "Domain naming master", "PDC emulator", "RID master", "Infrastructure master"}, roles.Skip(1).Select(Function(r) r(0)))
+        Assert.All(roles.Skip(1), Sub(r) Assert.Equal(Dc.HostName.ToUpperInvariant(), r(1)))
+    End Sub
+
+    <Fact>
+    Public Sub PermissionsTaskListsTheAccessEntriesOfEachObject()
+        Dim salesTeam As String
+        Using group As New DirectoryServices.DirectoryEntry(Dc.AdsPath(Dc.Dn("CN=Sales Team,OU=Sales")), Dc.User, Dc.Password)
+            salesTeam = New System.Security.Principal.SecurityIdentifier(CType(group.Properties("objectSid").Value, Byte()), 0).Value
+        End Using
+
+        Dim reports = RunTask("Permissions", 4, {"UserPermissions", "User", "User Permissions"}, {"GroupPermissions", "Group", "Group Permissions"})
+
+        Assert.Equal({"Object Name", "Fully qualified domain name of object", "Owner", "Name", "Type", "Permissions", "Inherited", "Apply To"}, reports("User Permissions")(0))
+        ' The delegation on OU=Sales is inherited by the users below it, and by no other.
+        Dim delegated = reports("User Permissions").Where(Function(r) r(3).Contains(salesTeam) AndAlso r(4) = "Allow" AndAlso r(6) = "True").Select(Function(r) r(0))
+        Assert.Equal({"Bob White", "John Doe"}, delegated.Distinct().OrderBy(Function(n) n))
+        Assert.Contains(reports("Group Permissions"), Function(r) r(0) = "Sales Team" AndAlso r(1) = Dc.Realm & "/Sales/Sales Team")
     End Sub
 
 End Class

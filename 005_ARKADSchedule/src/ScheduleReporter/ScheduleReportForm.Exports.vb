@@ -21,9 +21,67 @@ Partial Friend Class ScheduleReportForm
         ExportAllADObjects(strADObjectName, udtReportType, strExportPath, sTaskInfo)
     End Sub
 
-    ''' <summary>Exports the built-in reports of an object, as ExportAllADObjects does.</summary>
+    ''' <summary>
+    ''' Exports the built-in reports of an object. For each report row the report class gives its
+    ''' built-in report item (GetBRItemObjectForSelectedBRReport): the item's primary report is
+    ''' collected into the item's database, the task's values of the item's parameters
+    ''' (tblBuiltinReportSettings) are put there, and the item's display query is exported under
+    ''' the row's title. A class without built-in report items is logged and skipped.
+    ''' </summary>
     Private Sub ExportBuiltinReports(ByVal strADObjectName As String, ByVal udtReportType As ReportTypeEnum, ByVal strExportPath As String, ByRef sTaskInfo As ScheduleTaskInfo)
-        ExportAllADObjects(strADObjectName, udtReportType, strExportPath, sTaskInfo)
+        Dim objADObjectInfo As ARKADManager60.ComputerAccount
+        Dim objBRItem As Object = Nothing
+        Dim strReportID As String
+        Dim strErrorMessage As String = ""
+        Dim dtReports As New DataTable
+        Try
+            Using da As New OleDb.OleDbDataAdapter("Select [Report ID], [Report Title] from tblScheduledReports where [Task Name] = ? and [Object Name] = ? and [Report Type] = ? order by [Report ID]", "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & CurrentPath("ARKADSettings.src", True))
+                da.SelectCommand.Parameters.AddWithValue("?", sTaskInfo.TaskName)
+                da.SelectCommand.Parameters.AddWithValue("?", strADObjectName)
+                da.SelectCommand.Parameters.AddWithValue("?", CInt(udtReportType))
+                da.Fill(dtReports)
+            End Using
+            For Each row As DataRow In dtReports.Rows
+                strReportID = CStr(row("Report ID"))
+                objADObjectInfo = TryCast(CreateAppropriteClassObject(strADObjectName), ARKADManager60.ComputerAccount)
+                If objADObjectInfo Is Nothing Then
+                    WriteToLog(0, strADObjectName & " has no built-in reports; " & strReportID & " skipped.", "SCHEDULE", "ExportBuiltinReports", "")
+                    Continue For
+                End If
+                SetDescription("Collecting data for " & CStr(row("Report Title")) & " report...")
+                objADObjectInfo.AppPath = strExportPath & "\"
+                objADObjectInfo.AppInstallFolderPath = CurrentPath("", True)
+                objADObjectInfo.HostName = sTaskInfo.DomainControllerName
+                objADObjectInfo.TargetHostName = sTaskInfo.DomainControllerName
+                objADObjectInfo.DomainName = sTaskInfo.DomainName
+                If sTaskInfo.Password <> vbNullString Then
+                    objADObjectInfo.ConnectAsUser = sTaskInfo.UserName
+                    objADObjectInfo.ConnectAsPassword = sTaskInfo.Password
+                End If
+                ' The item reads its parameters from its database, so that is made first.
+                objADObjectInfo.CheckDB(objADObjectInfo.GetDbName())
+                objADObjectInfo.GetBRItemObjectForSelectedBRReport(strReportID, objBRItem)
+                objADObjectInfo.Collect(strErrorMessage, CStr(objBRItem.PrimaryReportID), udtReportType, Path.GetFileName(objBRItem.SourceDBName), 0, False, True)
+                If objBRItem.IsParameterized Then
+                    ' The item's parameter rows start empty; InsertInto_InsightParameterTable sets
+                    ' the task's values in them, the rows the task gives no value are dropped, and
+                    ' the item is made again with those values.
+                    For i As Integer = 0 To UBound(objBRItem.ParameterName)
+                        StoreInsightReportItemParamValueInDB(objBRItem.SourceDBName, sTaskInfo.DomainName, strReportID, objBRItem.ParameterName(i), objBRItem.ParameterType(i), Nothing)
+                    Next
+                    InsertInto_InsightParameterTable(sTaskInfo.TaskName, strADObjectName, strReportID, CurrentPath("ARKADSettings.src", True), objBRItem.SourceDBName)
+                    DeleteTableRows("[tblInsightParameters]", objBRItem.SourceDBName, "[Parameter Value] Is Null")
+                    objADObjectInfo.GetBRItemObjectForSelectedBRReport(strReportID, objBRItem)
+                End If
+                pbrStatus.Value = pbrStatus.Value + 1
+                SetDescription("Exporting " & CStr(row("Report Title")) & " report...")
+                ExportReportDetails(objTaskInfo, strExportPath, objBRItem.SourceDBName, objBRItem.ReportDisplaySQLQuery, CStr(row("Report Title")), sTaskInfo.DomainName & "(" & sTaskInfo.DomainControllerName & ")")
+                pbrStatus.Value = pbrStatus.Value + 1
+            Next
+        Catch exc As Exception
+            WriteToLog(Err.Number, exc.Message, "SCHEDULE", "ExportBuiltinReports", "")
+        End Try
+        SetDescription(vbNullString)
     End Sub
 
     ''' <summary>
