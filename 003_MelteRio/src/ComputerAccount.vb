@@ -147,7 +147,7 @@ Public Class ComputerAccount
         If strReportID = DELETED_REPORT_ID Then strFilter = "(&(isDeleted=TRUE)(objectClass=computer))"
         If OpenConnection(objConn, strReportDBName) AndAlso OpenRecordSet(objRS, "SELECT * FROM [" & strReportTableName & "] WHERE 1=2", objConn, CursorType.adOpenForwardOnly, LockType.adLockOptimistic, AdoUseLocation.adUseServer) _
             AndAlso OpenDirectoryEntryObject(strLDAPPath, ConnectAsUser, ConnectAsPassword, AuthenticationTypes.Secure, objRoot) _
-            AndAlso ARKADCollectionCOM.Support.Common.OpenDirectorySearcher(objRoot, SearchScope.Subtree, New String() {"cn", "canonicalName", "distinguishedName", "sAMAccountName", "dNSHostName", "description", "userAccountControl", "lastLogon", "primaryGroupID", "memberOf", "operatingSystem", "operatingSystemVersion", "operatingSystemServicePack", "location", "managedBy", "objectClass", "whenCreated", "whenChanged", "uSNCreated", "uSNChanged", "nTSecurityDescriptor", "objectGUID", "objectSid", "lastKnownParent"}, strFilter, objSearcher) Then
+            AndAlso ARKADCollectionCOM.Support.Common.OpenDirectorySearcher(objRoot, SearchScope.Subtree, New String() {"name", "canonicalName", "distinguishedName", "sAMAccountName", "dNSHostName", "description", "userAccountControl", "lastLogon", "primaryGroupID", "memberOf", "operatingSystem", "operatingSystemVersion", "operatingSystemServicePack", "location", "managedBy", "objectClass", "whenCreated", "whenChanged", "uSNCreated", "uSNChanged", "nTSecurityDescriptor", "objectGUID", "objectSid", "lastKnownParent"}, strFilter, objSearcher) Then
             objSearcher.Tombstone = (strReportID = DELETED_REPORT_ID)
             For Each objResult As SearchResult In objSearcher.FindAll()
                 AddComputerRows(strReportID, objResult, objRS, strGroupListDBName)
@@ -243,7 +243,7 @@ Public Class ComputerAccount
         objRS("DomainName") = DomainName
         objRS("HostName") = HostName
         ' A deleted object's name carries a second line, "DEL:" and its GUID.
-        objRS("Object Name") = Split(CStr(FirstValue(objResult, "cn")), vbLf)(0)
+        objRS("Object Name") = Split(CStr(FirstValue(objResult, "name")), vbLf)(0)
         For i = 0 To UBound(varColumnsAndValues) Step 2
             objRS(varColumnsAndValues(i)) = varColumnsAndValues(i + 1)
         Next

@@ -211,7 +211,7 @@ Partial Public Class ADObjectInfoBase
         For i As Integer = 1 To UBound(m_Columns) Step 2
             strAttributes.Add(m_Columns(i))
         Next
-        If m_blnPermissions Then strAttributes.AddRange({"cn", "nTSecurityDescriptor"})
+        If m_blnPermissions Then strAttributes.Add("nTSecurityDescriptor")
         Try
             If OpenConnection(objConn, strDBName) AndAlso OpenRecordSet(objRS, "SELECT * FROM [" & TableName & "] WHERE 1=2", objConn, CursorType.adOpenForwardOnly, LockType.adLockOptimistic, AdoUseLocation.adUseServer) _
                 AndAlso OpenDirectoryEntryObject(strLDAPPath, ConnectAsUser, ConnectAsPassword, AuthenticationTypes.Secure, objRoot) _

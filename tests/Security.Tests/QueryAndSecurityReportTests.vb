@@ -121,13 +121,16 @@ Public Class QueryAndSecurityReportTests
             salesTeam = New System.Security.Principal.SecurityIdentifier(CType(group.Properties("objectSid").Value, Byte()), 0).Value
         End Using
 
-        Dim reports = RunTask("Permissions", 4, {"UserPermissions", "User", "User Permissions"}, {"GroupPermissions", "Group", "Group Permissions"})
+        Dim reports = RunTask("Permissions", 4, {"UserPermissions", "User", "User Permissions"}, {"GroupPermissions", "Group", "Group Permissions"},
+                              {"OUPermissions", "OrganizationalUnit", "OU Permissions"})
 
         Assert.Equal({"Object Name", "Fully qualified domain name of object", "Owner", "Name", "Type", "Permissions", "Inherited", "Apply To"}, reports("User Permissions")(0))
         ' The delegation on OU=Sales is inherited by the users below it, and by no other.
         Dim delegated = reports("User Permissions").Where(Function(r) r(3).Contains(salesTeam) AndAlso r(4) = "Allow" AndAlso r(6) = "True").Select(Function(r) r(0))
         Assert.Equal({"Bob White", "John Doe"}, delegated.Distinct().OrderBy(Function(n) n))
         Assert.Contains(reports("Group Permissions"), Function(r) r(0) = "Sales Team" AndAlso r(1) = Dc.Realm & "/Sales/Sales Team")
+        ' an OU has no cn: its rows carry its name
+        Assert.Contains(reports("OU Permissions"), Function(r) r(0) = "Sales" AndAlso r(1) = Dc.Realm & "/Sales")
     End Sub
 
 End Class
