@@ -8,7 +8,8 @@ Imports ARKADCollectionCOM.Support
 ''' source (AzureActiveDirectory, Exchange, GeneralEvents for the other workloads) with the
 ''' [CreationTime], [UserId], [Operation], [RecordType] and [AuditData] of each event. The events
 ''' come through AzureReportCollection's Search-UnifiedAuditLog collection, signed in as the user
-''' with the password stored for that profile; the period's events replace those already there.
+''' with the password stored for that profile; the period's events replace those already there,
+''' unless none could be collected.
 ''' </summary>
 Public Class AuditDataCollector
 
@@ -36,6 +37,8 @@ Public Class AuditDataCollector
             If Common.TableExists(strDBPath, COLLECTED_TABLE) Then objCollection.DeleteTable(COLLECTED_TABLE)
 
             objCollection.CollectAuditLog(New List(Of String), New List(Of String), dtFromDate, dtToDate)
+            ' Nothing collected (a refused sign-in makes no table): the stored events stay.
+            If Not Common.TableExists(strDBPath, COLLECTED_TABLE) Then Exit Sub
             objCollection.GetResultedTable(COLLECTED_TABLE, dtEvents)
             objCollection.DeleteTable(COLLECTED_TABLE)
 

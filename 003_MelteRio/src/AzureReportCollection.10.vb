@@ -434,7 +434,7 @@ Partial Public Class AzureReportCollection
 
         GetDataBaseLocation(dbLocation)
         If ARKADCollectionCOM.Support.Common.CheckDBName(dbLocation) Then
-            ' Zap runs only when the table already exists. AuditLog runs in every branch.
+            ' DeleteTableRows runs only when the table already exists. AuditLog runs in every branch.
             If ARKADCollectionCOM.Support.Common.TableExists(dbLocation, gstrTableName) Then
                 DirectoryHelpers.DeleteTableRows(gstrTableName, dbLocation)
                 AuditLog(ResultedTable)

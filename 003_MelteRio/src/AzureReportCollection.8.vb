@@ -279,13 +279,13 @@ Partial Public Class AzureReportCollection
                             Next pObj
                         End If
                         ' When the collection is empty, this still runs. The parent table is
-                        ' passed to Zap, and an empty table is then inserted.
+                        ' passed to DeleteTableRows, and an empty table is then inserted.
                         If mblnCancelReport Then
                             isSuccess = False
                             Return isSuccess
                         End If
-                        ' Azurecon is used by Zap only after GetDataBaseLocation has been called
-                        ' with it. The parent table is passed to Zap before the insert.
+                        ' Azurecon is used by DeleteTableRows only after GetDataBaseLocation has been called
+                        ' with it. The parent table is passed to DeleteTableRows before the insert.
                         Call GetDataBaseLocation(Azurecon)
                         DirectoryHelpers.DeleteTableRows(SelectedReportParentTableName, Azurecon, "")
                         InsertintoTables(SelectedReportParentTableName, dtTenantTable)

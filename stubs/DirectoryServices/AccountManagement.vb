@@ -147,11 +147,14 @@ Namespace System.DirectoryServices.AccountManagement
             Return Text(attribute)
         End Function
 
-        ''' <summary>A string term; "*" stays a wildcard, the other filter characters are escaped.</summary>
+        ''' <summary>
+        ''' A string term; "*" stays a wildcard, the other filter characters are escaped. Nothing
+        ''' finds the principals without the attribute.
+        ''' </summary>
         Friend Sub SetText(propertyName As String, attribute As String, value As String)
             mSet(propertyName) = value
             If value Is Nothing Then
-                Terms.Remove(propertyName)
+                Terms(propertyName) = "(!(" & attribute & "=*))"
                 Return
             End If
             Dim escaped As String = value.Replace("\", "\5c").Replace("(", "\28").Replace(")", "\29").Replace(ChrW(0), "\00")

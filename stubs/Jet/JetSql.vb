@@ -3,7 +3,8 @@
 '   [name ] (trailing blanks in a bracketed name, which Jet ignores) -> [name]
 '   #date# literals -> 'yyyy-MM-dd HH:mm:ss' (the text form Mono.Data.Sqlite stores dates in)
 '   FORMAT(x, 'yyyymmdd') -> strftime('%Y%m%d', x)
-'   CREATE TABLE column types Memo -> TEXT, Long and Integer -> INT (Jet's 32-bit integer)
+'   CREATE TABLE column types Memo -> TEXT, Long and Integer -> INT (Jet's 32-bit integer); text
+'   columns COLLATE NOCASE (Jet compares text without regard to case)
 '   SELECT ... INTO [t] [IN 'file'] FROM ... -> see JetDatabase.ExecuteNonQuery
 ' Everything else (bracketed names, Text(n), LongText, Date, DateTime, ? parameters, count(*)
 ' aliases, derived tables, LIKE with %, CREATE INDEX, DROP TABLE) SQLite takes as it is.
@@ -234,8 +235,12 @@ Namespace Jet
             Return sb.ToString()
         End Function
 
-        ''' <summary>In CREATE TABLE, the type after each column name: Memo -> TEXT, Long/Integer -> INT.</summary>
+        ''' <summary>
+        ''' In CREATE TABLE, the type after each column name: Memo -> TEXT, Long/Integer -> INT; a text
+        ''' column compares without regard to case, as Jet does (COLLATE NOCASE).
+        ''' </summary>
         Private Shared Sub RewriteColumnTypes(tokens As List(Of Token))
+            Dim textColumnEnds As New List(Of Integer)
             Dim first = NextSignificant(tokens, 0)
             If first < 0 OrElse Not tokens(first).IsWord("CREATE") Then Exit Sub
             Dim second = NextSignificant(tokens, first + 1)
@@ -254,7 +259,14 @@ Namespace Jet
                         Case "MEMO" : tokens(type) = New Token(TokenKind.Word, "TEXT")
                         Case "LONG", "INTEGER" : tokens(type) = New Token(TokenKind.Word, "INT")
                     End Select
+                    If {"TEXT", "LONGTEXT", "CHAR", "VARCHAR"}.Contains(tokens(type).Text.ToUpperInvariant()) Then
+                        Dim size = NextSignificant(tokens, type + 1)
+                        textColumnEnds.Add(If(size >= 0 AndAlso tokens(size).Text = "(", tokens.FindIndex(size, Function(x) x.Text = ")"), type))
+                    End If
                 End If
+            Next
+            For i = textColumnEnds.Count - 1 To 0 Step -1
+                tokens.Insert(textColumnEnds(i) + 1, New Token(TokenKind.Word, " COLLATE NOCASE"))
             Next
         End Sub
     End Class

@@ -112,7 +112,7 @@ Public Class AuditTaskRunnerTests
         Dim rows As IEnumerable(Of String())
         Select Case Path.GetExtension(file)
             Case ".CSV"
-                rows = ReportServicesTests.CsvRows(file)
+                rows = ScheduleTestBase.CsvRows(file)
             Case ".HTML"
                 Using reader As XmlReader = XmlReader.Create(file, New XmlReaderSettings With {.DtdProcessing = DtdProcessing.Ignore})
                     rows = XDocument.Load(reader).Descendants("tr").Select(Function(tr) tr.Elements().Select(Function(c) c.Value).ToArray()).ToList()

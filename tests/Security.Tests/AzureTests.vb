@@ -199,6 +199,10 @@ Public Class AzureTests
         ' Run twice: the days it collects again are not stored twice.
         AuditTaskRunnerTests.RunWorker("ARKAD_TrafficLogs_Schedule_Daily")
         AuditTaskRunnerTests.RunWorker("ARKAD_TrafficLogs_Schedule_Daily")
+        ' A refused sign-in collects nothing: the stored events stay.
+        Assert.True(ProfileManagerBase.AddProfile((Admin), "wrong"))
+        AuditTaskRunnerTests.RunWorker("ARKAD_TrafficLogs_Schedule_Daily")
+        Assert.True(ProfileManagerBase.AddProfile((Admin), (AdminPassword)))
 
         ' An audit export task of the last 7 days on that tenant reports the events collected.
         Const Task As String = "Tenant audit"
@@ -214,7 +218,7 @@ Public Class AzureTests
             New XElement("ReportUserType", "Selected"), New XElement("TenantName", Tenant), New XElement("UserName", Admin))).Save(Path.Combine(taskFolder, Task & ".xml"))
         AuditTaskRunnerTests.RunWorker(Task)
 
-        Dim rows As List(Of String()) = ReportServicesTests.CsvRows(report)
+        Dim rows As List(Of String()) = ScheduleTestBase.CsvRows(report)
         Dim columns As String() = rows.First(Function(r) r.Contains("Operation"))
         Dim events = rows.Skip(rows.IndexOf(columns) + 1).Select(Function(r) r(Array.IndexOf(columns, "Operation")) & " " & r(Array.IndexOf(columns, "UserId"))).ToList()
         ' Each event of the period once; the sign-in of 20 days ago is outside it.

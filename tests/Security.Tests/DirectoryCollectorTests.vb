@@ -56,6 +56,11 @@ Public Class DirectoryCollectorTests
 
         Assert.Empty(SearchUsers(status, done, {"[Object Name]", "=", "Nobody"}))
         Assert.True(done)
+        ' "is null": the enabled users without a telephone number
+        Dim withoutPhone As List(Of String) = SearchUsers(status, done, {"[Telephone Number]", "is null", ""}, {"[Enabled]", "=", "True"})
+        Assert.Contains("Administrator", withoutPhone)
+        Assert.DoesNotContain("Alice Smith", withoutPhone)
+        Assert.DoesNotContain("John Doe", withoutPhone)
     End Sub
 
     <Fact>

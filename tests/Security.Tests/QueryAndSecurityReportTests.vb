@@ -33,7 +33,7 @@ Public Class QueryAndSecurityReportTests
         Application.Run(New ScheduleReportForm())
 
         ' The product, report name, source and date lines come before the column row.
-        Return reports.Where(Function(r) File.Exists(Path.Combine(exportFolder, task, r(2) & ".CSV"))).ToDictionary(Function(r) r(2), Function(r) ReportServicesTests.CsvRows(Path.Combine(exportFolder, task, r(2) & ".CSV")).Skip(4).ToList())
+        Return reports.Where(Function(r) File.Exists(Path.Combine(exportFolder, task, r(2) & ".CSV"))).ToDictionary(Function(r) r(2), Function(r) ScheduleTestBase.CsvRows(Path.Combine(exportFolder, task, r(2) & ".CSV")).Skip(4).ToList())
     End Function
 
     <Fact>

@@ -47,6 +47,17 @@ Public MustInherit Class ScheduleTestBase
         End Using
     End Sub
 
+    ''' <summary>The fields of each line of an exported CSV report.</summary>
+    Friend Shared Function CsvRows(file As String) As List(Of String())
+        Dim rows As New List(Of String())
+        Using p As New FileIO.TextFieldParser(file) With {.Delimiters = {","}, .HasFieldsEnclosedInQuotes = True}
+            While Not p.EndOfData
+                rows.Add(p.ReadFields())
+            End While
+        End Using
+        Return rows
+    End Function
+
     ''' <summary>A local SMTP server that accepts every message and keeps its text.</summary>
     Friend NotInheritable Class SmtpSink
         Implements IDisposable

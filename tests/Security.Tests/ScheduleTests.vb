@@ -33,6 +33,22 @@ Partial Public Class ScheduleTests
     End Sub
 
     <Fact>
+    Public Sub FormEndsATaskWithoutADomainController()
+        CreateSettingsDatabase()
+        Insert("tblScheduleMain", "Computers", 0)
+        Insert("tblScheduledReports", "Computers", "ComputerAccountReport1", "ComputerAccount", "General", 0)
+        ScheduleGlobals.gstrCurrentTaskName = "Computers"
+        Dim thrown As Exception = Nothing
+        Dim handler As Threading.ThreadExceptionEventHandler = Sub(sender, e) thrown = e.Exception
+        AddHandler Application.ThreadException, handler
+        Application.Run(New ScheduleReportForm())
+        RemoveHandler Application.ThreadException, handler
+
+        Assert.Null(thrown)
+        Assert.Equal({"DC name Empty.", "Schedule End: Computers"}, File.ReadAllLines(logFile).Where(Function(l) l.Contains(vbTab)).Select(Function(l) l.Substring(l.IndexOf(vbTab) + 1)).ToArray())
+    End Sub
+
+    <Fact>
     Public Sub FormRunsAnActiveDirectoryTaskIntoExportsAndMail()
         Dim host As String = Dc.HostName & "." & Dc.Realm
         Assert.True(ProfileManagerBase.AddProfile((Dc.User), (Dc.Password)))
@@ -42,7 +58,8 @@ Partial Public Class ScheduleTests
             Insert("tblScheduledReports", "Computers", "ComputerAccountReport1", "ComputerAccount", "General", 0)
             Insert("tblScheduledReports", "Computers", "ComputerAccountReport3", "ComputerAccount", "Operating System", 0)
             Insert("tblScheduledHosts", "Computers", Dc.Realm, host, Dc.User)
-            Insert("tblExportSettings", "Computers", 1, exportFolder, "CSV", "", "No", 1, "HTML", "admin@corp.test", "arkad@corp.test", "Computers", "Scheduled report.", "127.0.0.1:" & sink.Port, 1)
+            ' no printer and no time-stamp choice: both take their defaults
+            Insert("tblExportSettings", "Computers", 1, exportFolder, "CSV", DBNull.Value, DBNull.Value, 1, "HTML", "admin@corp.test", "arkad@corp.test", "Computers", "Scheduled report.", "127.0.0.1:" & sink.Port, 1)
 
             ScheduleGlobals.gstrCurrentTaskName = "Computers"
             Application.Run(New ScheduleReportForm())

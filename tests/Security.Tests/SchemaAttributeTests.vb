@@ -126,7 +126,7 @@ Public Class SchemaAttributeTests
         Dim enumDb As String = Path.Combine(dir, "ARKADEnum.ark")
         Assert.True(DirectoryHelpers.CreateMDB(enumDb))
         Assert.True(DirectoryHelpers.ExecuteSQLCommand(enumDb, "Create table [tblADEnum] ([HostName] Text(255), [DistinguishedName] Memo, [Name] Text(255), [ADsPath] Memo, [ClassName] Text(255), [Enumerator ID] Long)", False))
-        DirectoryHelpers.EnumerateDirectoryStructure("", Dc.Host, Dc.Realm, Dc.User, Dc.Password, "user", "(&(objectClass=user)(|(sAMAccountName=jdoe)(sAMAccountName=asmith)(sAMAccountName=bwhite)))", SearchScope.Subtree, enumDb, "DynamicUsers")
+        DirectoryHelpers.EnumerateDirectoryStructure("", Dc.Host, Dc.Realm, Dc.User, Dc.Password, "User", "(&(objectClass=user)(|(sAMAccountName=jdoe)(sAMAccountName=asmith)(sAMAccountName=bwhite)))", SearchScope.Subtree, enumDb, "DynamicUsers")
 
         Dim collector As New DynamicPropertyValueCollector(chosen)
         collector.DCName = Dc.Host

@@ -67,7 +67,7 @@ Public Class WizardTests
     <Fact>
     Public Sub ScheduleTasksCleanupEmptiesTheTaskTables()
         Finish(Sub(w) w.chkScheduleTasks.Checked = True)
-        Dim rows As Integer = ActiveDirectory.DirectoryHelpers.GetRecordCount(settingsDB, "[tblScheduleMain]")
+        Dim rows As Integer = ActiveDirectory.DirectoryHelpers.GetRecordCount("[tblScheduleMain]", settingsDB)
         Assert.Equal(0, rows)
         Assert.True(File.Exists(settingsDB))
     End Sub

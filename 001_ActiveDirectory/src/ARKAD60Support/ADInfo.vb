@@ -103,20 +103,18 @@ Namespace ARKAD60Support
                     Throw New COMException("The specified domain either does not exist or could not be contacted. (" & strDomainName & ")", &H8007054B)
                 End If
 
-                Dim conn As Object = Nothing
-                If Not Global.ActiveDirectory.DirectoryHelpers.OpenConnection(conn, strReportDBName) Then
-                    Throw New IOException("The report database cannot be opened: " & strReportDBName)
-                End If
-                Try
-                    Dim domain As String = Global.ActiveDirectory.DirectoryHelpers.Quotes(strDomainName)
-                    conn.Execute("DELETE FROM [tblDCList] WHERE [Domain Name] = " & domain)
+                Using cn As New OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & strReportDBName)
+                    cn.Open()
+                    Dim cmdDelete As New OleDb.OleDbCommand("DELETE FROM [tblDCList] WHERE [Domain Name] = ?", cn)
+                    cmdDelete.Parameters.AddWithValue("?", strDomainName)
+                    cmdDelete.ExecuteNonQuery()
                     For Each host As String In controllers
-                        conn.Execute("INSERT INTO [tblDCList] ([Domain Name], [DC Name], [DC Type]) VALUES (" &
-                                     domain & ", " & Global.ActiveDirectory.DirectoryHelpers.Quotes(host) & ", 'DC')")
+                        Dim cmdInsert As New OleDb.OleDbCommand("INSERT INTO [tblDCList] ([Domain Name], [DC Name], [DC Type]) VALUES (?, ?, 'DC')", cn)
+                        cmdInsert.Parameters.AddWithValue("?", strDomainName)
+                        cmdInsert.Parameters.AddWithValue("?", host)
+                        cmdInsert.ExecuteNonQuery()
                     Next
-                Finally
-                    Global.ActiveDirectory.DirectoryHelpers.CloseConnection(conn)
-                End Try
+                End Using
             Catch ex As Exception
                 Log("EnumAllDomainControllersInDomain", strDomainName & ": " & ex.Message)
                 If Not String.IsNullOrEmpty(strReportID) Then

@@ -23,23 +23,18 @@ Friend Class RptFilterCriteria
     ''' </summary>
     Public Function GetFilterCriteria(ByVal strFilterCriteriaName As String, ByVal DesiredFormat As ActiveDirectoryConstants.FilterOutputFormat,
                                       ByVal iFilterConditionProcessingFlags As Short, ByRef varReportCriteria As Object) As Boolean
-        Dim dbConnection As Object = Nothing
-        Dim rsCriteria As Object = Nothing
+        Dim dtCriteria As New DataTable
         Dim conditions As New List(Of String())
         Try
-            If DirectoryHelpers.OpenConnection(dbConnection, m_strSettingsDBPath) AndAlso
-               DirectoryHelpers.OpenRecordSet(rsCriteria, "SELECT [Field Name], [Operator], [Field Value] FROM [tblReportFilterCriteria] WHERE [Filter Criteria Name] = " & DirectoryHelpers.Quotes(strFilterCriteriaName),
-                                              dbConnection, ActiveDirectoryConstants.CursorType.adOpenForwardOnly, ActiveDirectoryConstants.LockType.adLockReadOnly, ActiveDirectoryConstants.AdoUseLocation.adUseServer) Then
-                Do While Not rsCriteria.EOF
-                    conditions.Add(New String() {CStr(rsCriteria("Field Name").Value), CStr(rsCriteria("Operator").Value), CStr(rsCriteria("Field Value").Value)})
-                    rsCriteria.MoveNext()
-                Loop
-            End If
+            Using da As New OleDb.OleDbDataAdapter("SELECT [Field Name], [Operator], [Field Value] FROM [tblReportFilterCriteria] WHERE [Filter Criteria Name] = ?", "Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & m_strSettingsDBPath)
+                da.SelectCommand.Parameters.AddWithValue("?", strFilterCriteriaName)
+                da.Fill(dtCriteria)
+            End Using
+            For Each row As DataRow In dtCriteria.Rows
+                conditions.Add(New String() {CStr(row("Field Name")), CStr(row("Operator")), CStr(row("Field Value"))})
+            Next
         Catch ex As Exception
             DirectoryHelpers.WriteToLog(Err.Number, ex.Message, MODULE_NAME, "GetFilterCriteria")
-        Finally
-            DirectoryHelpers.CloseRecordset(rsCriteria, True)
-            DirectoryHelpers.CloseConnection(dbConnection)
         End Try
         If conditions.Count = 0 Then Return False
 

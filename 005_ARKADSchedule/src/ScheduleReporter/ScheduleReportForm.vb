@@ -143,6 +143,7 @@ Partial Friend Class ScheduleReportForm
                 WriteToLog(0, "User name Empty.", "SCHEDULE", "Main", "")
                 WriteToLog(0, "Schedule End: " & gstrCurrentTaskName, "SCHEDULE", "Main", "")
                 Me.Close()
+                Exit Sub
             End If
         Else
             GetTasksHostsInfo(gstrCurrentTaskName, objTaskInfo)
@@ -152,6 +153,7 @@ Partial Friend Class ScheduleReportForm
                 WriteToLog(0, "DC name Empty.", "SCHEDULE", "Main", "")
                 WriteToLog(0, "Schedule End: " & gstrCurrentTaskName, "SCHEDULE", "Main", "")
                 Me.Close()
+                Exit Sub
             Else
                 lblDomainName.Text = objTaskInfo.DomainName
                 lblDCName.Text = objTaskInfo.DomainControllerName
@@ -1432,11 +1434,11 @@ CleanUp:
                             Else
                                 .ExportReports = True
                             End If
-                            .ExportPath = ValueOrDefault(CStr(rs("Export Path").Value), "")
-                            .ExportFormat = ValueOrDefault(CStr(rs("Export Format").Value), "")
-                            .PrinterName = ValueOrDefault(CStr(rs("Printer").Value), String.Empty)
+                            .ExportPath = ValueOrDefault(rs("Export Path").Value, "")
+                            .ExportFormat = ValueOrDefault(rs("Export Format").Value, "")
+                            .PrinterName = ValueOrDefault(rs("Printer").Value, String.Empty)
                             ' Only the exact value "Yes" turns on the timestamp folder.
-                            If CStr(rs("Create time stamp folder").Value) = "Yes" Then
+                            If ValueOrDefault(rs("Create time stamp folder").Value, "") = "Yes" Then
                                 .ExportToTimeStampFolder = True
                             Else
                                 .ExportToTimeStampFolder = False
