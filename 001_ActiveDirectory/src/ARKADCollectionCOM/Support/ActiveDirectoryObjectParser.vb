@@ -91,7 +91,7 @@ Namespace ARKADCollectionCOM.Support
 							' is logged. A non-byte value leaves Guid.Empty.
 							objGuid = New Guid(btBinary)
 						End If
-						Dim strDNWithBinary As String = "B:32:" & objGuid.ToString() & ":" & objDNWithBinary.DNString
+						Dim strDNWithBinary As String = "B:32:" & objGuid.ToString("N") & ":" & objDNWithBinary.DNString
 						Return strDNWithBinary
 					Case Else
 						Return CStr(ActiveDirectoryResultObject)
