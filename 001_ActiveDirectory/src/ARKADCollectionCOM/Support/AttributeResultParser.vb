@@ -22,7 +22,7 @@ Public MustInherit Class AttributeResultParser
     Public Function Parse(ByVal UnParsedAttributeResults As Dictionary(Of String, Object), ByVal IsCommonNameToBeReturnedAsKey As Boolean) As Dictionary(Of String, Object)
         Dim colParsedAttributeResults As Dictionary(Of String, Object) = Nothing
         Try
-            If _IndexedAttributeInfo Is Nothing AndAlso _IndexedAttributeInfo.Count < 1 Then
+            If _IndexedAttributeInfo Is Nothing OrElse _IndexedAttributeInfo.Count < 1 Then
                 Throw New ArgumentNullException("_IndexedAttributeInfo Should not be null")
             End If
             If UnParsedAttributeResults IsNot Nothing Then
