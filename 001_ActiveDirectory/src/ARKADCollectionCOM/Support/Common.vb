@@ -319,6 +319,12 @@ Public Class Common
     Public Shared mstrAppdataConfigurationFilePath As String = String.Empty
 
     ''' <summary>
+    ''' True while CurrentPathofAppData is logging an empty path, so the logging does not re-enter it
+    ''' </summary>
+    ''' <remarks></remarks>
+    <ThreadStatic()> Private Shared mblnLoggingEmptyAppDataPath As Boolean
+
+    ''' <summary>
     ''' Contains Attributes Name and Remarks for Account search filter attributes
     ''' </summary>
     ''' <remarks></remarks>
@@ -429,7 +435,7 @@ Public Class Common
     'Function to write to log
     Public Shared Sub WriteToLog(ByVal strModuleName As String, ByVal strFunctionName As String, ByVal strErrorMessage As String, Optional ByVal ErrorNumber As Long = 0, Optional ByVal ErrLogFileName As String = "")
 
-        Dim objDefinedSW As IO.StreamWriter
+        Dim objDefinedSW As IO.StreamWriter = Nothing
         ' With no explicit file, the log goes to ARKADErrorLog.Log in the CurrentPath data folder.
         If (String.IsNullOrEmpty(ErrLogFileName)) Then
             ErrLogFileName = CurrentPath(Common.ERROR_LOG_FILE_NAME)
@@ -459,14 +465,17 @@ Public Class Common
 
             End If
 
-            ' Flush and Close run only on success. If a write throws, the writer is not closed
-            ' here.
+            ' Flush and Close run only on success. If a write throws, the Finally block closes
+            ' the writer.
             objDefinedSW.Flush()
             objDefinedSW.Close()
 
         Catch Ex As Exception
 
         Finally
+            If objDefinedSW IsNot Nothing Then
+                objDefinedSW.Dispose()
+            End If
         End Try
     End Sub
     ''' <summary>
@@ -765,7 +774,14 @@ Public Class Common
 
         'if string emtpy than something  terrible went wrong 
         If String.IsNullOrEmpty(strLogPath) Then
-            WriteToLog(c_strModuleName, "CurrentPath", "Installer state file returning empty path")
+            If Not mblnLoggingEmptyAppDataPath Then
+                mblnLoggingEmptyAppDataPath = True
+                Try
+                    WriteToLog(c_strModuleName, "CurrentPath", "Installer state file returning empty path")
+                Finally
+                    mblnLoggingEmptyAppDataPath = False
+                End Try
+            End If
             Return ""
 
         Else
