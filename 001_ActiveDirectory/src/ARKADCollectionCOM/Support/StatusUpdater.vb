@@ -12,6 +12,7 @@ Namespace ARKADCollectionCOM.Support
 		Private objStatusUpdaterInfo As StatusUpdaterInfo
 		Private WithEvents objfrmStatusUpdater As StatusUpdaterForm = New StatusUpdaterForm()
 		Private intTotalItemCount As Integer
+		Private blnCancelEnabled As Boolean?
 		Public Event OnCancelClicked()
 		Public Event OnWorkCompleted()
 #End Region
@@ -26,9 +27,12 @@ Namespace ARKADCollectionCOM.Support
 		Public Sub ShowDialog()
 			' A new form is created on every call. WithEvents re-attaches the cancel handler to
 			' it. StatusUpdaterInfo must already be set, because its mode is read here.
+			If Not objfrmStatusUpdater Is Nothing Then objfrmStatusUpdater.Dispose()
 			objfrmStatusUpdater = New StatusUpdaterForm()
 			'init the task
 			objfrmStatusUpdater.StatusUpdaterInfo = objStatusUpdaterInfo
+			If intTotalItemCount > 0 Then objfrmStatusUpdater.CollectionTotalCount(intTotalItemCount)
+			If blnCancelEnabled.HasValue Then objfrmStatusUpdater.SetCancelEnabled(blnCancelEnabled.Value)
 			'show the dialog
 			If Me.StatusUpdaterInfo.ISSynchronousMode = True Then
 				objfrmStatusUpdater.Show()
@@ -56,6 +60,7 @@ Namespace ARKADCollectionCOM.Support
 			End Set
 		End Property
 		Public Sub EnableCancelButton(ByVal blnEnable As Boolean)
+			blnCancelEnabled = blnEnable
 			objfrmStatusUpdater.SetCancelEnabled(blnEnable)
 		End Sub
 	End Class
