@@ -133,8 +133,8 @@ Namespace ARKADCollectionCOM.Support
 
                     With table.Columns
                         .AddRange(New DataColumn() { _
-                            New DataColumn(names(0), System.Type.GetType(keyType.ToString)), _
-                            New DataColumn(names(1), System.Type.GetType(valueType.ToString))})
+                            New DataColumn(names(0), keyType), _
+                            New DataColumn(names(1), valueType)})
                     End With
 
                     If isList Then
