@@ -80,6 +80,7 @@ Partial Module DirectoryHelpers
                             ' With no class name, the file name is built straight from the report
                             ' ID. For example, "dc1" and "R5" give "dc1-arkadBR-R5.ark".
                             strData = strHostName & "-" & strGUI_App_name & "-" & strReportID & ".ark"
+                            GetReportDatabaseName = True
                         Else
                             WriteToLog(-1, "Builtin security report name is empty", "ADManager-mGlob-DataCom", "GetReportDatabaseName")
                         End If
@@ -140,6 +141,7 @@ Partial Module DirectoryHelpers
                         ' Same pattern as the built-in report. For example, "dc1" and "R5" give
                         ' "dc1-arkadpr-R5.ark".
                         strData = strHostName & "-" & strGUI_App_name & "-" & strReportID & ".ark"
+                        GetReportDatabaseName = True
                     Else
                         WriteToLog(-1, "permissions report name is empty", "ADManager-mGlob-DataCom", "GetReportDatabaseName")
                     End If
