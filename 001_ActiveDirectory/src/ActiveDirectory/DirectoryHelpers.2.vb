@@ -383,7 +383,9 @@ respond:
         ' The lookup runs only when the domain DNS name resolved. Otherwise dtDateTimeValue is
         ' left as the caller passed it.
         If Not String.IsNullOrEmpty(strDomainDnsName) Then
+            Err.Clear()
             Call GetAccurateLastLogonValue(NonReplicatAttributeName, DirectoryFilterString, strUserName, strPassword, strDomainDnsName, dtDateTimeValue)
+            GetDateTimeValueOfNonReplicateProperty = (Err.Number = 0)
         End If
     End Function
 End Module
