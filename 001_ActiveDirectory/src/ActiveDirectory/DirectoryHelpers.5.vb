@@ -156,7 +156,7 @@ EndRoutine:
         Exit Function
 ErrorHandler:
         iLastError = Err.Number
-        strErrorMsg = GetErrorMessage(iLastError, strErrorMsg)
+        strErrorMsg = GetErrorMessage(iLastError, strReportID)
 
         '~~> PASS BACK ERROR INFORMATION
         ReDim varErrorInfo(1)
@@ -604,9 +604,9 @@ ErrorHandler:
                 UserName = UserName.Substring(0, userSize)
             End If
 
-            ' True is returned whenever no exception is thrown. The lookup result decides only
-            ' whether the names are trimmed; otherwise they stay space-filled buffers.
-            MyLookupAccountSid = True
+            ' True is returned only when the second lookup succeeds and the names are trimmed;
+            ' otherwise False is returned and the names are not to be used.
+            MyLookupAccountSid = CBool(result)
             Exit Function
         Catch e As Exception
             MyLookupAccountSid = False
