@@ -173,6 +173,7 @@ Partial Module DirectoryHelpers
                             If swResults IsNot Nothing Then
 
 
+                                On Error Resume Next
                                 For Each srchRes As SearchResult In swResults
                                     ' A Nothing result ends the whole loop, not just this entry.
                                     If srchRes Is Nothing Then
@@ -225,6 +226,8 @@ Partial Module DirectoryHelpers
                                     End If
 
                                 Next
+                                On Error GoTo ErrHnd
+                                swResults.Dispose()
 
 
                             End If
@@ -313,6 +316,12 @@ Resume Next
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "ADManager-mGlob-DataCom", "GetCustomQueryDetailsFromDB")
+            If objRS IsNot Nothing Then
+                CloseRecordset(objRS, True)
+            End If
+            If objConnection IsNot Nothing Then
+                CloseConnection(objConnection)
+            End If
         End Try
     End Sub
 
@@ -541,6 +550,9 @@ Resume Next
             OpenDirectoryEntryObject(strADsPath, strUserName, strPassWord, AuthenticationTypes.Secure, objDirectoryEntry)
 
             strSchemaNamingContext = GetSchemaNamingContext(CType(objDirectoryEntry, DirectoryEntry))
+            If objDirectoryEntry IsNot Nothing Then
+                objDirectoryEntry.Dispose()
+            End If
             Return True
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "Getting SchemaNamingContext using " & objDirectoryEntry.Path & "UserName=" & strUserName, "GetSchemaNamingContext")
@@ -586,7 +598,9 @@ Resume Next
         Dim objDirectoryEntry As DirectoryEntry = Nothing
         Dim strADsPath As String = "LDAP://" & strDCName & "/rootDSE"
         If OpenDirectoryEntryObject(strADsPath, strUserName, strPassWord, AuthenticationTypes.Secure, objDirectoryEntry) Then
-            Return GetConfigurationNamingContext(objDirectoryEntry)
+            Dim strContext As String = GetConfigurationNamingContext(objDirectoryEntry)
+            objDirectoryEntry.Dispose()
+            Return strContext
         End If
 
         Return String.Empty
