@@ -125,7 +125,7 @@ Partial Module DirectoryHelpers
 
         Catch ex As Exception
         End Try
-        Return False
+        Return String.Empty
 
     End Function
 
@@ -421,7 +421,7 @@ Partial Module DirectoryHelpers
     Public Function ConstructCombinedFilter(ByVal CombinedFilter As String) As String
         Dim strSchemaFilter As String
         Try
-            CombinedFilter.Trim()
+            CombinedFilter = CombinedFilter.Trim()
             ' Empty pieces from leading, trailing or doubled "|" are dropped before mapping.
             Dim arrFilter As String() = CombinedFilter.Split("|")
 
