@@ -115,6 +115,8 @@ Public Sub StoreBuiltinReportItemParamValueInDB(ByVal strDBName As String, ByVal
         WriteToLog(Err.Number, ex.Message, "ADManager-mGlob-DataCom", "StoreBuiltinReportItemParamValueInDB")
     Finally
         'clean up
+        If rstReport IsNot Nothing Then CloseRecordset(rstReport, True)
+        If cnnReportDB IsNot Nothing Then CloseConnection(cnnReportDB)
         rstReport = Nothing
         cnnReportDB = Nothing
     End Try
@@ -158,6 +160,8 @@ Public Sub StoreBRItemDefaultFieldsInDB(ByVal strDBName As String, ByVal strRepo
         WriteToLog(Err.Number, ex.Message, "ADManager-mGlob-DataCom", "StoreBRItemDefaultFieldsInDB")
     Finally
         'clean up
+        If rstReportFields IsNot Nothing Then CloseRecordset(rstReportFields, True)
+        If cnnReportDB IsNot Nothing Then CloseConnection(cnnReportDB)
         rstReportFields = Nothing
         cnnReportDB = Nothing
     End Try
