@@ -368,7 +368,7 @@ ErrTrapMain:
 ExitRoutine:
         GetDNForGroupFromDB = GetDNForGroupFromDB
         If objAdoDB.state Then objAdoDB.Close()
-        If objAdoRS.state Then objAdoRS.Close()
+        If objAdoRS IsNot Nothing AndAlso objAdoRS.state Then objAdoRS.Close()
         objAdoDB = Nothing : objAdoRS = Nothing : objAdoCmd = Nothing
         Exit Function
     End Function
@@ -383,9 +383,9 @@ ExitRoutine:
         '(e.g. DC=x may occur as the topmost logical container under which all other OUs/CN falls)
 
         Dim iIndex As Integer
-        ' InStr is case-sensitive here and finds the first "DC" anywhere in the text, not only at
-        ' the start of a component. Everything from that point on is treated as the domain.
-        Dim iDomainStartIndex As Integer = InStr(varDistinguishedName, "DC")
+        ' InStr is case-sensitive here and finds the first ",DC=" component; the index points
+        ' just past its comma. Everything from that point on is treated as the domain.
+        Dim iDomainStartIndex As Integer = InStr(varDistinguishedName, ",DC=") + 1
         Dim iOUFirstAppearenceIndex As Integer = InStr(varDistinguishedName, ",")
 
         ' A DN with no comma makes the length -1, and Left raises an ArgumentException.
@@ -402,8 +402,8 @@ ExitRoutine:
         ' "DC", and splits it into containers. For "CN=John,OU=Sales,OU=East,DC=corp,DC=local",
         ' iOUFirstAppearenceIndex is 8 and iDomainStartIndex is 26, so Mid(dn, 9, 16) gives
         ' "OU=Sales,OU=East". If no container sits between the leaf and the first DC, the length
-        ' is -1 and Mid raises an ArgumentException.
-        Dim varOUArray() As String = Split(Mid(varDistinguishedName, iOUFirstAppearenceIndex + 1, iDomainStartIndex - iOUFirstAppearenceIndex - 2), ",")
+        ' is -1 and the list of containers is empty.
+        Dim varOUArray() As String = If(iDomainStartIndex - iOUFirstAppearenceIndex - 2 < 0, New String() {}, Split(Mid(varDistinguishedName, iOUFirstAppearenceIndex + 1, iDomainStartIndex - iOUFirstAppearenceIndex - 2), ","))
         ' Walks the containers from last to first so the path reads from the domain down. The
         ' example yields "corp.local/East/Sales". Mid(..., 4) drops the three-character "OU=" or
         ' "CN=" prefix, and the leaf itself never appears in the path.
@@ -451,7 +451,7 @@ ExitRoutine:
 ExitRoutine:
         LookupPrimaryGroupName = LookupPrimaryGroupName
         If objAdoDB.state Then objAdoDB.Close()
-        If objAdoRS.state Then objAdoRS.Close()
+        If objAdoRS IsNot Nothing AndAlso objAdoRS.state Then objAdoRS.Close()
         objAdoDB = Nothing : objAdoRS = Nothing
         Exit Function
     End Function
