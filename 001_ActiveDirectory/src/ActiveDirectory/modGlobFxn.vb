@@ -44,7 +44,7 @@ Namespace ActiveDirectory
                     Case LCase("ComputerAccount") : objClassOrReportIDName = CreateObject("ARKADManager60.ComputerAccount")
                     Case LCase("Site") : objClassOrReportIDName = CreateObject("ARKADManager60.Site")
                     Case LCase("User") : objClassOrReportIDName = CreateObject("ARKADManager60.User")
-                    Case LCase("Group"), LCase("Security")
+                    Case LCase("Group"), LCase("Security") : objClassOrReportIDName = Activator.CreateInstance(Type.GetType("ARKADManager60.Group, ARKADManager60"), False)
                     Case LCase("Contact") : objClassOrReportIDName = CreateObject("ARKADManager60.Contact")
                     Case LCase("GroupPolicyObject") : objClassOrReportIDName = CreateObject("ARKADManager60.GroupPolicyObject")
                     Case LCase("WMIFilter") : objClassOrReportIDName = CreateObject("ARKADManager60.WMIFilter")
