@@ -264,6 +264,7 @@ Partial Public Class AzureReportCollection
                 ' Rows are applied by their RowState. Only Added, Modified or Deleted rows
                 ' reach the database.
                 adminDetailsadapter.Update(dataTableValues)
+                InsertintoTables = True
                 conn.Close()
             End Using
 
@@ -405,6 +406,7 @@ Partial Public Class AzureReportCollection
             ' Jet 4.0 writes an Access-format file whatever the extension, here ".ark". The
             ' Jet provider is available only to 32-bit processes.
             objjrocatalog.Create("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & strPath)
+            objjrocatalog.ActiveConnection.Close()
             objjrocatalog = Nothing
 
         Catch ex As Exception

@@ -11,10 +11,13 @@ Namespace ADOX
         ''' <summary>An open ADODB.Connection whose database Tables lists.</summary>
         Public Property ActiveConnection As Object
 
-        ''' <summary>Makes a new, empty database file from a Jet connection string.</summary>
+        ''' <summary>Makes a new, empty database file from a Jet connection string; ActiveConnection is then open on it.</summary>
         Public Sub Create(ConnectString As String)
             Try
                 JetDatabase.Create(ConnectString)
+                Dim conn As New ADODB.Connection()
+                conn.Open(ConnectString)
+                ActiveConnection = conn
             Catch ex As Exception
                 Throw New COMException(ex.Message, ex)
             End Try
