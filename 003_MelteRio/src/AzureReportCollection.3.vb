@@ -78,6 +78,7 @@ Partial Public Class AzureReportCollection
                     ' command reuses this same runspace.
                     Dim initialSession As InitialSessionState = InitialSessionState.CreateDefault()
                     initialSession.ImportPSModule(New String() {"MSOnline"})
+                    runspace.Dispose()
                     runspace = RunspaceFactory.CreateRunspace(initialSession)
 
                     runspace.Open()
@@ -458,6 +459,7 @@ Partial Public Class AzureReportCollection
 
                     Dim initialSession As InitialSessionState = InitialSessionState.CreateDefault()
                     initialSession.ImportPSModule(New String() {"MSOnline"})
+                    runspace.Dispose()
                     runspace = RunspaceFactory.CreateRunspace(initialSession)
 
                     runspace.Open()
