@@ -110,6 +110,7 @@ Partial Public Class AzureReportCollection
                         iss.ImportPSModule(New String() {"MSOnline"})
 
 
+                        runspace.Dispose()
                         runspace = Runspaces.RunspaceFactory.CreateRunspace(iss)
 
 
