@@ -80,9 +80,10 @@ Partial Public Class AzureReportCollection
                     End If
                     Dim sessionState As InitialSessionState = InitialSessionState.CreateDefault()
                     sessionState.ImportPSModule(New String() {"MSOnline"})
-                    ' This replaces the runspace built from connectionInfo. The one actually
+                    ' This disposes and replaces the runspace built from connectionInfo. The one actually
                     ' opened is local, with the MSOnline module imported. Connect-MsolService then
                     ' signs in inside it using the same credential.
+                    runSpace.Dispose()
                     runSpace = RunspaceFactory.CreateRunspace(sessionState)
                     runSpace.Open()
                     If mblnCancelReport Then
