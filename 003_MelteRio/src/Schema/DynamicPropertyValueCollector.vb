@@ -246,6 +246,7 @@ Public Class DynamicPropertyValueCollector
 
 							Dim dirObj As DirectoryEntry
 							If OpenDirectoryEntryObject(eachParentADsPath, strUSerName, strPassword, AuthenticationTypes.Secure, dirObj) Then
+								Try
 								Dim attributesAndValuesFromProperty As Dictionary(Of String, Object) = Nothing
 								' The last argument is True only for foreignSecurityPrincipal
 								' objects.
@@ -263,13 +264,15 @@ Public Class DynamicPropertyValueCollector
 
 								'## Getting the contents of the property collection
 								If DirectoryServiceUtilities.GetPropertyResultsForDirectoryEntry(dirObj, propertiesToLoad, attributesAndValuesFromProperty, True) Then
-									dirObj.Dispose()
 									'## Populating the dataset from the attribute result contents
 									If attributesAndValuesFromProperty IsNot Nothing Then
 										Dim rsltDictionary As Dictionary(Of String, Object) = objAttributeParser.Parse(attributesAndValuesFromProperty, True)
 										FillDataSetWithAttributeDetails(tblds, rsltDictionary, eachParentFQDN, fqdString)
 									End If
 								End If
+								Finally
+									dirObj.Dispose()
+								End Try
 							End If
 							rssource.MoveNext()
 						Loop
@@ -330,13 +333,13 @@ Public Class DynamicPropertyValueCollector
 			If ADSchemaAttributeManager.GetDefaultNamingContext(strDCName, strUSerName, strPassword, strFileAbsousedPath, objRootDSE) Then
 				Dim ParentDomainFQDN As String
 
-				Using dsRoot
-					' If the naming-context entry cannot be opened, ParentDomainFQDN stays Nothing
-					' and the record is written without a name.
-					If OpenDirectoryEntryObject(strFileAbsousedPath, strUSerName, strPassword, AuthenticationTypes.Secure, dsRoot) Then
+				' If the naming-context entry cannot be opened, ParentDomainFQDN stays Nothing
+				' and the record is written without a name.
+				If OpenDirectoryEntryObject(strFileAbsousedPath, strUSerName, strPassword, AuthenticationTypes.Secure, dsRoot) Then
+					Using dsRoot
 						DirectoryServiceUtilities.GetPropertyResultsForDirectoryEntry(dsRoot, New String() {"name"}, ParentDomainFQDN, False)
-					End If
-				End Using
+					End Using
+				End If
 
 				' The enumeration table is cleared only after the naming context was found, so an
 				' earlier failure leaves it unchanged.
@@ -547,6 +550,7 @@ Public Class DynamicPropertyValueCollector
 			End If
 		Catch ex As Exception
 			WriteToLog(Err.Number, ex.Message, strModuleName, "StoreToDatabaseFromDataset")
+			Throw
 		Finally
 			CloseConnection(cn)
 			CloseRecordset(rs, True)
