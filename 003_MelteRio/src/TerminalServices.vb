@@ -93,6 +93,7 @@ Public Class TerminalServices
         ' A new status updater is created on each call. ShowDialog blocks until the callback
         ' closes the dialog.
         objStatusUpdater = New StatusUpdater()
+        boolCancel = False
         Dim objStatusUpdaterInfo As New StatusUpdaterInfo
 
         objStatusUpdaterInfo.DataCollectorObject = Me
@@ -221,7 +222,8 @@ Public Class TerminalServices
                                         ' expose IADsTSUserEx, such as when the Terminal Services
                                         ' ADSI extension is not registered. The row is still
                                         ' stored, with identity columns only.
-                                        objADObject = TryCast(searchResult.GetDirectoryEntry().NativeObject, TSUSEREXLib.IADsTSUserEx)
+                                        Dim objUserEntry As DirectoryEntry = searchResult.GetDirectoryEntry()
+                                        objADObject = TryCast(objUserEntry.NativeObject, TSUSEREXLib.IADsTSUserEx)
 
                                         'Store the Terminal User details into the database file
                                         StoreTerminalUserDetails(objADObject, _
@@ -232,6 +234,7 @@ Public Class TerminalServices
                                                                  strADsPath)
 
                                         objADObject = Nothing
+                                        objUserEntry.Dispose()
                                     Next
 
                                     ' The recordset and connection are closed before the
@@ -258,7 +261,7 @@ Public Class TerminalServices
                 'Check for NULL value
                 If Not objResult Is Nothing Then
                     'Error occured while opening the default naming context
-                    WriteToLog(Err.Number, "Error occured while retreiving DefaultNamingContext", strModuleName, "GetTerminalServicesReports")
+                    WriteToLog(objResult(0), "Error occured while retreiving DefaultNamingContext", strModuleName, "GetTerminalServicesReports")
                     ' objResult(0) and objResult(1) fill the error number and message slots.
                     SetErrorInfo(strDatabasePath, strHostName, strHostName, strUniqueID, "Error occured while retreiving DefaultNamingContext", objResult(0), objResult(1), strModuleName, "GetTerminalServicesReports")
                 End If
