@@ -293,8 +293,8 @@ Partial Public Class ComputerAccount
                             ElseIf strReportStatus = "Done" Then
                                 If r_reportItems <> 0 Then
                                     If Not blnPromptDataCollectionRequired Then
-                                        blnPromptDataCollectionRequired = True
                                         If r_blnIsInsightReportItemParameterized Then
+                                            blnPromptDataCollectionRequired = True
                                             If ReportType = ARKADCollectionCOM.Support.Common.ReportTypeEnum.ReportTypeObjectBasedBuiltinReport Then
                                                 intCollectionButton = DialogResult.Yes
                                             Else
@@ -304,6 +304,8 @@ Partial Public Class ComputerAccount
                                             intCollectionButton = DialogResult.No
                                         End If
                                     End If
+                                Else
+                                    intCollectionButton = DialogResult.Yes
                                 End If
 
                                 If intCollectionButton = DialogResult.Yes Then
