@@ -195,8 +195,9 @@ Public Class DynamicPropertyValueCollector
                 If Not FillDBWithDomainName() Then
                     'Error in filling temp database
                     WriteToLog(0, "Temporary database for domain is not filled with data", MssgClassName, "PrepareReport")
-                    ' The status row is not written on this path, but the Finally block still
+                    ' A failed status row is written on this path, and the Finally block still
                     ' runs and closes the dialog.
+                    SetReportCollectionStatus(strDomainname, strDbCntname, strReportID, strReportName, strAccessDBPath, "E")
                     Return 'exit from function
                 End If
             End If
@@ -228,6 +229,7 @@ Public Class DynamicPropertyValueCollector
                             Dim objDirectoryEntry As DirectoryEntry = Nothing
                             ' An object that cannot be opened is skipped and adds no rows.
                             If OpenDirectoryEntryObject(strADsPath, strUsername, strPassword, AuthenticationTypes.Secure, objDirectoryEntry) Then
+                              Using objDirectoryEntry
                                 ' 2. Get the fully qualified name and the attribute values
                                 Dim FQDN As String = DirectoryServiceUtilities.GetFQDN(strADsPath, strUsername, strPassword, String.Compare(strobjectClass, "foreignSecurityPrincipal", True) = 0)
                                 Dim dicPropertyValue As Generic.Dictionary(Of String, Object) = Nothing
@@ -251,6 +253,7 @@ Public Class DynamicPropertyValueCollector
                                         FillDataSetWithAttributeDetails(ds, DeriveAttributes, obname, FQDN)
                                     End If
                                 End If
+                              End Using
                             End If
 
                             ' MoveNext must run for every record, including objects that
@@ -263,7 +266,7 @@ Public Class DynamicPropertyValueCollector
 
             '''Now show the report...
             Cursor.Current = Cursors.WaitCursor
-            ' A status row is written only when storing returns True, or when an exception
+            ' A status row is written whether storing returns True or False, or when an exception
             ' reaches the Catch below.
             If StoreToDatabaseFromDataset(ds) Then
                 If Not _blnCancelClicked Then
@@ -272,6 +275,8 @@ Public Class DynamicPropertyValueCollector
                     SetReportCollectionStatus(strDomainname, strDbCntname, strReportID, strReportName, strAccessDBPath, "C")
                 End If
                 ds.Dispose()
+            Else
+                SetReportCollectionStatus(strDomainname, strDbCntname, strReportID, strReportName, strAccessDBPath, "E")
             End If
             Cursor.Current = Cursors.Default
 
@@ -569,7 +574,7 @@ L1:
     ''' Copies each DataTable into the same-named table in the temporary database, which must
     ''' already have these columns. tblnames is replaced with a new dictionary mapping table
     ''' name to attribute name. A failed row insert is logged and skipped. Any other exception
-    ''' stops the remaining tables, leaving tblnames with only those reached.
+    ''' is logged and raised to the caller.
     ''' </summary>
     Private Sub FillDatabaseWithDynamicAttributes(ByVal dsToStore As DataSet, ByRef tblnames As Generic.Dictionary(Of String, String), ByVal idxfieldname As String)
 
@@ -627,6 +632,7 @@ L1:
             End If
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, MssgClassName, "StoreToDatabaseFromDataset")
+            Throw
         Finally
             CloseConnection(adodbconObjectConnection)
             CloseRecordset(rs, True)
