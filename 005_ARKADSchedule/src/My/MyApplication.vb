@@ -8,7 +8,12 @@ Namespace My
             ' INITIALIZE
             gblnEvalPeriodExpired = False
             ' Index 0 is the executable path, so the task name is the first argument. With no
-            ' argument this throws before anything is logged.
+            ' argument the problem is logged and startup is cancelled.
+            If Environment.GetCommandLineArgs().Length < 2 Then
+                WriteToLog(0, "No task name was given on the command line.", "SCHEDULE", "Main", "")
+                e.Cancel = True
+                Exit Sub
+            End If
             gstrCurrentTaskName = Environment.GetCommandLineArgs(1)
             WriteToLog(0, "Schedule Start: " & gstrCurrentTaskName, "SCHEDULE", "Main", "")
             
