@@ -170,7 +170,7 @@ Public Class TaskRunner
     Private Function GetCurrentPath(ByRef checkFor As String) As String
         Dim applicationPath As String = Common.RetrieveDataFromConfiguration()
         If String.IsNullOrEmpty(applicationPath) Then
-            WriteToLog(strModName, "CurrentPath", "Configuration state file returning empty path")
+            Common.WriteToLog(strModName, "CurrentPath", "Configuration state file returning empty path")
             Return ""
         End If
 
@@ -400,11 +400,10 @@ Public Class TaskRunner
                 ' second part becomes an Operation value. Other entries are left out of both
                 ' the clause and lstQueryValues.
                 If lstEventAzure.Length = 2 Then
-                    If ctr Is objEventSelected.Last Then
-                        strOperationAzure += "[Operation] = ?"
-                    Else
-                        strOperationAzure += "[Operation] = ? or "
+                    If strOperationAzure.Length > 0 Then
+                        strOperationAzure += " or "
                     End If
+                    strOperationAzure += "[Operation] = ?"
                     lstQueryValues.Add(lstEventAzure(1))
                 End If
             Next
