@@ -391,6 +391,7 @@ Partial Public Class AzureReportCollection
                         ' The MSOnline module is imported into the session so that
                         ' Connect-MsolService and Get-MsolDomain resolve in this runspace.
                         iss.ImportPSModule({"MSOnline"})
+                        runspace.Dispose()
                         runspace = RunspaceFactory.CreateRunspace(iss)
                         runspace.Open()
                         ' Exit Try on cancel still reaches the Finally, so the runspace is closed

@@ -80,6 +80,7 @@ Partial Public Class AzureReportCollection
                     ' state with that module imported.
                     Dim iss As InitialSessionState = Runspaces.InitialSessionState.CreateDefault()
                     iss.ImportPSModule(New String() {"MSOnline"})
+                    runSpace.Dispose()
                     runSpace = Runspaces.RunspaceFactory.CreateRunspace(iss)
                     runSpace.Open()
 

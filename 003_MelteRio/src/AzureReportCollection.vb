@@ -244,6 +244,7 @@ Partial Public Class AzureReportCollection
                     ' the service through Connect-MsolService, not through the runspace.
                     Dim InitialSessionState As InitialSessionState = InitialSessionState.CreateDefault()
                     InitialSessionState.ImportPSModule(New String() {"MSOnline"})
+                    objExchangeRunSpace.Dispose()
                     objExchangeRunSpace = RunspaceFactory.CreateRunspace(InitialSessionState)
                     objExchangeRunSpace.Open()
 
@@ -411,6 +412,7 @@ Partial Public Class AzureReportCollection
 
                     Dim InitialSessionState As InitialSessionState = InitialSessionState.CreateDefault()
                     InitialSessionState.ImportPSModule(New String() {"MSOnline"})
+                    objExchangeRunSpace.Dispose()
                     objExchangeRunSpace = RunspaceFactory.CreateRunspace(InitialSessionState)
                     objExchangeRunSpace.Open()
                     If mblnCancelReport = True Then
@@ -598,6 +600,7 @@ Partial Public Class AzureReportCollection
 
                 Dim oInitialSessionState As InitialSessionState = InitialSessionState.CreateDefault()
                 oInitialSessionState.ImportPSModule(New String() {"MSOnline"})
+                objExchangeRunSpace.Dispose()
                 objExchangeRunSpace = RunspaceFactory.CreateRunspace(oInitialSessionState)
                 objExchangeRunSpace.Open()
 
