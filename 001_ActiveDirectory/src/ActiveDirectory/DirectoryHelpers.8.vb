@@ -62,6 +62,7 @@ Error_Handler:
 
         objCatalog = CreateObject("ADOX.Catalog")
         objCatalog.Create("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & strPath)
+        objCatalog.ActiveConnection.Close()
         objCatalog = Nothing
 Exit_Procedure:
         Exit Function
