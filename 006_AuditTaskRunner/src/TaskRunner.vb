@@ -143,13 +143,14 @@ Public Class TaskRunner
         If String.IsNullOrEmpty(strErrSource) Then
             strErrSource = GetCurrentPath("ARKADErrorLog.Log")
         End If
+        Dim st As StreamWriter = Nothing
         Try
             'Check whether the error log file exists, if the file does not exist create the file and the write the error message. Otherwise append the error
             ' message to the error log file
             If Not File.Exists(strErrSource) Then
                 Common.InitializeErrorLog(strErrSource)
             End If
-            Dim st As StreamWriter = File.AppendText(strErrSource)
+            st = File.AppendText(strErrSource)
             If lErrNumber = 0 Then
                 st.WriteLine(Now.ToString() & Space(3) & strModName & "-" & strFunName & vbTab & strMessage)
             Else
@@ -160,6 +161,8 @@ Public Class TaskRunner
             st.Close()
         Catch
             'Eat the Exception
+        Finally
+            If st IsNot Nothing Then st.Dispose()
         End Try
     End Sub
 
