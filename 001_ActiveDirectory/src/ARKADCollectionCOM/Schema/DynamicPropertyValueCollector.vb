@@ -352,7 +352,6 @@ Namespace ARKADCollectionCOM.Schema
                                                                            strAttributeArray, _
                                                                            objCollectedAttributes, _
                                                                            True) Then
-                                        objADObject.Dispose()
 
                                         If Not objCollectedAttributes Is Nothing Then
 
@@ -363,6 +362,7 @@ Namespace ARKADCollectionCOM.Schema
 
                                         End If
                                     End If
+                                    objADObject.Dispose()
                                 End If
 
                                 objNewDBRecordset.MoveNext()
@@ -607,8 +607,6 @@ L1:
 
                     Dim objDomain As DirectoryEntry
 
-                    Using objDomain
-
                         '-- Calls the function that will in turn gives a DirectoryEntry
                         '-- object to be returned with which we are going to bind to the
                         '-- domain directory
@@ -617,6 +615,7 @@ L1:
                                                     Me.PassWord, _
                                                     AuthenticationTypes.Secure, _
                                                     objDomain) Then
+                          Using objDomain
 
                             ''-- Get the name property
                             DirectoryServiceUtilities.GetPropertyResultsForDirectoryEntry(objDomain, _
@@ -624,8 +623,8 @@ L1:
                                                                 strDefaultDomainName, _
                                                                 False)
 
+                          End Using
                         End If
-                    End Using
 
                     ' The empty filter deletes every row, whatever its host or class.
                     Call DeleteTableRows("tblADEnum", Me.EnumDBPath, "")
@@ -936,6 +935,7 @@ L1:
                                 objException.Message, _
                                 mstrModuleName, _
                                 "StoreToDatabaseFromDataset")
+                Throw
 
             Finally
                 Call CloseConnection(objtblDBCon)
