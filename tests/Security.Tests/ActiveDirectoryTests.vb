@@ -27,6 +27,9 @@ Public Class ActiveDirectoryTests
     <Fact>
     Public Sub ActiveDirectoryFolderReadsFromTheDomainDown()
         Assert.Equal("corp.local/East/Sales", DirectoryHelpers.GetActiveDirectoryFolder("CN=John,OU=Sales,OU=East,DC=corp,DC=local"))
+        ' A leaf whose name holds "DC", and a leaf right under the domain.
+        Assert.Equal("corp.local/Domain Controllers", DirectoryHelpers.GetActiveDirectoryFolder("CN=DC1,OU=Domain Controllers,DC=corp,DC=local"))
+        Assert.Equal("corp.local", DirectoryHelpers.GetActiveDirectoryFolder("CN=Sales Team,DC=corp,DC=local"))
     End Sub
 
     <Fact>

@@ -39,7 +39,8 @@ Public Class AuditTaskRunnerTests
         Dim exportFolder As String = Path.Combine(data.Root, "export")
         Directory.CreateDirectory(exportFolder)
         Call New XElement("Recipients", From user In {"ann@contoso.test", "bob@contoso.test"} Select New XElement("User", New XElement("smtpAddress", user))).Save(Path.Combine(taskFolder, "Recipients.xml"))
-        Call New XElement("Events", New XElement("Mappings", From ev In {"Azure Active Directory/UserLoggedIn", "Exchange/MailboxLogin"} Select New XElement("Event", New XElement("EventName", ev)))).Save(Path.Combine(taskFolder, "Events.xml"))
+        ' The last entry names no event (no "/") and is left out.
+        Call New XElement("Events", New XElement("Mappings", From ev In {"Azure Active Directory/UserLoggedIn", "Exchange/MailboxLogin", "Exchange"} Select New XElement("Event", New XElement("EventName", ev)))).Save(Path.Combine(taskFolder, "Events.xml"))
         Assert.True(ProfileManagerBase.AddProfile(("auditor@contoso.test"), ("Audit#2024")))
 
         Dim db As String = Path.Combine(data.Folder, "AuditLogs", "contoso.ark")

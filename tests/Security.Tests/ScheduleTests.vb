@@ -12,10 +12,10 @@ Imports ScheduleReporter
 Partial Public Class ScheduleTests
     Inherits ScheduleTestBase
 
-    ''' <summary>Runs ARKADSchedule.exe for a task and returns the log lines it wrote.</summary>
+    ''' <summary>Runs ARKADSchedule.exe for a task (Nothing: no argument) and returns the log lines it wrote.</summary>
     Private Function RunProgram(task As String) As String()
         Dim before As Integer = If(File.Exists(logFile), File.ReadAllLines(logFile).Length, 0)
-        Using program As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(ProgramFolder, "ARKADSchedule.exe") & """ """ & task & """") With {.UseShellExecute = False})
+        Using program As Process = Process.Start(New ProcessStartInfo("mono", """" & Path.Combine(ProgramFolder, "ARKADSchedule.exe") & """" & If(task Is Nothing, "", " """ & task & """")) With {.UseShellExecute = False})
             Assert.True(program.WaitForExit(60000))
         End Using
         Return File.ReadAllLines(logFile).Skip(before).Where(Function(l) l.Contains("SCHEDULE-Main")).Select(Function(l) l.Substring(l.IndexOf("SCHEDULE-Main"))).ToArray()
@@ -23,6 +23,7 @@ Partial Public Class ScheduleTests
 
     <Fact>
     Public Sub StartStopsAtTheSettingsDatabaseTheTaskAndTheLicence()
+        Assert.Equal({"SCHEDULE-Main" & vbTab & "No task name was given on the command line."}, RunProgram(Nothing))
         Assert.Equal({"SCHEDULE-Main" & vbTab & "Schedule Start: Computers", "SCHEDULE-Main" & vbTab & "Could not find the schedule information database.", "SCHEDULE-Main" & vbTab & "Schedule End: Computers"}, RunProgram("Computers"))
 
         CreateSettingsDatabase()
