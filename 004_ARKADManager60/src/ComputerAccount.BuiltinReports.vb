@@ -10,7 +10,7 @@ Imports ParameterTypes = ActiveDirectory.ActiveDirectoryConstants.ParameterType
 Partial Public Class ComputerAccount
 
 #Region " Class Declarations "
-    Private cXDCA As String = String.Empty
+    Private mstrDatabaseFileName As String = String.Empty
     Private gl As ReportTypeEnum = ReportTypeEnum.ReportTypeUnknown
 #End Region 'Class Declarations
 
@@ -199,7 +199,7 @@ Partial Public Class ComputerAccount
 
         ' Each call overwrites the previously stored ID. The field stays empty until the first
         ' call.
-        cXDCA = strReportID
+        mstrDatabaseFileName = strReportID
 
     End Sub
 

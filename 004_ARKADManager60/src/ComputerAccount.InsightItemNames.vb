@@ -8,10 +8,9 @@ Imports ActiveDirectory
 
 Partial Public Class ComputerAccount
 
-	Private Const QlqvfZ As String = "ComputerAccountReport1"
 
-	Private gh As String
-	Private pvuy6 As String
+	Private mstrDatabaseDirectory As String
+	Private mstrReportHostName As String
 
     ''---------------------------------------------------
     ''PURPOSE: Check/create .mdb
@@ -99,16 +98,16 @@ ErrHandler:
 		' are kept here, as Collect keeps them.
 		If ISEmpty(_ErrorLogFile) Then InitializePaths(ActiveDirectoryConstants.DB_NAME_AD_ENUMERATION_DATABASE)
 
-		' The name is resolved only once, while cXDCA is blank. Later calls reuse it even if pvuy6
-		' or ReportType change. For example, gh "C:\Reports" and cXDCA "a.mdb" give
-		' "C:\Reports\a.mdb".
-		If (DirectoryHelpers.ISEmpty(Trim(cXDCA))) Then
-            Call DirectoryHelpers.GetReportDatabaseName(pvuy6, ReportType, "ComputerAccount", String.Empty, strDBName)
+		' The name is resolved only once, while mstrDatabaseFileName is blank. Later calls reuse it
+		' even if mstrReportHostName or ReportType change. For example, mstrDatabaseDirectory
+		' "C:\Reports" and mstrDatabaseFileName "a.mdb" give "C:\Reports\a.mdb".
+		If (DirectoryHelpers.ISEmpty(Trim(mstrDatabaseFileName))) Then
+            Call DirectoryHelpers.GetReportDatabaseName(mstrReportHostName, ReportType, "ComputerAccount", String.Empty, strDBName)
 
-			cXDCA = strDBName
+			mstrDatabaseFileName = strDBName
 		End If
 
-        GetDbName = System.IO.Path.Combine(gh, cXDCA)
+        GetDbName = System.IO.Path.Combine(mstrDatabaseDirectory, mstrDatabaseFileName)
 						
 	End Function
 	
@@ -128,7 +127,7 @@ ErrHandler:
 			Case "AuditSuccess", "AuditFailure"
 				strReportIDForFilter = "ComputerAccountReport8"
 			Case "CompTrustedForDelegation", "DisabledComputers", "DCComputers", "MemberComputers"
-				strReportIDForFilter = QlqvfZ
+				strReportIDForFilter = CONST_GENERAL_REPORT_NAME
 			Case "NTComputers", "2000ServerComputers", "2003ServerComputers", "2000ProfComputers", "XPComputers"
 				strReportIDForFilter = "ComputerAccountReport3"
 			Case Else

@@ -6,7 +6,7 @@ Imports ActiveDirectory
 
 Partial Public Class ComputerAccount
 
-    Private Function ha(ByVal strReportItemName As String, ByVal strDomainName As String, _
+    Private Function GetInsightReportItemDetailQuery(ByVal strReportItemName As String, ByVal strDomainName As String, _
     ByVal strHostName As String, ByRef parParameters As Object) As String
 
         Dim strsel As String ' select clause
@@ -148,9 +148,9 @@ Partial Public Class ComputerAccount
                 strFields = Fields(CStr(parParameters(0)), "")
                 strsel = "SELECT " + strFields + " FROM " + colTableNames(0)
                 strTimeStampColumnCondition = DirectoryHelpers.GetSQLDateRangeCondition(GetDbName(), strReportItemName, strDomainName, "[Deleted]")
-                ' The host filter for the deleted-accounts report comes from the field pvuy6, not
-                ' from the strHostName argument.
-                strwhr = "WHERE [DomainName] = " + DirectoryHelpers.Quotes(strDomainName) + " AND [HostName] = " + DirectoryHelpers.Quotes(pvuy6)
+                ' The host filter for the deleted-accounts report comes from the field
+                ' mstrReportHostName, not from the strHostName argument.
+                strwhr = "WHERE [DomainName] = " + DirectoryHelpers.Quotes(strDomainName) + " AND [HostName] = " + DirectoryHelpers.Quotes(mstrReportHostName)
                 If (Not DirectoryHelpers.ISEmpty(strTimeStampColumnCondition)) Then
                     strwhr = strwhr + " AND (" + strTimeStampColumnCondition + ")"
                 End If
@@ -180,7 +180,7 @@ Partial Public Class ComputerAccount
             strrst = strsel + Space(1) + strwhr + Space(1) + strhav + Space(1) + strord
         End If
 
-        ha = strrst
+        GetInsightReportItemDetailQuery = strrst
 
     End Function
 
@@ -263,8 +263,8 @@ Partial Public Class ComputerAccount
     End Sub
 
     ''' <summary>
-    ''' Collects one table name per resolvable parameter item. ha uses element 0 as the table for
-    ''' its query.
+    ''' Collects one table name per resolvable parameter item. GetInsightReportItemDetailQuery uses
+    ''' element 0 as the table for its query.
     ''' </summary>
     Private Sub GetPropertyValuesFromStringArray(ByRef colms As Object, ByRef arr() As String)
 
@@ -319,7 +319,7 @@ Partial Public Class ComputerAccount
             str_item = Mid(strs(indx), 1, pipe_position - 1)
             str_label = Mid(strs(indx), pipe_position + 1)
 
-            Call z8ZLIZ(str_item, str_label, strReportItemNames, _
+            Call InitInsightReportItem(str_item, str_label, strReportItemNames, _
               colms(indx))
         Next
 
@@ -331,7 +331,7 @@ Partial Public Class ComputerAccount
     ''' the collected value back from strTableName. GetInsightReportItemNames gives "display
     ''' text;item ID", so the display text comes first.
     ''' </summary>
-    Private Sub z8ZLIZ(ByVal strReportName As String, ByVal strReportItemID As String, ByVal strTableName As String, ByRef objInsightReportItem As Object)
+    Private Sub InitInsightReportItem(ByVal strReportName As String, ByVal strReportItemID As String, ByVal strTableName As String, ByRef objInsightReportItem As Object)
         Dim objPrimaryReportID As Object
         Try
             GetSourceDatabaseNameForInsightReportItem(strReportName, strReportItemID, _HostName, objInsightReportItem)

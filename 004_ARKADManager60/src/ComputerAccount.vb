@@ -778,9 +778,9 @@ ErrHandler:
     ''' file, which the insight report items use to find their databases.
     ''' </summary>
     Private Sub InitializePaths(ByVal strDatabaseName As String)
-        gh = IO.Path.GetDirectoryName(CurrentPath(strDatabaseName))
+        mstrDatabaseDirectory = IO.Path.GetDirectoryName(CurrentPath(strDatabaseName))
         mstrCommonDirectory = CurrentPath(String.Empty)
-        pvuy6 = _HostName
+        mstrReportHostName = _HostName
         _ErrorLogFile = CurrentPath("ARKADErrorLog.Log")
     End Sub
 #End Region
