@@ -48,8 +48,8 @@ Namespace ActiveDirectory
                     Case LCase("Contact") : objClassOrReportIDName = CreateObject("ARKADManager60.Contact")
                     Case LCase("GroupPolicyObject") : objClassOrReportIDName = CreateObject("ARKADManager60.GroupPolicyObject")
                     Case LCase("WMIFilter") : objClassOrReportIDName = CreateObject("ARKADManager60.WMIFilter")
-                    Case LCase("PasswordSettingsObject") : objClassOrReportIDName = CreateObject("ARKADManager60.PasswordSettingsObject") 'NS-AU-009
-                    Case LCase("ForeignSecurityPrincipal") : objClassOrReportIDName = CreateObject("ARKADManager60.ForeignSecurityPrincipal") 'NS-AU-009
+                    Case LCase("PasswordSettingsObject") : objClassOrReportIDName = CreateObject("ARKADManager60.PasswordSettingsObject")
+                    Case LCase("ForeignSecurityPrincipal") : objClassOrReportIDName = CreateObject("ARKADManager60.ForeignSecurityPrincipal")
                     Case Else : objClassOrReportIDName = Nothing
                 End Select
             Else
