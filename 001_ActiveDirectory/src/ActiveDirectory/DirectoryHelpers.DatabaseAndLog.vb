@@ -406,7 +406,7 @@ HandleError:
         ' so it must never raise.
         On Error Resume Next
         ' Check the log file is exist or not.
-        If CInt(Len(Dir(CurrentPath("ARKADErrorLog.Log"), FileAttribute.ReadOnly Or FileAttribute.Hidden Or FileAttribute.System))) = 0 Then
+        If Len(Dir(CurrentPath("ARKADErrorLog.Log"), FileAttribute.ReadOnly Or FileAttribute.Hidden Or FileAttribute.System)) = 0 Then
             flag = True
         Else
             flag = False
@@ -417,11 +417,11 @@ HandleError:
         FileOpen(logfilenum, CurrentPath("ARKADErrorLog.Log"), OpenMode.Append)
 
         ' If the log file is new, write the header first
-        If CBool(flag) Then
-            PrintLine(CInt(logfilenum), Space(24) & "ARK for Active Directory (ARKAD) v9.0" & Space(1) & "Error Log")
-            PrintLine(CInt(logfilenum), "-----------------------------------------------------------------------------------------------------------")
-            PrintLine(CInt(logfilenum), "Copyright (c) 2006 - 2017 Pelvera Software Systems Private Limited. All Rights Reserved.")
-            PrintLine(CInt(logfilenum), "-----------------------------------------------------------------------------------------------------------")
+        If flag Then
+            PrintLine(logfilenum, Space(24) & "ARK for Active Directory (ARKAD) v9.0" & Space(1) & "Error Log")
+            PrintLine(logfilenum, "-----------------------------------------------------------------------------------------------------------")
+            PrintLine(logfilenum, "Copyright (c) 2006 - 2017 Pelvera Software Systems Private Limited. All Rights Reserved.")
+            PrintLine(logfilenum, "-----------------------------------------------------------------------------------------------------------")
 
         End If
         ' The object and function name are padded to 90 columns so error numbers line up. For
@@ -430,9 +430,9 @@ HandleError:
         spaceleft = CShort(90 - Len(aObjectName & "-" & aFunctionName))
         ' Print writes no line break, so the MM-dd-yyyy date, the HH:mm:ss time and the message
         ' all land on one log line.
-        Print(CInt(logfilenum), Format(Month(Now), "0#") & "-" & Format(Microsoft.VisualBasic.Day(Now), "0#") & "-" & Format(Microsoft.VisualBasic.Year(Now), "####"))
-        Print(CInt(logfilenum), " " & Format(Hour(Now), "0#") & ":" & Format(Minute(Now), "0#") & ":" & Format(Second(Now), "0#"))
-        PrintLine(CInt(logfilenum), Space(3) & aObjectName & "-" & aFunctionName & Space(CInt(spaceleft)) & CStr(aErrorNumber) & vbTab & aErrorMessage)
+        Print(logfilenum, Format(Month(Now), "0#") & "-" & Format(Microsoft.VisualBasic.Day(Now), "0#") & "-" & Format(Microsoft.VisualBasic.Year(Now), "####"))
+        Print(logfilenum, " " & Format(Hour(Now), "0#") & ":" & Format(Minute(Now), "0#") & ":" & Format(Second(Now), "0#"))
+        PrintLine(logfilenum, Space(3) & aObjectName & "-" & aFunctionName & Space(spaceleft) & CStr(aErrorNumber) & vbTab & aErrorMessage)
         FileClose(logfilenum)
 
     End Sub

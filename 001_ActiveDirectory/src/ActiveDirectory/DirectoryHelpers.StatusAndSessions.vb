@@ -225,7 +225,7 @@ respond:
 
         ' A nonzero result is only logged. The sub gives the caller no failure signal.
         lngError = obj.RemoveSession(strHostName)
-        If lngError <> 0 Then Call WriteToLog(lngError, "This WIN32 error code was returned when removing session of " & CStr(strHostName) & " .", "mFunctions", "RemoveSession")
+        If lngError <> 0 Then Call WriteToLog(lngError, "This WIN32 error code was returned when removing session of " & strHostName & " .", "mFunctions", "RemoveSession")
         obj = Nothing
         Exit Sub
 respond:

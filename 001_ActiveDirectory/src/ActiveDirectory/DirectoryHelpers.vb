@@ -366,7 +366,6 @@ ErrTrapMain:
 ' This is also reached on any error, in which case the result is whatever was set before the
 ' error. A closed connection or recordset has State 0 and is not closed again.
 ExitRoutine:
-        GetDNForGroupFromDB = GetDNForGroupFromDB
         If objAdoDB.state Then objAdoDB.Close()
         If objAdoRS IsNot Nothing AndAlso objAdoRS.state Then objAdoRS.Close()
         objAdoDB = Nothing : objAdoRS = Nothing : objAdoCmd = Nothing
@@ -449,7 +448,6 @@ ExitRoutine:
         End If
 
 ExitRoutine:
-        LookupPrimaryGroupName = LookupPrimaryGroupName
         If objAdoDB.state Then objAdoDB.Close()
         If objAdoRS IsNot Nothing AndAlso objAdoRS.state Then objAdoRS.Close()
         objAdoDB = Nothing : objAdoRS = Nothing
