@@ -350,9 +350,8 @@ ErrTrapMain:
             objAdoCmd.Parameters.Append(objAdoCmd.CreateParameter("Name", 202, 1, Len(strPrimaryGroupName) + 1, strPrimaryGroupName))
 
             objAdoRS = CreateObject("ADODB.Recordset")
-            ' 0 and 1 open a forward-only, read-only cursor, and only the first matching row is
-            ' read.
-            objAdoRS.Open(objAdoCmd, Type.Missing, 0, 1)
+            ' The cursor is forward-only and read-only, and only the first matching row is read.
+            objAdoRS.Open(objAdoCmd, Type.Missing, ActiveDirectoryConstants.CursorType.adOpenForwardOnly, ActiveDirectoryConstants.LockType.adLockReadOnly)
 
             If objAdoRS.state Then
                 If Not objAdoRS.EOF Then
@@ -436,7 +435,7 @@ ExitRoutine:
             ' result is the Name of the first row with a matching PrimaryGroupToken, or
             ' vbNullString when no row matches or an error occurs.
             objAdoRS.Open("Select * from tblADGroupEnum" & _
-                          " where [PrimaryGroupToken] = " & lngPrimaryGroupID, objAdoDB, 0, 1)
+                          " where [PrimaryGroupToken] = " & lngPrimaryGroupID, objAdoDB, ActiveDirectoryConstants.CursorType.adOpenForwardOnly, ActiveDirectoryConstants.LockType.adLockReadOnly)
 
             If objAdoRS.state Then
                 If Not objAdoRS.EOF Then

@@ -459,7 +459,7 @@ Namespace ARKADCollectionCOM.Schema
             On Error GoTo L1
 
             ' Passed in the Options position of Execute; 128 is adExecuteNoRecords.
-            Dim vRecordsTouched As Short = 128
+            Dim vRecordsTouched As Short = ActiveDirectoryConstants.AdoExecuteOptions.adExecuteNoRecords
 
             Dim dbCon As Object = Nothing
 
@@ -922,7 +922,7 @@ L1:
 
 
                         '---- Executes the create index on the table
-                        objtblDBCon.execute(strSQLQuery, , 128)
+                        objtblDBCon.execute(strSQLQuery, , ActiveDirectoryConstants.AdoExecuteOptions.adExecuteNoRecords)
 
                     Next
 
