@@ -31,7 +31,7 @@ Friend Class StatusUpdaterForm
 
     End Sub
     Private m_dialogAlreadyLoaded As Boolean
-    Private Sub frmstartTelescanning_Activated(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Activated
+    Private Sub StatusUpdaterForm_Activated(ByVal eventSender As System.Object, ByVal eventArgs As System.EventArgs) Handles MyBase.Activated
 
         ' Activated repeats on every focus change, so collection starts only once.
         If m_dialogAlreadyLoaded Then
