@@ -316,12 +316,8 @@ Resume Next
 
         Catch ex As Exception
             WriteToLog(Err.Number, ex.Message, "ADManager-mGlob-DataCom", "GetCustomQueryDetailsFromDB")
-            If objRS IsNot Nothing Then
-                CloseRecordset(objRS, True)
-            End If
-            If objConnection IsNot Nothing Then
-                CloseConnection(objConnection)
-            End If
+            CloseRecordset(objRS, True)
+            CloseConnection(objConnection)
         End Try
     End Sub
 

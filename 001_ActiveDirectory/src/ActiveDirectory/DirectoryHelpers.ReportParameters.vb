@@ -115,8 +115,8 @@ Public Sub StoreBuiltinReportItemParamValueInDB(ByVal strDBName As String, ByVal
         WriteToLog(Err.Number, ex.Message, "ADManager-mGlob-DataCom", "StoreBuiltinReportItemParamValueInDB")
     Finally
         'clean up
-        If rstReport IsNot Nothing Then CloseRecordset(rstReport, True)
-        If cnnReportDB IsNot Nothing Then CloseConnection(cnnReportDB)
+        CloseRecordset(rstReport, True)
+        CloseConnection(cnnReportDB)
         rstReport = Nothing
         cnnReportDB = Nothing
     End Try
@@ -160,8 +160,8 @@ Public Sub StoreBRItemDefaultFieldsInDB(ByVal strDBName As String, ByVal strRepo
         WriteToLog(Err.Number, ex.Message, "ADManager-mGlob-DataCom", "StoreBRItemDefaultFieldsInDB")
     Finally
         'clean up
-        If rstReportFields IsNot Nothing Then CloseRecordset(rstReportFields, True)
-        If cnnReportDB IsNot Nothing Then CloseConnection(cnnReportDB)
+        CloseRecordset(rstReportFields, True)
+        CloseConnection(cnnReportDB)
         rstReportFields = Nothing
         cnnReportDB = Nothing
     End Try
