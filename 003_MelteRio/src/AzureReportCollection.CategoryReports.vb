@@ -274,10 +274,9 @@ Partial Public Class AzureReportCollection
             If dt.Rows.Count > 0 Then
                 DirectoryHelpers.WriteToLog(0, "Collected Recent Password Changes count of " & dt.Rows.Count & ".", "Azure Report collection", "Recent Password Changes")
                 For i As Integer = 0 To dt.Rows.Count - 1
-                    ' Rows are filled by index i, which lines up with the added row only while
-                    ' dtTemp starts empty; existing rows would be overwritten and the new ones
-                    ' left blank.
-                    dtTemp.Rows.Add()
+                    ' The new row goes in at i, ahead of any rows an earlier run stored, so
+                    ' Rows(i) is the row just added.
+                    dtTemp.Rows.InsertAt(dtTemp.NewRow(), i)
                     dtTemp.Rows(i)("User") = dt.Rows(i)("DisplayName")
                     ' An empty timestamp is stored as DateTime.MinValue.
                     dtTemp.Rows(i)("Password Changed DateTime") = ConverFromStringtoLocalTime(dt.Rows(i)("LastPasswordChangeTimestamp").ToString)

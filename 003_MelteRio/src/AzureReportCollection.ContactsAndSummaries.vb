@@ -48,7 +48,7 @@ Partial Public Class AzureReportCollection
             If dt.Rows.Count > 0 Then
                 DirectoryHelpers.WriteToLog(0, "Collected List of Contacts Report count of " & dt.Rows.Count.ToString, "Azure Report collection", "Collect List of Contacts")
                 For i = 0 To dt.Rows.Count - 1
-                    rDT.Rows.Add()
+                    rDT.Rows.InsertAt(rDT.NewRow(), i)
                     rDT.Rows(i)("Name") = dt.Rows(i)("Name")
                     rDT.Rows(i)("Display Name") = dt.Rows(i)("DisplayName")
                     rDT.Rows(i)("Title") = dt.Rows(i)("Title")
@@ -109,7 +109,7 @@ Partial Public Class AzureReportCollection
             If dt.Rows.Count > 0 Then
                 DirectoryHelpers.WriteToLog(0, "Collected Contact General Information Report count of " & dt.Rows.Count.ToString, "Azure Report collection", "collect Contact General Information")
                 For i = 0 To dt.Rows.Count - 1
-                    rDT.Rows.Add()
+                    rDT.Rows.InsertAt(rDT.NewRow(), i)
                     rDT.Rows(i)("Name") = dt.Rows(i)("Name")
                     rDT.Rows(i)("Identity") = dt.Rows(i)("Identity")
                     rDT.Rows(i)("Mail Address") = dt.Rows(i)("WindowsEmailAddress")

@@ -101,7 +101,7 @@ Partial Public Class AzureReportCollection
                         ' A group with no members cannot contain a group, so it is always
                         ' reported, with Members copied as DBNull.
                         If IsDBNull(GroupMembertable.Rows(i).Item("Members")) = True Then
-                            ReportTable.Rows.Add()
+                            ReportTable.Rows.InsertAt(ReportTable.NewRow(), counter + 1)
                             counter = counter + 1
                             ReportTable.Rows(counter).Item("Members") = GroupMembertable.Rows(i).Item("Members")
                         Else
@@ -127,7 +127,7 @@ Partial Public Class AzureReportCollection
                             ' Jumping to bExit adds no row, so counter still points at the last
                             ' row added and nothing is written to it.
                             If bIsMember = True Then GoTo bExit
-                            ReportTable.Rows.Add()
+                            ReportTable.Rows.InsertAt(ReportTable.NewRow(), counter + 1)
                             counter = counter + 1
                             ' The report keeps the ", "-joined list, not the split pieces.
                             ReportTable.Rows(counter).Item("Members") = gMember
@@ -223,9 +223,9 @@ bExit:
 
                 For i As Integer = 0 To GroupDataTable.Rows.Count - 1
 
-                    ReportTable.Rows.Add()
-                    ' Row i of the report matches row i of the source only while ReportTable is
-                    ' empty after Fill.
+                    ReportTable.Rows.InsertAt(ReportTable.NewRow(), i)
+                    ' The new row goes in at i, ahead of any rows an earlier run stored, so row i
+                    ' of the report matches row i of the source.
                     ReportTable.Rows(i).Item("Name") = GroupDataTable.Rows(i).Item("DisplayName")
                     ReportTable.Rows(i).Item("E-Mail Address") = GroupDataTable.Rows(i).Item("EmailAddress")
 
@@ -300,7 +300,7 @@ bExit:
 
                 For i As Integer = 0 To GroupDataTable.Rows.Count - 1
 
-                    ReportTable.Rows.Add()
+                    ReportTable.Rows.InsertAt(ReportTable.NewRow(), i)
                     ReportTable.Rows(i).Item("Name") = GroupDataTable.Rows(i).Item("DisplayName")
                     ReportTable.Rows(i).Item("E-Mail Address") = GroupDataTable.Rows(i).Item("EmailAddress")
 
@@ -349,7 +349,7 @@ bExit:
             SqlConnection.Open()
 
             NewDataAdapter = New OleDbDataAdapter( _
-           "Select * from [" & Replace(ParentTableName, "]", "") & "] where [WhenCreated] > #" & StartDateTime & "# and [WhenCreated] < #" & EndDate & "#", _
+           "Select * from [" & Replace(ParentTableName, "]", "") & "] where [WhenCreated] > #" & StartDateTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "# and [WhenCreated] < #" & EndDate.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "#", _
                               SqlConnection)
             NewDataAdapter.Fill(GroupDataTable)
 
@@ -364,7 +364,7 @@ bExit:
                        "Recently Created Group")
                 For i As Integer = 0 To GroupDataTable.Rows.Count - 1
 
-                    ReportTable.Rows.Add()
+                    ReportTable.Rows.InsertAt(ReportTable.NewRow(), i)
                     ' Unlike the group reports, this one takes Name from the source's Name column
                     ' and DisplayName separately.
                     ReportTable.Rows(i).Item("Name") = GroupDataTable.Rows(i).Item("Name")
@@ -430,7 +430,7 @@ bExit:
 
                 For i As Integer = 0 To GroupDataTable.Rows.Count - 1
 
-                    ReportTable.Rows.Add()
+                    ReportTable.Rows.InsertAt(ReportTable.NewRow(), i)
                     ReportTable.Rows(i).Item("Name") = GroupDataTable.Rows(i).Item("DisplayName")
                     ReportTable.Rows(i).Item("E-Mail Address") = GroupDataTable.Rows(i).Item("EmailAddress")
                     ' Of these reports, only this one copies ManagedBy.

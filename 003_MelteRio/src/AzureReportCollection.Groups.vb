@@ -319,10 +319,9 @@ Partial Public Class AzureReportCollection
                 DirectoryHelpers.WriteToLog(0, "Collected List of Group Data Report count of " & dtList.Rows.Count, "Azure Report collection", "List of Group Data")
                 For intCount As Integer = 0 To dtList.Rows.Count - 1
 
-                    ' The row just added is Rows(intCount) only while the membership table is
-                    ' empty before this loop. Otherwise values are written over rows that were
-                    ' already there.
-                    dtReport.Rows.Add()
+                    ' The new row goes in at intCount, ahead of any rows an earlier run stored,
+                    ' so Rows(intCount) is the row just added.
+                    dtReport.Rows.InsertAt(dtReport.NewRow(), intCount)
                     If IsScheduleTask = False Then
                         objStatusUpdater.ReportProgress(Caption, "Collecting report or " & dtList.Rows(intCount)("DisplayName") & "...", 0)
                     End If
@@ -342,8 +341,8 @@ Partial Public Class AzureReportCollection
                     dtReport.Rows(intCount)("Description") = dtList.Rows(intCount)("Description")
                 Next
             End If
-            ' The builder derives the INSERT from the adapter's select. Every row in dtReport is
-            ' new, so Update only inserts.
+            ' The builder derives the INSERT from the adapter's select. Only the rows added above
+            ' are new, so Update only inserts.
             Dim command As OleDbCommandBuilder = New OleDbCommandBuilder(dtGetMembership)
             ' Brackets are needed because column names such as "E-Mail Address" contain spaces and
             ' hyphens.
@@ -582,9 +581,8 @@ Partial Public Class AzureReportCollection
                 DirectoryHelpers.WriteToLog(0, "Collected List of Group Data Report count of " & dtList.Rows.Count, "Azure Report collection", "List of Group Data")
                 For intCount As Integer = 0 To dtList.Rows.Count - 1
 
-                    ' As in CollectListofGroupsData, Rows(intCount) is the new row only while the
-                    ' membership table starts empty.
-                    dtReport.Rows.Add()
+                    ' As in CollectListofGroupsData, Rows(intCount) is the row just added.
+                    dtReport.Rows.InsertAt(dtReport.NewRow(), intCount)
                     dtReport.Rows(intCount)("Name") = dtList.Rows(intCount)("DisplayName")
                     dtReport.Rows(intCount)("E-Mail Address") = dtList.Rows(intCount)("EmailAddress")
                     dtReport.Rows(intCount)("Description") = dtList.Rows(intCount)("Description")
@@ -593,8 +591,8 @@ Partial Public Class AzureReportCollection
                     dtReport.Rows(intCount)("Validation Status") = dtList.Rows(intCount)("ValidationStatus")
                 Next
             End If
-            ' Brackets quote column names with spaces. Every row is new, so only INSERTs are
-            ' generated.
+            ' Brackets quote column names with spaces. Only the rows added above are new, so only
+            ' INSERTs are generated.
             Dim command As OleDbCommandBuilder = New OleDbCommandBuilder(dtGetMembership)
             command.QuotePrefix = "["
             command.QuoteSuffix = "]"

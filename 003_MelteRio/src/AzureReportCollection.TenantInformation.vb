@@ -369,10 +369,9 @@ Partial Public Class AzureReportCollection
                         If mblnCancelReport Then
                             Exit For
                         End If
-                        ' Rows(bind) refers to the row just added only while the report table
-                        ' loads with no rows. If it already held rows, the loop would overwrite
-                        ' them from the top, and the appended rows would stay blank.
-                        dtTenantTable.Rows.Add()
+                        ' The new row goes in at bind, ahead of any rows an earlier run stored,
+                        ' so Rows(bind) is the row just added.
+                        dtTenantTable.Rows.InsertAt(dtTenantTable.NewRow(), bind)
                         dtTenantTable.Rows(bind).Item("Display Name") = dt.Rows(bind).Item("DisplayName")
                         dtTenantTable.Rows(bind).Item("Company Type") = dt.Rows(bind).Item("CompanyType")
                         dtTenantTable.Rows(bind).Item("Initial Domain") = dt.Rows(bind).Item("InitialDomain")

@@ -65,10 +65,9 @@ Partial Public Class AzureReportCollection
                 If Dt.Rows.Count > 0 Then
                     WriteToLog(0, "Collected Disabled Accounts Report count of " & Dt.Rows.Count, "Azure Report collection", "Collect disabled Accounts")
                     For i = 0 To Dt.Rows.Count - 1
-                        ' The report table is expected to be empty after Fill. Rows(i) counts from
-                        ' its first row, so with 3 stored rows the copy of user 0 lands on stored
-                        ' row 0 and the row just added stays blank.
-                        tempDt.Rows.Add()
+                        ' The new row goes in at i, ahead of any rows an earlier run stored, so
+                        ' Rows(i) is the row just added.
+                        tempDt.Rows.InsertAt(tempDt.NewRow(), i)
                         tempDt.Rows(i).Item("Display Name") = Dt.Rows(i).Item("DisplayName")
                         tempDt.Rows(i).Item("Sign-in Name") = Dt.Rows(i).Item("SignInName")
 
@@ -330,7 +329,7 @@ Partial Public Class AzureReportCollection
                 If Dt.Rows.Count > 0 Then
                     WriteToLog(0, "Collected user whose password never expire Report count of " & Dt.Rows.Count, "Azure Report collection", "Collect user whose password never expire")
                     For i = 0 To Dt.Rows.Count - 1
-                        tempDt.Rows.Add()
+                        tempDt.Rows.InsertAt(tempDt.NewRow(), i)
                         ' This report fills a different column set ("User", "IsLicensed", "Title")
                         ' than the others, so gstrTableName must name a table that has
                         ' these columns.
@@ -417,7 +416,7 @@ Partial Public Class AzureReportCollection
             If Dt.Rows.Count > 0 Then
                 WriteToLog(0, "Collected List of External Users Report count of " & Dt.Rows.Count, "Azure Report collection", "Collect List of External Users")
                 For i = 0 To Dt.Rows.Count - 1
-                    tempDt.Rows.Add()
+                    tempDt.Rows.InsertAt(tempDt.NewRow(), i)
                     tempDt.Rows(i).Item("Display Name") = Dt.Rows(i).Item("DisplayName")
                     tempDt.Rows(i).Item("Sign-in Name") = Dt.Rows(i).Item("SignInName")
                     tempDt.Rows(i).Item("First Name") = Dt.Rows(i).Item("FirstName")
@@ -469,10 +468,10 @@ Partial Public Class AzureReportCollection
         Using DBConn As New OleDbConnection(AzureDataConnectionString)
             DBConn.Open()
 
-            ' Dates are concatenated in the current culture's text form and parsed by the database
-            ' inside the # literal. Both bounds are exclusive, so a user created exactly at the
-            ' start or end time is left out.
-            DA = New OleDbDataAdapter("Select * from [" & gstrparentTableName & "] where [WhenCreated] > #" & SpecificStartDateTime & "# and [WhenCreated] < #" & SpecificEndDateTime & "#", DBConn)
+            ' Dates go into the # literal in the invariant form the database reads, whatever the
+            ' machine's culture. Both bounds are exclusive, so a user created exactly at the start
+            ' or end time is left out.
+            DA = New OleDbDataAdapter("Select * from [" & gstrparentTableName & "] where [WhenCreated] > #" & SpecificStartDateTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "# and [WhenCreated] < #" & SpecificEndDateTime.ToString("yyyy-MM-dd HH:mm:ss", Globalization.CultureInfo.InvariantCulture) & "#", DBConn)
 
             DA.Fill(Dt)
             tempDA = New OleDbDataAdapter("Select * from [" & gstrTableName & "]", DBConn)
@@ -482,7 +481,7 @@ Partial Public Class AzureReportCollection
                 ' Only the start date is written to the log, not the end date.
                 WriteToLog(0, "Collected Recently Created Date Report count of " & Dt.Rows.Count & " of date " & SpecificStartDateTime.ToString, "Azure Report collection", "Recently Created Date")
                 For i = 0 To Dt.Rows.Count - 1
-                    tempDt.Rows.Add()
+                    tempDt.Rows.InsertAt(tempDt.NewRow(), i)
                     tempDt.Rows(i).Item("Display Name") = Dt.Rows(i).Item("DisplayName")
                     tempDt.Rows(i).Item("Sign-in Name") = Dt.Rows(i).Item("SignInName")
 

@@ -1,5 +1,7 @@
 Imports System.Configuration
+Imports System.Globalization
 Imports System.IO
+Imports System.Threading
 Imports ARKADCollectionCOM.Support
 Imports MelteRio
 Imports ScheduleReporter
@@ -83,14 +85,14 @@ Public Class AzureTests
     ''' one is given), runs it as the form does behind the licence check, and returns the exported
     ''' report.
     ''' </summary>
-    Private Function RunTask(parent As String, parentTable As String, report As String, reportText As String, Optional sink As SmtpSink = Nothing, Optional custom As DataTable = Nothing) As String
+    Private Function RunTask(parent As String, parentTable As String, report As String, reportText As String, Optional sink As SmtpSink = Nothing, Optional custom As DataTable = Nothing, Optional daySelection As String = "") As String
         Dim task As String = "Azure " & reportText
         Dim settings As New DataSet("ServerSettings")
         Dim rows As DataTable = settings.Tables.Add("tblConnectionMGRSettings")
         For Each column As String In {"Task Name", "User Name", "Tenant Name", "Parent Name", "Parent Text", "Report Name", "Report Text", "Parent TableName", "Report TableName", "IsCustomReport", "User Permission", "From Date", "To Date", "Day Selection"}
             rows.Columns.Add(column)
         Next
-        rows.Rows.Add(task, Admin, Tenant, parent, parent, report, reportText, parentTable, "tbl" & report, (custom IsNot Nothing).ToString(), "", "", "", "")
+        rows.Rows.Add(task, Admin, Tenant, parent, parent, report, reportText, parentTable, "tbl" & report, (custom IsNot Nothing).ToString(), "", "", "", daySelection)
         If custom IsNot Nothing Then settings.Tables.Add(custom)
         settings.WriteXml(Path.Combine(dataFolder, "ServerSettings.XML"))
         Insert("tblExportSettings", task, 1, exportFolder, "CSV", "", "No", If(sink Is Nothing, 0, 1), "CSV", "admin@contoso.com", "arkad@contoso.com", task, "Scheduled report.", "127.0.0.1:" & If(sink Is Nothing, 25, sink.Port), 0)
@@ -105,16 +107,42 @@ Public Class AzureTests
 
     <Fact>
     Public Sub UsersTaskListsTheTenantsUsersAndMailsThem()
+        ' The tenant database an earlier run left, its users report holding a row: the row stays.
+        Dim tenantDB As String = Path.Combine(dataFolder, Tenant & ".ark")
+        Assert.True(ARKADManager60.ADObjectInfoBase.CreateDataBase(Tenant, tenantDB, "AzureUsers"))
+        Using cn As New OleDb.OleDbConnection("Provider=Microsoft.Jet.OLEDB.4.0;Data Source=" & tenantDB)
+            cn.Open()
+            Dim cmd As New OleDb.OleDbCommand("INSERT INTO [tblListofUsers] ([Display Name]) VALUES (?)", cn)
+            cmd.Parameters.AddWithValue("?", "Earlier User")
+            cmd.ExecuteNonQuery()
+        End Using
         Using sink As New SmtpSink()
             Dim report As String = RunTask("AzureUsers", "tblUser", "ListofUsers", "Users", sink)
             Assert.Contains("""Adele Vance"",""adele@contoso.com"",""Adele"",""Vance"",""Member"",""18/2111"",""Retail"",""Retail Manager"",""True"",""+1 425 555 0109""", report)
             Assert.Contains("""Megan Bowen""", report)
             Assert.Contains("""Lee Gu (Fabrikam)""", report)
             Assert.DoesNotContain("Old Employee", report)
+            Assert.Contains("""Earlier User""", report)
             Assert.Single(sink.Messages)
             Assert.Contains("Subject: Azure Users", sink.Messages(0))
             Assert.Contains("Users.CSV", sink.Messages(0))
         End Using
+    End Sub
+
+    <Fact>
+    Public Sub RecentlyCreatedTasksTakeTheirPeriodInADayFirstCulture()
+        Dim culture As CultureInfo = Thread.CurrentThread.CurrentCulture
+        Thread.CurrentThread.CurrentCulture = New CultureInfo("en-GB")
+        Try
+            Dim users As String = RunTask("AzureUsers", "tblUser", "RecentlyCreatedUsers", "New users", daySelection:="Last 7 Days")
+            Assert.Contains("""Lee Gu (Fabrikam)""", users)
+            Assert.DoesNotContain("Adele Vance", users)
+            Dim groups As String = RunTask("AzureGroups", "", "RecentlyCreatedGroups", "New groups", daySelection:="Last 7 Days")
+            Assert.Contains("""Sales""", groups)
+            Assert.DoesNotContain("Helpdesk", groups)
+        Finally
+            Thread.CurrentThread.CurrentCulture = culture
+        End Try
     End Sub
 
     <Fact>
