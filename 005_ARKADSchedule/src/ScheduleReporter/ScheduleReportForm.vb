@@ -48,6 +48,12 @@ Partial Friend Class ScheduleReportForm
         ' the run ends.
         On Error Resume Next
         If IsAzureReport Then
+            ' As below, the reports are collected only once per run, however often the window is
+            ' activated.
+            If blnNoKeys Then
+                Exit Sub
+            End If
+            blnNoKeys = True
             objTaskInfo.TaskName = gstrCurrentTaskName
             Me.Refresh()
             SetDescription("Retrieving settings...")
@@ -997,6 +1003,9 @@ CleanUp:
                     SetDescription("Exporting " & strReportTitle & " report...")
                     sQuery = String.Empty
                     sQuery = strReportQuery
+                    ' The list is this row's own: Nothing, as GroupPolicyObjects, when the row finds
+                    ' no report database.
+                    MDBFileList = Nothing
                     If Not GroupPolicyObjects Is Nothing Then
                         MDBFileList = New List(Of String)
                         For Each item As Object In GroupPolicyObjects
