@@ -142,6 +142,8 @@ Public Class ADSummaryReport
         ' Collection status and bind errors go to the same database as the report rows.
         m_strReportAuditDBName = m_ReportDBName
         m_ReportTableName = strReportTableName
+        ' The user as given, or none, unless the domain prefix is added below.
+        m_strConnectAs = m_ConnectAsUser
         If Len(Trim(m_ConnectAsUser)) <> 0 Then
             If Len(Trim(m_DomainName)) <> 0 Then
                 ' The domain prefix is added only when both the user and the domain are non-blank
