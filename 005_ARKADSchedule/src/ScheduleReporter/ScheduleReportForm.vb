@@ -47,13 +47,14 @@ Partial Friend Class ScheduleReportForm
         ' Any error in the steps below is skipped, so Me.Close at the end is always reached and
         ' the run ends.
         On Error Resume Next
+        ' Activated fires again whenever the window regains focus, including from Me.Show
+        ' below. This flag is set before any work, so a second activation returns at once and
+        ' the reports are collected only once per run.
+        If blnNoKeys Then
+            Exit Sub
+        End If
+        blnNoKeys = True
         If IsAzureReport Then
-            ' As below, the reports are collected only once per run, however often the window is
-            ' activated.
-            If blnNoKeys Then
-                Exit Sub
-            End If
-            blnNoKeys = True
             objTaskInfo.TaskName = gstrCurrentTaskName
             Me.Refresh()
             SetDescription("Retrieving settings...")
@@ -72,13 +73,6 @@ Partial Friend Class ScheduleReportForm
             If Not bFormLoad Then
                 End
             End If
-            ' Activated fires again whenever the window regains focus, including from Me.Show
-            ' below. This flag is set before any work, so a second activation returns at once and
-            ' the reports are collected only once per run.
-            If blnNoKeys Then
-                Exit Sub
-            End If
-            blnNoKeys = True
             objTaskInfo.TaskName = gstrCurrentTaskName
             Me.Refresh()
             SetDescription("Retrieving settings...")
