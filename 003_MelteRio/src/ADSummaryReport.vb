@@ -151,8 +151,6 @@ Public Class ADSummaryReport
                 ' while D\User is kept as given.
                 If Not m_ConnectAsUser.Contains("\") Then
                     m_strConnectAs = m_DomainName & "\" & m_ConnectAsUser
-                Else
-                    m_strConnectAs = m_ConnectAsUser
                 End If
 
             End If
